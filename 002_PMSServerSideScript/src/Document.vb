@@ -1,0 +1,143 @@
+Imports SmarTeam.Std.Interop.SmarTeam
+
+Module Document
+    Function After_Release_Doc(ByVal SmSession As SmApplic.ISmSession, _
+                        ByVal ClassId As Integer, _
+                        ByVal Operation As SmApplic.ISmOperation, _
+                        ByVal Stage As SmartServerHook.HookStageEnum, _
+                        ByVal Str As String, _
+                        ByVal FirstPar As SmRecList.SmRecordList, _
+                        ByVal SecondPar As SmRecList.SmRecordList, _
+                        ByVal ThirdPar As SmRecList.SmRecordList) _
+                        As SmartServerHook.ErrorCodeEnum
+        Dim resCode As SmartServerHook.ErrorCodeEnum
+        Dim PMSProjectClass, ProjectClass As SmApplic.ISmClass
+        Dim idx As Integer
+        Dim port_proj As SmApplic.ISmObject
+        Dim proj_sch As SmApplic.ISmObject
+        Dim SmBehavior As SmApplic.ISmBehavior
+
+        PMSProjectClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_DOC_REL"))
+        ProjectClass = SmSession.MetaInfo.SmClassByName("PMS")
+
+        ' The behaviour is cloned so the session default stays unchanged. Scripts are turned off
+        ' so that saving tasks below does not fire hooks again.
+        SmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone()
+        SmBehavior.ConfirmOperations = 2
+        SmBehavior.InvokeScripts = False
+
+        Dim SmQueryDefinition As SmApplic.ISmQueryDefinition
+        Dim Select1 As SmApplic.ISmQueryResultAttributes
+        Dim roles As SmApplic.ISmQueryRoles
+        Dim CompositeObjects As SmApplic.ISmCompositeObjects
+        Dim CompositeObject As SmApplic.ISmCompositeObject
+        Dim Project As SmApplic.ISmObject
+        Dim tasks_calc_Obj As SmApplic.ISmObject
+
+        Project = SmSession.ObjectStore.RetrieveObject(FirstPar.ValueAsInteger("CLASS_ID"), FirstPar.ValueAsInteger("OBJECT_ID"))
+        SmQueryDefinition = Project.ObjectStore.NewQueryDefinition()
+        Select1 = SmQueryDefinition.Select
+        roles = SmQueryDefinition.Roles
+        roles.Add(ProjectClass.ClassId, "S")
+        roles.Add(PMSProjectClass.ClassId, "L")
+        Select1.Add("CN_PROGRESS", "S")
+        Select1.Add("CN_RESULT_END", "S")
+        Select1.Add("CN_WEIGHT", "L")
+        CompositeObjects = Project.RetrieveRelationsAndLinks(SmQueryDefinition)
+        For idx = 0 To CompositeObjects.Count - 1
+            CompositeObject = CompositeObjects.Item(idx)
+            port_proj = CompositeObject.ItemByClassId(PMSProjectClass.ClassId)
+            proj_sch = CompositeObject.ItemByClassId(ProjectClass.ClassId)
+            ' Throwing stops the loop, but tasks handled in earlier passes have already been
+            ' saved.
+            If (port_proj.Data.Value("CN_WEIGHT") = 0) Then
+                Throw New Exception("Can't get Weight")
+            End If
+            ' The query row holds only the selected attributes, so the full task is loaded to read
+            ' CN_RESULT_START and CN_TERM and to save it.
+            tasks_calc_Obj = SmSession.ObjectStore.RetrieveObject(proj_sch.ClassId, proj_sch.ObjectId)
+            ' Progress is capped at 100. For example, 80 + 30 gives 100, while 60 + 30 gives 90.
+            If (proj_sch.Data.Value("CN_PROGRESS") + port_proj.Data.Value("CN_WEIGHT") > 100) Then
+                tasks_calc_Obj.Data.Value("CN_PROGRESS") = 100
+            Else
+                tasks_calc_Obj.Data.Value("CN_PROGRESS") = proj_sch.Data.Value("CN_PROGRESS") + port_proj.Data.Value("CN_WEIGHT")
+            End If
+            tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_END") = Now.ToOADate
+            If IsDBNull(tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START")) Then
+                ' A missing duration or one below 1 becomes 1, and the start is set to now.
+                If IsDBNull(tasks_calc_Obj.Data.Value("CN_TERM")) Then
+                    tasks_calc_Obj.Data.Value("CN_TERM") = 1
+                    tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = Now.ToOADate()
+                ElseIf (tasks_calc_Obj.Data.Value("CN_TERM") < 1) Then
+                    tasks_calc_Obj.Data.Value("CN_TERM") = 1
+                    tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = Now.ToOADate()
+                Else
+                    ' The start is counted back from today by the task's duration, using a
+                    ' database function.
+                    tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = GetStartDate(SmSession, tasks_calc_Obj.ObjectId, Now, tasks_calc_Obj.Data.Value("CN_TERM"))
+                End If
+            ElseIf (tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = 0) Then
+                If IsDBNull(tasks_calc_Obj.Data.Value("CN_TERM")) Then
+                    tasks_calc_Obj.Data.Value("CN_TERM") = 1
+                    tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = Now.ToOADate()
+                ElseIf (tasks_calc_Obj.Data.Value("CN_TERM") < 1) Then
+                    tasks_calc_Obj.Data.Value("CN_TERM") = 1
+                    tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = Now.ToOADate()
+                Else
+                    tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START") = GetStartDate(SmSession, tasks_calc_Obj.ObjectId, Now, tasks_calc_Obj.Data.Value("CN_TERM"))
+                End If
+            End If
+            ' The task is saved before cost and propagation run on it.
+            tasks_calc_Obj.UpdateEx(SmBehavior)
+            Update_Cost(SmSession, tasks_calc_Obj)
+            Propagation3(SmSession, tasks_calc_Obj, tasks_calc_Obj.ClassId)
+        Next
+
+        resCode = SmartServerHook.ErrorCodeEnum.Success
+        Return resCode
+
+    End Function
+
+    ''' <summary>
+    ''' Returns 0 when Duration is negative or EndDate is not after the OLE date origin.
+    ''' </summary>
+    Public Function GetStartDate(ByRef SmSession As SmApplic.ISmSession, _
+                                  ByVal ObjectId As Long, _
+                                  ByVal EndDate As System.DateTime, _
+                                  ByVal Duration As Single) As Double
+
+        '//db.DatabaseType = 2 orcale   4 MSSQL 
+        If (Duration >= 0 And EndDate.ToOADate > 0) Then
+            Dim sql As String
+            Dim oSq As SmApplic.ISmSimpleQuery
+            Dim FuncName As String
+            oSq = SmSession.ObjectStore.NewSimpleQuery()
+            oSq.RunQueryMode = SmApplic.RunQueryModeEnum.RQWait
+            If (SmSession.Database.DatabaseType = 4) Then
+
+
+                ' On SQL Server the function name is qualified with the schema owner.
+                FuncName = GetDBOwner(oSq) & ".GET_START_DATE"
+                sql = "SELECT " & FuncName & "( " & ObjectId
+                ' Only the date part is sent, so the time of day is dropped. Month and day are not
+                ' zero-padded, so March 5 is sent as 3 and 5.
+                sql = sql & ", convert( datetime, '" & EndDate.Year & "-" & EndDate.Month & "-" & EndDate.Day & "', 120 )"
+                sql = sql & ", " & Duration & ") enddate from dual"
+            ElseIf (SmSession.Database.DatabaseType = 2) Then
+                'GET_START_DATE( owner_id, owner_class_id, Attribute, end_date, Duration ) RETURN DATE;
+                sql = "SELECT GET_START_DATE( " & ObjectId
+
+                sql = sql & ", to_date('" & EndDate.Year & "-" & EndDate.Month & "-" & EndDate.Day & "','yyyy-MM-dd')"
+                sql = sql & ", " & Duration & ") enddate from dual"
+            End If
+            oSq.SelectStatement = sql
+            oSq.Run()
+            ' The column is read as ENDDATE to match the enddate alias in the query.
+            GetStartDate = oSq.QueryResult.ValueAsDate("ENDDATE")
+
+            oSq.QueryResult.Clear()
+            oSq = Nothing
+            sql = "'"
+        End If
+    End Function
+End Module

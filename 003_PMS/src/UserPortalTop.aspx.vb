@@ -1,0 +1,50 @@
+Imports System.Web.UI
+Public Class UserPortalTop
+    Inherits Page
+
+#Region " Web Form Designer Generated Code "
+
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    Protected WithEvents lblPageSubject As Global.System.Web.UI.WebControls.Label
+
+    Protected WithEvents lblPageNav As Global.System.Web.UI.WebControls.Label
+
+    Protected WithEvents lblDate As Global.System.Web.UI.WebControls.Label
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Response.AddHeader("Cache-Control", "no-cache")
+        Response.AddHeader("Expires", "-1")
+        Response.AddHeader("Pragma", "no-cache")
+        Dim strUID, strNB As String
+        strUID = Request.QueryString("uid")
+        strNB = Request.QueryString("nb")
+
+        lblPageSubject.Text = SmarTeam.Std.Foundation.NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEUSERPORTALTOP.PAGESUBJECT", "Task")
+        lblPageNav.Text = SmarTeam.Std.Foundation.NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEUSERPORTALTOP.PAGESUBJECT", "Task")
+        If strNB <> "" Then
+            lblPageNav.Text = Server.HtmlEncode(strNB) + ">" + lblPageNav.Text
+        End If
+
+        If strUID = "" Then
+            lblPageNav.Text = "Smart Project>" + lblPageNav.Text
+        End If
+
+        lblDate.Text = Date.Now.ToLongDateString
+    End Sub
+
+End Class
