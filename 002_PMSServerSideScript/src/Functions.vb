@@ -159,6 +159,24 @@ Public Class Functions
     End Function
 
 
+    <CLSCompliant(False)> Public Function After_OnLogin(ByVal SmSession As ISmSession, ByVal ClassId As Integer, ByVal Operation As ISmOperation, ByVal Stage As HookStageEnum, ByVal Str As String, ByVal FirstPar As SmRecordList, ByVal SecondPar As SmRecordList, ByVal ThirdPar As SmRecordList) As ErrorCodeEnum
+        Try
+            Return Project.After_OnLogin(SmSession, ClassId, Operation, Stage, Str, FirstPar, SecondPar, ThirdPar)
+        Catch ex As Exception
+            Throw New Exception("<br><br><br><font color='#ff0000'><b>" & ex.Message & "</b></font><br><br><br>")
+        End Try
+    End Function
+
+    <CLSCompliant(False)> Public Function OnSendBefore(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As ErrorCodeEnum
+        ' Workflow's hooks catch their own errors and answer SM_ERROR.
+        Return Workflow.OnSendBefore(FlowSession, FlowProcess, Node, Response)
+    End Function
+
+    <CLSCompliant(False)> Public Function OnSendAfter(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As ErrorCodeEnum
+        ' Workflow's hooks catch their own errors and answer SM_ERROR.
+        Return Workflow.OnSendAfter(FlowSession, FlowProcess, Node, Response)
+    End Function
+
 #End Region
 #End Region
 

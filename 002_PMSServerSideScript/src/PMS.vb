@@ -13,9 +13,8 @@ Module PMS
         Dim ScheduleTaskId As Integer = SmSession.MetaInfo.SmClassByName("Task").ClassId
 
         If (FirstPar.GetRecord(0).Value("CLASS_ID") = ScheduleClassId) Then
-            ' This checks PRJ_NAME but adds PMS_NAME. The value line below runs whichever way
-            ' the check goes.
-            If Not FirstPar.Headers.HeaderExists(GetRealName(SmSession, "PRJ_NAME")) Then
+            ' The value line below runs whichever way the check goes.
+            If Not FirstPar.Headers.HeaderExists(GetRealName(SmSession, "PMS_NAME")) Then
                 FirstPar.AddHeader(GetRealName(SmSession, "PMS_NAME"), 21, SmDataTypesEnum.dtString)
             End If
             FirstPar.Value(GetRealName(SmSession, "PMS_NAME"), 0) = "New Schedule"

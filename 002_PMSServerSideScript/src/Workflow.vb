@@ -4,56 +4,56 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmartFlow
 Imports SmarTeam.Std.Interop.SmarTeam.SmartServerHook
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 Module Workflow
-    Public SmSession As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmSession
+    Public SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
     ''' <summary>
     ''' For each object attached to the flow process, finds its linked PMS items and recalculates
     ''' each item's CN_PROGRESS from link weights, caps it at 100, widens the result dates to cover
     ''' today and saves the item. It reads the module-level SmSession, which only OnSendAfter
     ''' assigns.
     ''' </summary>
-    Public Function OnSendBefore(ByVal FlowSession As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmFlowProcess, ByVal Node As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmNode, ByVal Response As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmResponse) As SmArtTeam.Std.Interop.SmArtTeam.SmartServerHook.ErrorCodeEnum
+    Public Function OnSendBefore(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Try
-            Dim objectsData As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmMultiObjects = FlowProcess.ObjectsData
+            Dim objectsData As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMultiObjects = FlowProcess.ObjectsData
             Dim I, J, K As Integer
             For I = 0 To objectsData.Count - 1
                 For J = 0 To objectsData(I).Count - 1
                     Dim smDocRel, PmsCls As Object
                     smDocRel = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_DOC_REL"))
                     PmsCls = SmSession.MetaInfo.SmClassByName("PMS")
-                    Dim sm_obj As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject = objectsData(I)(J)
+                    Dim sm_obj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject = objectsData(I)(J)
                     ' Cloned so the authorization and script flags set here apply only to these
                     ' updates.
-                    Dim behavior As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
+                    Dim behavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
                     behavior.CheckAuthorization = True
                     behavior.InvokeScripts = True
-                    Dim savQuery As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryDefinition = sm_obj.ObjectStore.NewQueryDefinition()
-                    Dim sa As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryResultAttributes = savQuery.Select
-                    Dim sr As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryRoles = savQuery.Roles
+                    Dim savQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = sm_obj.ObjectStore.NewQueryDefinition()
+                    Dim sa As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryResultAttributes = savQuery.Select
+                    Dim sr As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryRoles = savQuery.Roles
                     ' Role "S" is the PMS class and "L" is the PMS_DOC_REL link, so this returns
                     ' the PMS items linked to sm_obj.
                     sr.Add(PmsCls.ClassId, "S")
                     sr.Add(smDocRel.ClassId, "L")
-                    Dim smList As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObjects = sm_obj.RetrieveRelations(savQuery)
+                    Dim smList As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects = sm_obj.RetrieveRelations(savQuery)
                     For K = 0 To smList.Count - 1
-                        Dim DocCls As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmClass
+                        Dim DocCls As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
                         DocCls = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "DOC_CLASS"))
-                        Dim smPMS As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject = smList(K)
-                        Dim savQuery2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
-                        Dim sa2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryResultAttributes = savQuery2.Select
-                        Dim sr2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryRoles = savQuery2.Roles
+                        Dim smPMS As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject = smList(K)
+                        Dim savQuery2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
+                        Dim sa2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryResultAttributes = savQuery2.Select
+                        Dim sr2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryRoles = savQuery2.Roles
                         sr2.Add((DocCls.ClassId), "S")
                         sr2.Add(smDocRel.ClassId, "L")
                         sa2.Add("CN_PROGRESS", "S")
                         sa2.Add("CN_RESULT_END", "S")
                         sa2.Add("CN_WEIGHT", "L")
-                        Dim smList2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmCompositeObjects = smPMS.RetrieveRelationsAndLinks(savQuery2)
+                        Dim smList2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmCompositeObjects = smPMS.RetrieveRelationsAndLinks(savQuery2)
                         Dim new_value As Double = 0
                         For DOCCOUNT = 0 To smList2.Count - 1
-                            Dim prsPc, prsDoc As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject
+                            Dim prsPc, prsDoc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
                             Dim qq As String = ""
                             prsPc = smList2(DOCCOUNT).ItemByClassId(smDocRel.ClassId)
                             prsDoc = smList2(DOCCOUNT).ItemByClassId(DocCls.ClassId)
-                            Dim q As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
+                            Dim q As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
                             qq = "SELECT DOC.OBJECT_ID, DOC.CLASS_ID"
                             qq = qq & " FROM tdm_sf_procs_cont  PC, TDM_SF_PROCESS DOC"
                             qq = qq & " WHERE "
@@ -62,7 +62,7 @@ Module Workflow
                             qq = qq & " ((DOC.OBJECT_ID = PC.OBJECT_ID1 AND PC.OBJECT_ID2 = " & (prsDoc.ObjectId) & " AND PC.CLASS_ID1 = DOC.CLASS_ID ) OR "
                             qq = qq & " (DOC.OBJECT_ID = PC.OBJECT_ID2 AND PC.OBJECT_ID1 = " & (prsDoc.ObjectId) & " AND PC.CLASS_ID2 = DOC.CLASS_ID ))"
                             q.SelectStatement = qq
-                            q.RunQueryMode = SmArtTeam.Std.Interop.SmArtTeam.SmApplic.RunQueryModeEnum.RQM_REPORT
+                            q.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.RQM_REPORT
                             q.Run()
                             Dim partp As Double
                             ' partp is assigned only when the document belongs to some flow
@@ -72,7 +72,7 @@ Module Workflow
                                 ' The fraction comes from the first working node of the
                                 ' FlowProcess passed to this hook, not from the process found by
                                 ' the query above.
-                                Dim my_node As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.ISmNode = (CType(FlowProcess, SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.ISmFlowProcess)).GetWorkingNodes()(0)
+                                Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = (CType(FlowProcess, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmFlowProcess)).GetWorkingNodes()(0)
                                 If GetRealName(SmSession, "NodeName25") = my_node.Name Then
                                     partp = 0.25
                                 ElseIf GetRealName(SmSession, "NodeName50") = my_node.Name Then
@@ -95,7 +95,7 @@ Module Workflow
                                 new_value = new_value + ((prsPc.Data.ValueAsInteger("CN_WEIGHT")) * partp)
                             End If
                         Next
-                        Dim sm_doc As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject
+                        Dim sm_doc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
                         ' The item is fetched again by class and id, and that fresh copy is the
                         ' one written and updated.
                         sm_doc = SmSession.ObjectStore.RetrieveObject(smPMS.ClassId, smPMS.ObjectId)
@@ -128,12 +128,12 @@ Module Workflow
     ''' weight when the working node is named "Start" and nothing otherwise. The result is written
     ''' to CN_PROGRESS, the item is saved, and Propagation3 is called for it.
     ''' </summary>
-    Public Function OnSendAfter(ByVal FlowSession As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmFlowProcess, ByVal Node As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmNode, ByVal Response As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.SmResponse) As SmArtTeam.Std.Interop.SmArtTeam.SmartServerHook.ErrorCodeEnum
+    Public Function OnSendAfter(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Try
             ' Sets the module-level session that OnSendBefore also reads.
             SmSession = FlowSession.FlowStore.Session
             If Response.ResponseType = ResponseTypeEnum.RTP_CONTINUE Then
-                Dim objectsData As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmMultiObjects = FlowProcess.ObjectsData
+                Dim objectsData As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMultiObjects = FlowProcess.ObjectsData
                 Dim I, J, K As Integer
                 Dim partp_value As Double
                 For I = 0 To objectsData.Count - 1
@@ -141,48 +141,48 @@ Module Workflow
                         Dim smDocRel, PmsCls As Object
                         smDocRel = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_DOC_REL"))
                         PmsCls = SmSession.MetaInfo.SmClassByName("PMS")
-                        Dim sm_obj As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject = objectsData(I)(J)
-                        Dim behavior As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
+                        Dim sm_obj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject = objectsData(I)(J)
+                        Dim behavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
                         behavior.CheckAuthorization = True
-                        Dim savQuery As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryDefinition = sm_obj.ObjectStore.NewQueryDefinition()
-                        Dim sa As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryResultAttributes = savQuery.Select
-                        Dim sr As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryRoles = savQuery.Roles
+                        Dim savQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = sm_obj.ObjectStore.NewQueryDefinition()
+                        Dim sa As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryResultAttributes = savQuery.Select
+                        Dim sr As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryRoles = savQuery.Roles
                         sr.Add(PmsCls.ClassId, "S")
                         sr.Add(smDocRel.ClassId, "L")
-                        Dim smList As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObjects = sm_obj.RetrieveRelations(savQuery)
+                        Dim smList As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects = sm_obj.RetrieveRelations(savQuery)
                         For K = 0 To smList.Count - 1
-                            Dim smPMS As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject = smList(K)
-                            Dim savQuery2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
-                            Dim sa2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryResultAttributes = savQuery2.Select
-                            Dim sr2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryRoles = savQuery2.Roles
+                            Dim smPMS As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject = smList(K)
+                            Dim savQuery2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
+                            Dim sa2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryResultAttributes = savQuery2.Select
+                            Dim sr2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryRoles = savQuery2.Roles
                             sr2.Add(PmsCls.ClassId, "S")
                             sr2.Add(smDocRel.ClassId, "L")
                             sa2.Add("CN_PROGRESS", "S")
                             sa2.Add("CN_RESULT_END", "S")
                             sa2.Add("CN_WEIGHT", "L")
-                            Dim smList2 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmCompositeObjects = smPMS.RetrieveRelationsAndLinks(savQuery2)
+                            Dim smList2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmCompositeObjects = smPMS.RetrieveRelationsAndLinks(savQuery2)
                             Dim new_value As Double = 0
                             For DOCCOUNT = 0 To smList2.Count - 1
                                 ' Reset for each document, so a document counts only if the loop
                                 ' below sets the fraction.
                                 partp_value = 0
-                                Dim prsDoc, prsPc As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObject
+                                Dim prsDoc, prsPc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
                                 ' The role letters match those registered on savQuery2, with "L"
                                 ' for the link and "S" for the PMS side.
                                 prsPc = smList2(DOCCOUNT).ItemByRole("L")
                                 prsDoc = smList2(DOCCOUNT).ItemByRole("S")
-                                Dim savQuery3 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
-                                Dim sa3 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryResultAttributes = savQuery3.Select
-                                Dim sr3 As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmQueryRoles = savQuery3.Roles
+                                Dim savQuery3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
+                                Dim sa3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryResultAttributes = savQuery3.Select
+                                Dim sr3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryRoles = savQuery3.Roles
                                 sr3.Add(PmsCls.ClassId, "S")
                                 sr3.Add(smDocRel.ClassId, "L")
-                                Dim smList_pc As SmArtTeam.Std.Interop.SmArtTeam.SmApplic.ISmObjects = sm_obj.RetrieveRelations(savQuery3)
+                                Dim smList_pc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects = sm_obj.RetrieveRelations(savQuery3)
                                 ' Any relation seeing the node named "Start" sets 0.25, and
                                 ' repeats do not add more. Example: a link weight of 60
                                 ' contributes 15.
                                 For DOCROLCOUNT = 0 To smList_pc.Count - 1
                                     Dim obj As Object = FlowSession.FlowStore.RetrieveFlowProcess(smList_pc(DOCROLCOUNT).ClassId, smList_pc(DOCROLCOUNT).ObjectId)
-                                    Dim my_node As SmArtTeam.Std.Interop.SmArtTeam.SmartFlow.ISmNode = (CType(FlowProcess, ISmFlowProcess)).GetWorkingNodes()(0)
+                                    Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = (CType(FlowProcess, ISmFlowProcess)).GetWorkingNodes()(0)
                                     If my_node.Name = "Start" Then
                                         partp_value = 0.25
                                     End If
