@@ -25,6 +25,9 @@
 --   hierarchical = true is a tree link (LinkToParentEx, RetrieveChildren, DefaultHierachicalClassId,
 --   ObjectTree.GetChildClasses); the others are used when code links with link class 0 (LinkOneLevelEx,
 --   AddToDesktopEx) by finding the one rule that fits the two classes.
+--   A link table may name its sides PAR_CLASS_ID / PAR_OBJECT_ID and SON_CLASS_ID / SON_OBJECT_ID instead of
+--   (or as well as) CLASS_ID1 / OBJECT_ID1 and CLASS_ID2 / OBJECT_ID2 (e.g. PMS_TREE as the WBS tree link
+--   class's table): the stand-in writes every one of these columns the table has, and reads whichever exists.
 -- * Lookups: a lookup class (class_kind 'LOOKUP') is a table with object_id, class_id, tdm_name (the unique
 --   name) and description (the display name; where there is no tdm_name column, description is the unique name
 --   too). An attribute that refers to a lookup or another class (e.g. a link class's CN_LINK_TYPE) gets a row in
