@@ -97,11 +97,16 @@ namespace SmartAlm
 			CryptoStream cs = new CryptoStream(Stream.Null, sha1, CryptoStreamMode.Write);
 
 			IFormatter formatter = new SoapFormatter();
+			IFormatter reader = new SoapFormatter();
+			SurrogateSelector dates = new SurrogateSelector();
+			dates.AddSurrogate(typeof(DateTime), new StreamingContext(StreamingContextStates.All), new DateSurrogate());
+			if (Type.GetType("Mono.Runtime") != null)
+				reader.SurrogateSelector = dates;
 
 			license lic;
-			lic = (license)formatter.Deserialize(stream);
-			byte[] hash = (byte[])formatter.Deserialize(stream);
-			byte[] sign = (byte[])formatter.Deserialize(stream);
+			lic = (license)reader.Deserialize(Envelope(stream));
+			byte[] hash = (byte[])reader.Deserialize(Envelope(stream));
+			byte[] sign = (byte[])reader.Deserialize(Envelope(stream));
 
 			company = lic.company;
 			contact = lic.contact;
@@ -136,6 +141,34 @@ namespace SmartAlm
 			creation = lic.creation;
 			valid = lic.valid;
 		}
+		/// <summary>
+		/// Keeps the DateTime that Mono's SoapFormatter has already read, where its own fix-up
+		/// would fail for want of serialization info.
+		/// </summary>
+		private class DateSurrogate : ISerializationSurrogate
+		{
+			public void GetObjectData(object obj, SerializationInfo info, StreamingContext context) { }
+			public object SetObjectData(object obj, SerializationInfo info, StreamingContext context, ISurrogateSelector selector) { return obj; }
+		}
+
+		/// <summary>
+		/// The next of the SOAP envelopes that Export writes one after the other: Mono's
+		/// SoapFormatter reads past the end of an envelope, so each is handed over on its own.
+		/// </summary>
+		private static Stream Envelope(Stream stream)
+		{
+			const string end = "</SOAP-ENV:Envelope>";
+			MemoryStream envelope = new MemoryStream();
+			int b, matched = 0;
+			while (matched < end.Length && (b = stream.ReadByte()) >= 0)
+			{
+				envelope.WriteByte((byte)b);
+				matched = b == end[matched] ? matched + 1 : (b == end[0] ? 1 : 0);
+			}
+			envelope.Position = 0;
+			return envelope;
+		}
+
 		public License(License first, License second)
 		{
 			if (first.Product.Name != second.Product.Name)

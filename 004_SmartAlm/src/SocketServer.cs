@@ -85,9 +85,9 @@ namespace SmartAlm
 					addresses.Add(addr);
 				}
 				Error error = server.ChooseAddress(scc.product, addresses, out scc.address);
-				if (scc.connected)
+				if (error == Error.Success && scc.connected)
 					error = server.CheckLicense(scc.product, scc.address);
-				else
+				else if (error == Error.Success)
 				{
 					error = server.GrantLicense(scc.product, scc.address, scc.OnClose);
 					if (error == Error.Success)
