@@ -228,7 +228,7 @@ Public Class DOCClass
             ' Relate_Doc_Sub_Child.
             ChildrenObjects = TempSrcDocObject.RetrieveChildren(myQuery)
             If ChildrenObjects.Count > 0 Then
-                For k = 0 To ChildrenObjects.Count - 1
+                For k As Integer = 0 To ChildrenObjects.Count - 1
                     DocChildObj = ChildrenObjects(k)
                     TempDocObject = SmSession.ObjectStore.RetrieveObject(DocChildObj.ClassId, DocChildObj.ObjectId)
                     Dim UpdateFILEDocFolderRecord As SmarTeam.Std.Interop.SmarTeam.SmRecList.ISmRecord
