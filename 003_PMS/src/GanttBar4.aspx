@@ -1,0 +1,34 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="GanttBar4.aspx.vb" Inherits="PMS.GanttBar4" %>
+<!DOCTYPE html>
+<html>
+<head>
+    <title>Project Schedule Report</title>
+    <style type="text/css">
+        body { font-family: Arial; font-size: 9pt; }
+        .trigger { cursor: pointer; }
+        .branch { display: block; }
+    </style>
+    <script type="text/javascript">
+        // Shows or hides the rows below a WBS item (the span that DrawBarGraph names B<wbs code>).
+        function showBranch(id) {
+            var b = document.getElementById(id);
+            if (b) b.style.display = (b.style.display == 'none') ? 'block' : 'none';
+        }
+        // Marks a folded WBS item by dimming its folder icon.
+        function swapFolder(id) {
+            var f = document.getElementById(id);
+            if (f) f.style.opacity = (f.style.opacity == '0.4') ? '1' : '0.4';
+        }
+    </script>
+</head>
+<body>
+    <form id="Form1" method="post" runat="server">
+        <h3><asp:Label id="lblPageSubject" runat="server" /></h3>
+        <p><asp:Label id="lblPageNav" runat="server" /></p>
+        <table cellspacing="0" cellpadding="0" border="1" style="font-size:8pt;font-family:Arial;border-collapse:collapse">
+            <asp:Literal id="LiteralHeader" runat="server" />
+        </table>
+        <asp:Literal id="LiteralBar" runat="server" />
+    </form>
+</body>
+</html>
