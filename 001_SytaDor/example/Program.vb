@@ -55,11 +55,11 @@ Module Program
         Delete(Req("Open on button"))
         Report(True)
 
-        Title("Attribute changes: module name, COLLAPSE of 'Closing', description of 'Opening', 'Alarm' (no NEED_SYNC)")
+        Title("Attribute changes: module name, COLLAPSE of 'Closing', description of 'Opening', name of 'Alarm' (no NEED_SYNC)")
         Change(Root, "TDMX_NAME", "Door controller 2")
         Change(Req("Closing"), "COLLAPSE", "true")
         Change(Req("Opening"), "TDM_DESCRIPTION", "The door opens on request")
-        Change(Req("Alarm"), "TDMX_NAME", "Alarm siren")
+        Change(Req("Alarm"), "TDMX_NAME", "Alarm – siren")
         Report(True)
 
         Title("Validate, then save with errors: the user answers No")
@@ -70,9 +70,10 @@ Module Program
         Title("Save As")
         Save(True, Path.Combine(work, "requirements-copy.xml"), XdConfirmChoice.xdNo)
 
-        Title("Fill the empty fields, validate, save")
+        Title("Fill the empty fields, mend the non-ASCII name, validate")
         Change(added, "TDMX_NAME", "Open on remote")
         Change(added, "TDM_DESCRIPTION", "The remote control opens the door")
+        Change(Req("Alarm – siren"), "TDMX_NAME", "Alarm siren")
         Change(Req("Alarm siren"), "TDM_DESCRIPTION", "A forced door sounds the siren")
         Validate()
         Report(True)

@@ -503,7 +503,14 @@ Public Class FormsEvents
     End Sub
 
     Private Shared Function ValidateStringOnAsciiCharset(ByVal s As String, ByRef ErrorReport As String) As Boolean
-
+        ' Each character outside ASCII is listed in the report with its position.
+        Dim i As Integer
+        For i = 1 To Len(s)
+            If AscW(Mid(s, i, 1)) > 127 Then
+                ErrorReport = ErrorReport & "Character """ & Mid(s, i, 1) & """ at position " & i & " is not ASCII." & vbCrLf
+            End If
+        Next i
+        If ErrorReport <> "" Then Return (False)
         Return (True)
     End Function
 

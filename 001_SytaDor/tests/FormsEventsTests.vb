@@ -115,6 +115,20 @@ Public Class FormsEventsTests
     End Sub
 
     <Fact>
+    Public Sub Validate_ReportsNonAsciiCharacters_InLeafTextAndAttributes()
+        Dim h As New Host()
+        h.Req("A1").FirstChild.FirstChild.Value = "caf" & ChrW(233)
+        h.Req("B").SetAttribute("TDM_DESCRIPTION", "r" & ChrW(233) & "sum" & ChrW(233))
+        h.Validate()
+        Assert.Equal(2, h.Doc.Errors.Count)
+        Assert.Same(h.Req("A1"), CType(h.Doc.Errors(0).Node, DOMNode).XmlNode)
+        Assert.Equal("Character """ & ChrW(233) & """ at position 4 is not ASCII." & vbCrLf, h.Doc.Errors(0).DetailedErrorMessage)
+        Assert.Same(h.Req("B").GetAttributeNode("TDM_DESCRIPTION"), CType(h.Doc.Errors(1).Node, DOMNode).XmlNode)
+        Assert.Equal("Invalid character (non ASCII, see Full error description)", h.Doc.Errors(1).ShortErrorMessage)
+        Assert.Equal(2, h.Doc.Errors(1).DetailedErrorMessage.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
+    <Fact>
     Public Sub Insert_RenumbersTheSubtreesOfShiftedSiblings()
         Dim h As New Host()
         h.Insert(h.Root, "N")
