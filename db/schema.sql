@@ -114,8 +114,18 @@ create table pms_tree        (class_id integer not null, object_id integer prima
 create table tn_doc_tree     (class_id integer not null, object_id integer primary key, class_id1 integer, object_id1 integer, class_id2 integer, object_id2 integer,
                               par_class_id integer, par_object_id integer, son_class_id integer, son_object_id integer);
 
--- The schedule and task rows of tn_pms, under the names the SQL uses for them.
-create view tn_schedule as select * from tn_pms where class_id = 111;
+-- The schedule rows of tn_pms: the table of class "Schedule". The code joins it to the PMS table and reads
+-- CN_COMMENT_ISSUE unqualified (ProjectScheduleInfo), so that column is the PMS table's alone.
+-- Simple views: the stand-in inserts, updates and deletes schedules through it.
+create view tn_schedule as select class_id, object_id, revision, par_revision, state, cn_pms_id, cn_pms_name,
+  cn_wbs_code, cn_plan_start, cn_plan_end, cn_result_start, cn_result_end, cn_term, cn_progress, cn_weight, cn_cost,
+  cn_budget, cn_labor_cost, cn_additional_cost, cn_cost_type, cn_project_id, cn_ref_pms_id, cn_is_leaf, cn_actual_req,
+  user_object_id, cn_comment_gm, cn_comment_pl, cn_comment_pm, cn_comment_rnd,
+  cn_plan_pl_s, cn_plan_pl_e, cn_actual_pl_s, cn_actual_pl_e, cn_plan_cd_s, cn_plan_cd_e, cn_actual_cd_s, cn_actual_cd_e,
+  cn_plan_pd_s, cn_plan_pd_e, cn_actual_pd_s, cn_actual_pd_e, cn_plan_pa_s, cn_plan_pa_e, cn_actual_pa_s, cn_actual_pa_e,
+  cn_plan_pe_s, cn_plan_pe_e, cn_actual_pe_s, cn_actual_pe_e, cn_plan_pp_s, cn_plan_pp_e, cn_actual_pp_s, cn_actual_pp_e
+  from tn_pms where class_id = 111;
+-- The task rows of tn_pms, as the SQL names them.
 create view tn_task as select * from tn_pms where class_id = 112;
 
 -- Task assignments: exactly these four columns in this order (the code inserts without a column list).
@@ -179,7 +189,7 @@ insert into sm_class (class_id, class_name, table_name, super_class_id, class_ki
   (101, 'Project Group', 'tn_projects', 100, 'OBJECT', false),
   (102, 'Project', 'tn_projects', 100, 'OBJECT', false),
   (110, 'PMS', 'tn_pms', null, 'OBJECT', false),
-  (111, 'Schedule', 'tn_pms', 110, 'OBJECT', false),
+  (111, 'Schedule', 'tn_schedule', 110, 'OBJECT', false),
   (112, 'Task', 'tn_pms', 110, 'OBJECT', false),
   (120, 'Documents', 'tn_documents', null, 'OBJECT', false),
   (121, 'Document Folder', 'tn_documents', 120, 'OBJECT', false),
