@@ -116,7 +116,7 @@ create table tn_doc_tree     (class_id integer not null, object_id integer prima
 
 -- The schedule rows of tn_pms: the table of class "Schedule". The code joins it to the PMS table and reads
 -- CN_COMMENT_ISSUE unqualified (ProjectScheduleInfo), so that column is the PMS table's alone.
--- Simple views: the stand-in inserts, updates and deletes schedules through it.
+-- A simple view, with tn_pms's defaults: the stand-in inserts, updates and deletes schedules through it.
 create view tn_schedule as select class_id, object_id, revision, par_revision, state, cn_pms_id, cn_pms_name,
   cn_wbs_code, cn_plan_start, cn_plan_end, cn_result_start, cn_result_end, cn_term, cn_progress, cn_weight, cn_cost,
   cn_budget, cn_labor_cost, cn_additional_cost, cn_cost_type, cn_project_id, cn_ref_pms_id, cn_is_leaf, cn_actual_req,
@@ -125,6 +125,10 @@ create view tn_schedule as select class_id, object_id, revision, par_revision, s
   cn_plan_pd_s, cn_plan_pd_e, cn_actual_pd_s, cn_actual_pd_e, cn_plan_pa_s, cn_plan_pa_e, cn_actual_pa_s, cn_actual_pa_e,
   cn_plan_pe_s, cn_plan_pe_e, cn_actual_pe_s, cn_actual_pe_e, cn_plan_pp_s, cn_plan_pp_e, cn_actual_pp_s, cn_actual_pp_e
   from tn_pms where class_id = 111;
+alter table tn_schedule alter cn_term set default 0, alter cn_progress set default 0, alter cn_weight set default 0,
+  alter cn_cost set default 0, alter cn_budget set default 0, alter cn_labor_cost set default 0,
+  alter cn_additional_cost set default 0, alter cn_project_id set default -1, alter cn_ref_pms_id set default -1,
+  alter cn_is_leaf set default true;
 -- The task rows of tn_pms, as the SQL names them.
 create view tn_task as select * from tn_pms where class_id = 112;
 
