@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="Images.aspx.vb" Inherits="PMS.Images" %>
