@@ -1,0 +1,17 @@
+' Part of the SmarTeam stand-in: namespaces of the host's libraries that the product's files import
+' but take nothing from. Each holds one empty marker class so that the imports resolve.
+
+Namespace SmarTeam.Std.Foundation.Specialized
+    Public NotInheritable Class NamespaceMarker
+    End Class
+End Namespace
+
+Namespace SmarTeam.Std.Foundation.Extension
+    Public NotInheritable Class NamespaceMarker
+    End Class
+End Namespace
+
+Namespace SmarTeam.Std.SysConfig
+    Public NotInheritable Class NamespaceMarker
+    End Class
+End Namespace

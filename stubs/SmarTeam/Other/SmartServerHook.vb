@@ -1,0 +1,20 @@
+' Stand-in for SmarTeam's script hook library (SmartServerHook): the codes a hook returns and the
+' stage at which the host calls it.
+
+Namespace SmarTeam.Std.Interop.SmarTeam.SmartServerHook
+
+    Public Enum ErrorCodeEnum
+        ssOK = 0
+        Success = 0
+        SM_SUCCESS = 0
+        ssGeneralError = 1
+        SM_ERROR = 1
+    End Enum
+
+    Public Enum HookStageEnum
+        Before = 0
+        After = 1
+        Instead = 2
+    End Enum
+
+End Namespace

@@ -1,0 +1,124 @@
+' Part of the SmarTeam stand-in: the enumerations of its object API (SmApplic). The callers spell the
+' same member in many ways; each spelling they use is here, and spellings of one meaning share one value.
+
+Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
+
+    ''' <summary>The database type: Oracle is 2, SQL Server 4. The stand-in reports Oracle.</summary>
+    Public Enum DatabaseTypeEnum
+        dbtOracle = 2
+        ssOracle = 2
+        dbOracle = 2
+        SD_ORACLE = 2
+        dbtMSSQLServer = 4
+        ssSQLServer = 4
+        dbSQLServer = 4
+        SD_SQL_SERVER = 4
+    End Enum
+
+    Public Enum SmDatabaseTypeEnum
+        SmDatabaseTypeORACLE = 2
+        SmDatabaseTypeMSSQL = 4
+    End Enum
+
+    Public Enum SmoDatabaseTypeEnum
+        SM_DB_TYPE_ORACLE = 2
+        SM_DB_TYPE_SQL_SERVER = 4
+    End Enum
+
+    Public Enum enumDatabaseType
+        smDbTypeOracle = 2
+        smDbTypeMsSql2000 = 4
+    End Enum
+
+    Public Enum eSmDatabaseType
+        SmDatabaseTypeOracle = 2
+        SmDatabaseTypeMSSQL = 4
+    End Enum
+
+    ''' <summary>What ExecSQL3 returns: 0 done, 1 duplicate record, 2 record not found, 3 invalid reference, 4 cancelled (5: any other failure).</summary>
+    Public Enum DatabaseOperationResultEnum
+        orSuccess = 0
+        dbaDone = 0
+        SM_DB_OPR_OK = 0
+        smDatabaseOperationOK = 0
+        Success = 0
+        DuplicateRecord = 1
+        RecordNotFound = 2
+        InvalidReference = 3
+        Cancel = 4
+    End Enum
+
+    ''' <summary>How a behaviour answers confirmations: 2 asks nothing.</summary>
+    Public Enum ConfirmOperationEnum
+        ConfirmAll = 0
+        Yes = 1
+        AnswerNo = 2
+        coNever = 2
+        coNoConfirm = 2
+        coConfirmAllOff = 2
+        smConfirmOperationsNone = 2
+        SM_CONFIRM_NO = 2
+        coNone = 2
+        smNoConfirmations = 2
+        smNoConfirmation = 2
+        cfoNO = 2
+        Disabled = 2
+        ocoNone = 2
+        smConfirmNever = 2
+    End Enum
+
+    Public Enum CheckLinksOnDeleteEnum
+        cldNO = 0
+        CheckLinksOnDeleteAnswerYes = 1
+    End Enum
+
+    Public Enum ViewObjectAuthorizationEnum
+        SM_VIEW_OBJECTS_NONE = 0
+    End Enum
+
+    ''' <summary>How a query runs: the stand-in always runs it on the database and keeps the rows (1).</summary>
+    Public Enum RunQueryModeEnum
+        rqptQueryResult = 1
+        rqmResultSet = 1
+        QueryDatabase = 1
+        RQWait = 1
+        RQM_REPORT = 1
+        QRY_QUERY_OBJECTS_NO_COUNT = 1
+        rqmRecordList = 1
+        SM_RUN_QUERY_MODE_SELECT_STATEMENT = 1
+        smRunQueryReadOnly = 1
+        CS_DBMS_QUERY = 1
+        SmReadAll = 1
+        Residents = 1
+        RUN_QUERY_NORMAL = 1
+        RunQueryAutoMaxRecords = 1
+        QrmOnDemand = 1
+        rdComput = 1
+        Minimal = 1
+        smQueryModeSql = 1
+        SqlOnly = 1
+        qrmEqual = 1
+        RunQueryModeImmediateResult = 1
+        SM_REPOSITORY_QUERY = 1
+        rqmCorporate = 1
+        rqmClientServerQuery = 1
+        smRunBriefQuery = 1
+        CLASSIC = 1
+        SM_QUERY_ALL = 1
+        smQueryExecution = 1
+    End Enum
+
+    ''' <summary>Which rows a query selects: the stand-in returns what the statement returns (0).</summary>
+    Public Enum SelectModeEnum
+        stQueryOnData = 0
+        smSELECT_SIMPLE = 0
+        SmSelectAll = 0
+        AllVersion = 0
+        TransientObjects = 0
+    End Enum
+
+    Public Enum LinkQueryDirectionEnum
+        lqdBothWays = 0
+    End Enum
+
+End Namespace
