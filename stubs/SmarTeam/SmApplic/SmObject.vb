@@ -84,8 +84,25 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Next
         End Sub
 
-        ''' <summary>Nothing to do here: the table's column defaults apply to every value left empty when the object is inserted.</summary>
+        ''' <summary>
+        ''' Gives each empty attribute of the data its column default; a new object's REVISION is the first
+        ''' revision, "a", and its STATE the state "New". (Columns without a header get their defaults at insert.)
+        ''' </summary>
         Public Sub FillDefaults()
+            Dim defs = Session.Db.Query("select upper(column_name) column_name, column_default from information_schema.columns" &
+                                        " where table_name = lower(@p0) and table_schema = any (current_schemas(false))" &
+                                        " and column_default is not null and column_default not like 'nextval(%'", Table)
+            If defs.RecordCount > 0 Then
+                Dim values = Session.Db.Query("select " & String.Join(", ", Enumerable.Range(0, defs.RecordCount).Select(Function(i) CStr(defs.Value("COLUMN_DEFAULT", i)) & " as " & CStr(defs.Value("COLUMN_NAME", i)))))
+                For i As Integer = 0 To defs.RecordCount - 1
+                    Dim name = CStr(defs.Value("COLUMN_NAME", i))
+                    If _data.Headers.HeaderExists(name) AndAlso ISmRecordList.IsEmpty(_data.Value(name)) Then _data.Value(name) = values.ValueByIndex(i, 0)
+                Next
+            End If
+            If _data.Headers.HeaderExists("REVISION") AndAlso ISmRecordList.IsEmpty(_data.Value("REVISION")) Then _data.Value("REVISION") = "a"
+            If _data.Headers.HeaderExists("STATE") AndAlso ISmRecordList.IsEmpty(_data.Value("STATE")) Then
+                _data.Value("STATE") = Session.Db.Scalar("select object_id from state where tdm_name = 'New'")
+            End If
         End Sub
 
         ''' <summary>Reads the object's row again.</summary>

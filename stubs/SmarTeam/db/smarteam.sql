@@ -8,18 +8,19 @@
 --   from web.config appSettings key "SmarTeam.ConnectionString"; the web session host logs in the user named by
 --   appSettings "SmarTeam.UserLogin" / "SmarTeam.UserPassword".
 -- * The product's settings file db/Ds.Bpc.SmartProject.config is found by ConfigurationHelper as follows:
---   the path in SmTeam32.ini key ConfigFile (or web.config appSettings "SmarTeam.ConfigFile"), relative to the
---   ini's / site's folder; else the file "Ds.Bpc.SmartProject.config" beside the program (the stand-in's build
---   copies db/Ds.Bpc.SmartProject.config there); else db/Ds.Bpc.SmartProject.config in the nearest folder above
---   the program. Format: <configuration><add key="PMS_CLASS" value="..."/>...</configuration>; any element with
---   key/value attributes counts, wherever it sits; every configuration set URI reads the same keys.
+--   the path in appSettings key "SmarTeam.ConfigFile" of the program's .config or the site's web.config,
+--   relative to the program's (site's) folder; else the file "Ds.Bpc.SmartProject.config" beside the program
+--   or in its bin folder (the stand-in's build copies db/Ds.Bpc.SmartProject.config there); else
+--   db/Ds.Bpc.SmartProject.config in the nearest folder above the program. Format:
+--   <configuration><add key="PMS_CLASS" value="..."/>...</configuration>; any element with key/value
+--   attributes counts, wherever it sits; every configuration set URI reads the same keys.
 -- * Classes: one row in sm_class each. Class ids 1-99 are the stand-in's (below); the product uses 100 and up.
 --   A class's objects live in its table_name; a subclass shares its super class's table, and its objects there
 --   are told apart by the CLASS_ID column (the stand-in filters on the class and its subclasses).
 --   Attributes are the table's columns (lower case, unquoted). Every object table: class_id integer, object_id
 --   integer (from sm_object_id_seq) + attributes. Every link table: class_id, object_id, class_id1, object_id1
 --   (parent / left), class_id2, object_id2 (child / right) + link attributes.
---   Revisions: a table with columns revision / par_revision gets "a" as first revision (FillDefaults).
+--   FillDefaults gives a new object its columns' defaults, REVISION "a" (the first revision) and STATE "New".
 -- * Link classes: sm_link_rule says which classes a link class joins (class_id1 = parent / left side,
 --   class_id2 = child / right side; a rule for a super class covers its subclasses). A link class with
 --   hierarchical = true is a tree link (LinkToParentEx, RetrieveChildren, DefaultHierachicalClassId,
