@@ -368,6 +368,14 @@ ExitLabel:
     End Function
 
     ''' <summary>
+    ''' The form the web pages call, without the owner of get_duration: the database's own
+    ''' (GetDBOwner) is used.
+    ''' </summary>
+    Public Function Propagation2(ByRef SmSession As ISmSession, ByVal CurObject As ISmObject, ByVal TaskClassId As Integer) As Integer
+        Propagation2 = Propagation2(SmSession, CurObject, TaskClassId, GetDBOwner(SmSession))
+    End Function
+
+    ''' <summary>
     ''' On SQL Server this returns the login name, except that "sa" or "SA" maps to DBO. Any other
     ''' casing is returned unchanged. An empty result also gives DBO.
     ''' </summary>
@@ -558,6 +566,197 @@ ExitLabel:
         SmSession.DatabaseConnection.ExecSQL3(q_sql)
 
         SmSession.DatabaseConnection.TransactionCommit()
+    End Function
+
+    ''' <summary>
+    ''' The table that holds the objects of the class a configuration key names, e.g. tn_pms for
+    ''' PMS_CLASS.
+    ''' </summary>
+    Function GetClassTableName(ByRef SmSession As ISmSession, ByVal Key As String) As String
+        GetClassTableName = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, Key)).TableName
+    End Function
+
+    ''' <summary>
+    ''' Recomputes a task's cost from its assignments in pms_taskuser and saves it with scripts off.
+    ''' Each assigned user adds actual working days * progress * participation rate * daily rate /
+    ''' 10000: 10 days at progress 50, rate 100 and daily rate 200 add 1000. A task without both
+    ''' actual dates has no labour cost. The cost is the labour cost plus the additional cost, which
+    ''' counts as 0 when negative.
+    ''' </summary>
+    Sub Update_Cost(ByRef SmSession As ISmSession, ByVal CurObject As ISmObject)
+        Dim Behavior As ISmBehavior
+        Dim Assignments As New SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList
+        Dim QueryId As Long
+        Dim Duration As Single
+        Dim LaborCost As Double
+        Dim AdditionalCost As Double
+        Dim i As Integer
+
+        Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
+        Behavior.ConfirmOperations = ConfirmOperationEnum.coNoConfirm
+        Behavior.CheckAuthorization = False
+        Behavior.InvokeScripts = False
+
+        SmSession.DatabaseConnection.OpenQuery("select a.cn_prate, b.cn_daily_rate from pms_taskuser a, users b where a.cn_task_id = @p0 and a.cn_reluser_id = b.object_id", New Object() {CurObject.ObjectId}, SelectModeEnum.stQueryOnData, QueryId)
+        SmSession.DatabaseConnection.AppendRecordFromDBCursor(QueryId, Assignments)
+
+        Duration = GetDuration(SmSession, Date.FromOADate(CurObject.Data.ValueAsDate("CN_RESULT_START")), Date.FromOADate(CurObject.Data.ValueAsDate("CN_RESULT_END")), GetDBOwner(SmSession))
+        LaborCost = 0
+        For i = 0 To Assignments.RecordCount - 1
+            LaborCost = LaborCost + Duration * CurObject.Data.ValueAsDouble("CN_PROGRESS") * Assignments.ValueAsDouble("CN_PRATE", i) * Assignments.ValueAsDouble("CN_DAILY_RATE", i) / 10000
+        Next
+
+        AdditionalCost = CurObject.Data.ValueAsDouble("CN_ADDITIONAL_COST")
+        If AdditionalCost < 0 Then AdditionalCost = 0
+
+        CurObject.Data.Value("CN_LABOR_COST") = LaborCost
+        CurObject.Data.Value("CN_COST") = LaborCost + AdditionalCost
+        CurObject.UpdateEx(Behavior)
+    End Sub
+
+    ''' <summary>
+    ''' Rolls the changed task's dates, duration and progress up its ancestors (Propagation2), then
+    ''' appends one browser array entry per ancestor, nearest first, in the form PropergationTreeAdd
+    ''' writes for the tasks it moves: id, term, plan start and plan end as yyyy-mm-dd. Returns what
+    ''' Propagation2 returns.
+    ''' </summary>
+    Function PropagationWeb(ByRef SmSession As ISmSession, ByVal CurObject As ISmObject, ByVal TaskClassId As Integer, ByRef sb As System.Text.StringBuilder, ByRef UpdateCounter As Integer) As Integer
+        Dim ParentObjects As ISmObjects
+        Dim ParentObject As ISmObject
+
+        PropagationWeb = Propagation2(SmSession, CurObject, TaskClassId)
+
+        ParentObjects = CurObject.RetrieveParents(Nothing)
+        Do While ParentObjects.Count > 0
+            ParentObject = SmSession.ObjectStore.RetrieveObject(ParentObjects(0).ClassId, ParentObjects(0).ObjectId)
+            sb = sb.Append("arrPrecInfo[" & UpdateCounter & "] = new Array(" & ParentObject.ObjectId & "," & ParentObject.Data.Value("CN_TERM") & ",'" & Format(Date.FromOADate(ParentObject.Data.ValueAsDate("CN_PLAN_START")), "yyyy-MM-dd") & "','" & Format(Date.FromOADate(ParentObject.Data.ValueAsDate("CN_PLAN_END")), "yyyy-MM-dd") & "');")
+            UpdateCounter = UpdateCounter + 1
+            ParentObjects = ParentObject.RetrieveParents(Nothing)
+        Loop
+    End Function
+
+    ''' <summary>
+    ''' The end date, as yyyy-mm-dd, of a task that starts on StartDate and lasts Duration working
+    ''' days (GetEndDateAsDouble). This form takes both as text.
+    ''' </summary>
+    Function GetEndDate(ByRef SmSession As ISmSession, ByVal ObjectId As Long, ByVal StartDate As String, ByVal Duration As String) As String
+        GetEndDate = GetEndDate(SmSession, ObjectId, CDate(StartDate), CSng(Duration))
+    End Function
+
+    Function GetEndDate(ByRef SmSession As ISmSession, ByVal ObjectId As Long, ByVal StartDate As System.DateTime, ByVal Duration As Single) As String
+        GetEndDate = Format(Date.FromOADate(GetEndDateAsDouble(SmSession, ObjectId, StartDate, Duration)), "yyyy-MM-dd")
+    End Function
+
+    ''' <summary>
+    ''' The end date, as an OLE Automation date, of a task that starts on StartDate and lasts Duration
+    ''' working days on ObjectId's work calendar (the database function GET_END_DATE): days in
+    ''' off_day do not count, so a 5-day task starting on a Thursday before a weekend off ends on the
+    ''' Wednesday after it. Returns 0 when Duration is negative or StartDate is not after the OLE date
+    ''' origin.
+    ''' </summary>
+    Function GetEndDateAsDouble(ByRef SmSession As ISmSession, ByVal ObjectId As Long, ByVal StartDate As System.DateTime, ByVal Duration As Single) As Double
+        GetEndDateAsDouble = WorkCalendarDate(SmSession, "GET_END_DATE", ObjectId, StartDate, Duration)
+    End Function
+
+    ''' <summary>
+    ''' The start date, as an OLE Automation date, of a task that lasts Duration working days and ends
+    ''' on EndDate (the callers pass the end date), the inverse of GetEndDateAsDouble (GET_START_DATE).
+    ''' Returns 0 when Duration is negative or EndDate is not after the OLE date origin.
+    ''' </summary>
+    Function GetStartDateAsDouble(ByRef SmSession As ISmSession, ByVal ObjectId As Long, ByVal EndDate As System.DateTime, ByVal Duration As Single) As Double
+        GetStartDateAsDouble = WorkCalendarDate(SmSession, "GET_START_DATE", ObjectId, EndDate, Duration)
+    End Function
+
+    Private Function WorkCalendarDate(ByRef SmSession As ISmSession, ByVal FuncName As String, ByVal ObjectId As Long, ByVal FromDate As System.DateTime, ByVal Duration As Single) As Double
+        Dim Result As New SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList
+        Dim QueryId As Long
+
+        WorkCalendarDate = 0
+        If Duration >= 0 And FromDate.ToOADate > 0 Then
+            ' On SQL Server the function name is qualified with the schema owner.
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
+                FuncName = GetDBOwner(SmSession) & "." & FuncName
+            End If
+            SmSession.DatabaseConnection.OpenQuery("SELECT " & FuncName & "(@p0, @p1, @p2) AS WORKDATE FROM DUAL", New Object() {CDec(ObjectId), FromDate, CDec(Duration)}, SelectModeEnum.stQueryOnData, QueryId)
+            SmSession.DatabaseConnection.AppendRecordFromDBCursor(QueryId, Result)
+            If Result.RecordCount > 0 Then WorkCalendarDate = Result.ValueAsDate("WORKDATE", 0)
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Returns 0 when rPMSObject is its object's last revision and 1 when a later revision exists,
+    ''' which the callers take as a refusal of the operation rFunctionName names.
+    ''' </summary>
+    Function IsLastRevision(ByRef smSession As ISmSession, ByVal rPMSObject As ISmObject, ByVal rFunctionName As String) As Integer
+        If rPMSObject.RetrieveLastRevisionObject(2).ObjectId = rPMSObject.ObjectId Then
+            IsLastRevision = 0
+        Else
+            IsLastRevision = 1
+        End If
+    End Function
+
+    ''' <summary>
+    ''' True when a schedule (an object of PMS_CLASS) is linked to the project through PMS_PRJ_REL,
+    ''' in which case the pages refuse to copy another WBS into it.
+    ''' </summary>
+    Function IsLinkWithSchedule(ByRef SmSession As ISmSession, ByVal ProjectObjectId As Integer) As Boolean
+        Dim ProjectObject As ISmObject
+        Dim QueryDef As ISmQueryDefinition
+
+        ProjectObject = SmSession.ObjectStore.RetrieveObject(SmSession.MetaInfo.SmClassByName("Projects").ClassId, ProjectObjectId)
+        QueryDef = SmSession.ObjectStore.NewQueryDefinition()
+        QueryDef.Roles.Add(SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId, "S")
+        QueryDef.Roles.Add(SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId, "L")
+        IsLinkWithSchedule = ProjectObject.RetrieveRelations(QueryDef).Count > 0
+    End Function
+
+    Function IsLoginUserAdmin(ByRef SmSession As ISmSession) As Boolean
+        IsLoginUserAdmin = SmSession.UserMetaInfo.UserAdmin
+    End Function
+
+    ''' <summary>
+    ''' True when the signed-in user belongs to the group 'Project Creator'.
+    ''' </summary>
+    Function IsLoginUserProjectCreator(ByRef SmSession As ISmSession) As Boolean
+        Dim Users As ISmUsers
+        Dim Groups As ISmGroups
+        Dim i As Integer
+
+        Users = SmSession.SmSecurity.GetAllUsers
+        Groups = Users.Item(Users.IndexOfById(SmSession.UserMetaInfo.UserId)).GetGlobalGroups
+        IsLoginUserProjectCreator = False
+        For i = 0 To Groups.Count - 1
+            If Groups.Item(i).Name = "Project Creator" Then IsLoginUserProjectCreator = True
+        Next
+    End Function
+
+    ''' <summary>
+    ''' The next number of the sequence of that name, as text.
+    ''' </summary>
+    Function CreateSequence(ByVal SmSession As SmSession, ByVal SequenceName As String) As String
+        CreateSequence = CStr(SmSession.ObjectStore.Sequences.ItemByName(SequenceName).IncrementGlobal)
+    End Function
+
+    ''' <summary>
+    ''' After SingleObject has been approved, carries the approval down its WBS: every task under it
+    ''' that the user may approve is approved with the same record, level by level. Returns ERR_NONE.
+    ''' </summary>
+    Function Setting_WF_LC(ByRef SmSession As ISmSession, ByRef SingleObject As ISmObject, ByRef Behavior As ISmBehavior, ByRef SessionUtil As SmarTeam.Std.Interop.SmarTeam.SmUtil.ISmSessionUtil, ByRef TaskRecord As SmarTeam.Std.Interop.SmarTeam.SmRecList.ISmRecord) As Integer
+        Dim Children As ISmObjects
+        Dim ChildObject As ISmObject
+        Dim Operation As ISmOperation
+        Dim i As Integer
+
+        Children = SingleObject.RetrieveChildren(Nothing)
+        For i = 0 To Children.Count - 1
+            ChildObject = Children(i)
+            Operation = SmSession.MetaInfo.OperationsForClass(ChildObject.ClassId).ItemByName("APPROVE")
+            If SessionUtil.OperationAllowedOnObject(ChildObject, Operation) Then
+                SessionUtil.Approve(ChildObject, TaskRecord)
+            End If
+            Setting_WF_LC(SmSession, ChildObject, Behavior, SessionUtil, TaskRecord)
+        Next
+        Setting_WF_LC = ERR_NONE
     End Function
 
 End Module

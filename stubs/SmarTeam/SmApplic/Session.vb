@@ -172,9 +172,9 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public Sub TransactionCommit()
         End Sub
 
-        ''' <summary>Runs a select and keeps its rows under queryId for AppendRecordFromDBCursor.</summary>
+        ''' <summary>Runs a select (its values for @p0, @p1 ... in parameters) and keeps its rows under queryId for AppendRecordFromDBCursor.</summary>
         Public Sub OpenQuery(ByVal sql As String, ByVal parameters As Object, ByVal selectMode As SelectModeEnum, ByRef queryId As Long)
-            Dim rows = Session.Db.Query(sql)
+            Dim rows = Session.Db.Query(sql, If(TryCast(parameters, Object()), New Object() {}))
             SyncLock Cursors
                 queryId = Cursors.Count + 1
                 Cursors(queryId) = rows
