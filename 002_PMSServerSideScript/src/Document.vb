@@ -90,7 +90,7 @@ Module Document
             ' The task is saved before cost and propagation run on it.
             tasks_calc_Obj.UpdateEx(SmBehavior)
             Update_Cost(SmSession, tasks_calc_Obj)
-            Propagation3(SmSession, tasks_calc_Obj, tasks_calc_Obj.ClassId)
+            Propagation2(SmSession, tasks_calc_Obj, tasks_calc_Obj.ClassId)
         Next
 
         resCode = SmartServerHook.ErrorCodeEnum.Success
@@ -117,7 +117,7 @@ Module Document
 
 
                 ' On SQL Server the function name is qualified with the schema owner.
-                FuncName = GetDBOwner(oSq) & ".GET_START_DATE"
+                FuncName = GetDBOwner(SmSession) & ".GET_START_DATE"
                 sql = "SELECT " & FuncName & "( " & ObjectId
                 ' Only the date part is sent, so the time of day is dropped. Month and day are not
                 ' zero-padded, so March 5 is sent as 3 and 5.

@@ -124,7 +124,7 @@ Module PMS
             If Not FirstPar.GetRecord(0).Headers.HeaderExists("CN_TERM") Then FirstPar.AddHeader("CN_TERM", 8, SmDataTypesEnum.dtNumeric)
             ' CN_TERM is recalculated from the planned dates on every Task update, even when
             ' neither date changed.
-            FirstPar.GetRecord(0).Value("CN_TERM") = GetDuration(SmSession, FirstPar.GetRecord(0).Value("OBJECT_ID"), CDate(col_plan_start), CDate(col_plan_end))
+            FirstPar.GetRecord(0).Value("CN_TERM") = GetDuration(SmSession, CDate(col_plan_start), CDate(col_plan_end), GetDBOwner(SmSession))
 
             Dim sq As Interop.SmarTeam.SmApplic.ISmSimpleQuery
             sq = SmSession.ObjectStore.NewSimpleQuery
@@ -160,7 +160,7 @@ Module PMS
                 ' to 0 and rebuilt only when both dates are present.
                 If FirstPar.GetRecord(0).Headers.HeaderExists("CN_RESULT_START") And FirstPar.GetRecord(0).Headers.HeaderExists("CN_RESULT_END") Then
                     If Not (FirstPar.GetRecord(0).ValueAsString("CN_RESULT_START") Is Nothing Or FirstPar.GetRecord(0).ValueAsString("CN_RESULT_END") Is Nothing) Then
-                        dur = GetDuration(SmSession, FirstPar.GetRecord(0).Value("OBJECT_ID"), FirstPar.GetRecord(0).Value("CN_RESULT_START"), FirstPar.GetRecord(0).Value("CN_RESULT_END"))
+                        dur = GetDuration(SmSession, FirstPar.GetRecord(0).Value("CN_RESULT_START"), FirstPar.GetRecord(0).Value("CN_RESULT_END"), GetDBOwner(SmSession))
                         If Not FirstPar.GetRecord(0).Headers.HeaderExists("CN_LABOR_COST") Then FirstPar.AddHeader("CN_LABOR_COST", 8, SmDataTypesEnum.dtNumeric)
                         FirstPar.GetRecord(0).Value("CN_LABOR_COST") = 0
 
@@ -179,7 +179,7 @@ Module PMS
                     End If
                 ElseIf FirstPar.GetRecord(0).Headers.HeaderExists("CN_RESULT_START") Then
                     If Not (FirstPar.GetRecord(0).ValueAsString("CN_RESULT_START") Is Nothing Or CurTask.Data.ValueAsString("CN_RESULT_END") Is Nothing) Then
-                        dur = GetDuration(SmSession, FirstPar.GetRecord(0).Value("OBJECT_ID"), FirstPar.GetRecord(0).Value("CN_RESULT_START"), CurTask.Data.Value("CN_RESULT_END"))
+                        dur = GetDuration(SmSession, FirstPar.GetRecord(0).Value("CN_RESULT_START"), CurTask.Data.Value("CN_RESULT_END"), GetDBOwner(SmSession))
                         If Not FirstPar.GetRecord(0).Headers.HeaderExists("CN_LABOR_COST") Then FirstPar.AddHeader("CN_LABOR_COST", 8, SmDataTypesEnum.dtNumeric)
                         FirstPar.GetRecord(0).Value("CN_LABOR_COST") = 0
 
@@ -191,7 +191,7 @@ Module PMS
                     End If
                 ElseIf FirstPar.GetRecord(0).Headers.HeaderExists("CN_RESULT_END") Then
                     If Not (CurTask.Data.ValueAsString("CN_RESULT_START") Is Nothing Or FirstPar.GetRecord(0).ValueAsString("CN_RESULT_END") Is Nothing) Then
-                        dur = GetDuration(SmSession, FirstPar.GetRecord(0).Value("OBJECT_ID"), CurTask.Data.Value("CN_RESULT_START"), FirstPar.GetRecord(0).Value("CN_RESULT_END"))
+                        dur = GetDuration(SmSession, CurTask.Data.Value("CN_RESULT_START"), FirstPar.GetRecord(0).Value("CN_RESULT_END"), GetDBOwner(SmSession))
                         If Not FirstPar.GetRecord(0).Headers.HeaderExists("CN_LABOR_COST") Then FirstPar.AddHeader("CN_LABOR_COST", 8, SmDataTypesEnum.dtNumeric)
                         FirstPar.GetRecord(0).Value("CN_LABOR_COST") = 0
 
@@ -203,7 +203,7 @@ Module PMS
                     End If
                 Else
                     If Not (CurTask.Data.Value("CN_RESULT_START") Is Nothing Or CurTask.Data.Value("CN_RESULT_END") Is Nothing) Then
-                        dur = GetDuration(SmSession, CurTask.ObjectId, CurTask.Data.Value("CN_RESULT_START"), CurTask.Data.Value("CN_RESULT_END"))
+                        dur = GetDuration(SmSession, CurTask.Data.Value("CN_RESULT_START"), CurTask.Data.Value("CN_RESULT_END"), GetDBOwner(SmSession))
                         If Not FirstPar.GetRecord(0).Headers.HeaderExists("CN_LABOR_COST") Then FirstPar.AddHeader("CN_LABOR_COST", 8, SmDataTypesEnum.dtNumeric)
                         FirstPar.GetRecord(0).Value("CN_LABOR_COST") = 0
 
@@ -258,7 +258,7 @@ Module PMS
         Dim curObj As Interop.SmarTeam.SmApplic.ISmObject
 
         curObj = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("CLASS_ID", 0), FirstPar.Value("OBJECT_ID", 0))
-        After_Update_Task = Propagation3(SmSession, curObj, curObj.ClassId)
+        After_Update_Task = Propagation2(SmSession, curObj, curObj.ClassId)
         Remove_Temp_Record(SmSession)
     End Function
 
@@ -649,7 +649,7 @@ Module PMS
 
         Dim CurParentObj As Interop.SmarTeam.SmApplic.ISmObject = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("CLASS_ID2", 0), FirstPar.Value("OBJECT_ID2", 0))
 
-        Propagation3(SmSession, CurParentObj, CurParentObj.ClassId)
+        Propagation2(SmSession, CurParentObj, CurParentObj.ClassId)
         Remove_Temp_Record(SmSession)
     End Function
 
@@ -684,7 +684,7 @@ Module PMS
         ' This relies on Before_Delete_PMSTree having stored the parent ids in the same
         ' session.
         Dim CurParentObj As Interop.SmarTeam.SmApplic.ISmObject = SmSession.ObjectStore.RetrieveObject(CInt(SmSession.GlobalData.Value("M1PAR_CLASS_ID")), CLng(SmSession.GlobalData.Value("M1PAR_OBJECT_ID")))
-        Propagation3(SmSession, CurParentObj, CurParentObj.ClassId)
+        Propagation2(SmSession, CurParentObj, CurParentObj.ClassId)
         Remove_Temp_Record(SmSession)
     End Function
 

@@ -192,7 +192,7 @@ Module Workflow
                             CType(smPMS.Data, ISmRecord).ValueAsDate("CN_PROGRESS") = new_value
                             smPMS.UpdateEx(behavior)
                             ' Called only after UpdateEx has saved the new progress value.
-                            Propagation3(SmSession, smPMS, smPMS.ClassId)
+                            Propagation2(SmSession, smPMS, smPMS.ClassId)
                         Next K
                     Next J
                 Next I

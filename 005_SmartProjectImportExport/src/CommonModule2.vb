@@ -759,4 +759,49 @@ ExitLabel:
         Setting_WF_LC = ERR_NONE
     End Function
 
+    ''' <summary>
+    ''' The message translator the server hooks (002) reach as MyNlsUtility.
+    ''' </summary>
+    Public MyNlsUtility As New SmarTeam.Std.Foundation.NlsUtility
+
+    ''' <summary>
+    ''' Finds the schedule linked to the project through PMS_PRJ_REL: returns ERR_NONE and sets
+    ''' ScheduleObject to it, or ERR_GEN when the project has none.
+    ''' </summary>
+    Function GetProjectSchedule(ByRef SmSession As ISmSession, ByRef ScheduleObject As ISmObject, ByVal ProjectObject As ISmObject) As Integer
+        Dim QueryDef As ISmQueryDefinition
+        Dim Schedules As ISmObjects
+
+        QueryDef = SmSession.ObjectStore.NewQueryDefinition()
+        QueryDef.Roles.Add(SmSession.MetaInfo.SmClassByName("Schedule").ClassId, "S")
+        QueryDef.Roles.Add(SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId, "L")
+        Schedules = ProjectObject.RetrieveRelations(QueryDef)
+        If Schedules.Count = 0 Then
+            GetProjectSchedule = ERR_GEN
+        Else
+            ScheduleObject = Schedules(0)
+            GetProjectSchedule = ERR_NONE
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Gives SonObject the WBS code of ParentObject's newest child: the parent's code followed by
+    ''' the two-digit number after the highest of its other children, e.g. 0103 under 01 when 0101
+    ''' and 0102 are taken. The caller saves the son.
+    ''' </summary>
+    Sub SetWbsCode(ByRef SmSession As ISmSession, ByVal ParentObject As ISmObject, ByVal SonObject As ISmObject)
+        Dim Children As ISmObjects
+        Dim Number As Integer
+        Dim i As Integer
+
+        Children = ParentObject.RetrieveChildren(Nothing)
+        Number = 0
+        For i = 0 To Children.Count - 1
+            If Children(i).ObjectId <> SonObject.ObjectId AndAlso Val(Right(Children(i).Data.ValueAsString("CN_WBS_CODE"), 2)) > Number Then
+                Number = Val(Right(Children(i).Data.ValueAsString("CN_WBS_CODE"), 2))
+            End If
+        Next
+        SonObject.Data.Value("CN_WBS_CODE") = ParentObject.Data.ValueAsString("CN_WBS_CODE") & Format(Number + 1, "00")
+    End Sub
+
 End Module
