@@ -21,18 +21,18 @@
             <asp:Repeater id="rptTasks" runat="server">
                 <ItemTemplate>
                     <tr>
-                        <td><img src='<%# Eval("ICON") %>' alt="" /> <%# Server.HtmlEncode(Eval("SON_TASK_CODE")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("PAR_TASK_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_TASK_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("PARTICIPANT_RATE")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_PLAN_START")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_PLAN_END")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_TERM")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_RESULT_START")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_RESULT_END")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_PROGRESS")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_TASK_ID")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_CLASS_ID")) %></td>
+                        <td><img src='<%# Eval("ICON") %>' alt="" /> <%# HttpUtility.HtmlEncode(Eval("SON_TASK_CODE")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("PAR_TASK_NAME")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_TASK_NAME")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("PARTICIPANT_RATE")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_PLAN_START")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_PLAN_END")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_TERM")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_RESULT_START")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_RESULT_END")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_PROGRESS")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_TASK_ID")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("SON_CLASS_ID")) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>
