@@ -85,6 +85,7 @@ Public Class ImportExport
             On Error GoTo ErrCatch
             ' Reuses a running Excel instance if there is one; when there is none, the error
             ' handler creates one.
+            ExcelRFE = Nothing
             ExcelRFE = GetObject(, "excel.application")
             GoTo ExcelReady
 CreateExcel:
@@ -104,7 +105,7 @@ ExcelReady:
             TargetProject = SmSession.ObjectStore.NewObject((SmSession.MetaInfo.SmClassByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_LEAF_CLASS"))).ClassId)
             TargetProject.AddAllAttributes()
             TargetProject.FillDefaults()
-            MyStringSplit = Split(MyDialogBox.FileName, "\")
+            MyStringSplit = Split(MyDialogBox.FileName, IO.Path.DirectorySeparatorChar)
             ' Takes the last path segment and drops its last four characters, the dot and a
             ' three-letter extension. For example, "C:\Data\Plan.xls" gives "Plan".
             TargetProject.Data.Value(CommonModule2.GetRealName(SmSession, "PRJ_NAME")) = Strings.Left(MyStringSplit(MyStringSplit.Length - 1), MyStringSplit(MyStringSplit.Length - 1).Length - 4)
@@ -163,8 +164,8 @@ ExcelReady:
                 Console.Items.Add(TempConsole)
             Next
             ' Runs after Join so the recalculation covers every task the worker inserted.
-            SmartProjectImportExport.CommonModule2.Recalculateduration(SmSession, Schedule, SYSTEM_USER)
             SmartProjectImportExport.CommonModule2.RecalculateWeight(SmSession, Schedule, SYSTEM_USER)
+            SmartProjectImportExport.CommonModule2.Recalculateduration(SmSession, Schedule, SYSTEM_USER)
             ' The instance may be one the user already had open, so Excel is quit only when the
             ' imported workbook's window is the last one; otherwise only the active window is
             ' closed.
@@ -217,7 +218,7 @@ ErrCatch:
             TargetProject.AddAllAttributes()
             TargetProject.FillDefaults()
             Dim MyStringSplit() As String
-            MyStringSplit = Split(MyDialogBox.FileName, "\")
+            MyStringSplit = Split(MyDialogBox.FileName, IO.Path.DirectorySeparatorChar)
 
             TargetProject.Data.Value(CommonModule2.GetRealName(SmSession, "PRJ_NAME")) = Strings.Left(MyStringSplit(MyStringSplit.Length - 1), MyStringSplit(MyStringSplit.Length - 1).Length - 4)
 
@@ -374,7 +375,6 @@ ErrCatch:
         On Error GoTo ErrCatch
         'create excel object
         ExcelRFE = New Excel.ApplicationClass()
-        ExcelRFE = GetObject(, "excel.application")
         GoTo ExcelReady
 CreateExcel:
         ExcelRFE = CreateObject("excel.application")

@@ -488,8 +488,8 @@ Module ThreadClass
             ' The duration and weight recalculation runs for this parent once all of its direct
             ' children have been created. Because each recursive call does the same, deeper levels
             ' finish first.
-            Call Recalculateduration(Me.SmSession, ParentObject, Me.SYSTEM_USER)
             Call RecalculateWeight(Me.SmSession, ParentObject, Me.SYSTEM_USER)
+            Call Recalculateduration(Me.SmSession, ParentObject, Me.SYSTEM_USER)
         End Sub
 
     End Class
@@ -1300,7 +1300,7 @@ Module ThreadClass
                 NewMSPjTask.Name = PmsObject.Data.Value(GetRealName(Me.SmSession, "PMS_NAME"))
 
                 NewMSPjTask.PercentComplete = PmsObject.Data.Value("CN_PROGRESS")
-                NewMSPjTask.Duration = PmsObject.Data.Value("CN_TERM")
+                NewMSPjTask.Duration = PmsObject.Data.Value("CN_TERM") * 480
 
                 If PmsObject.Data.ValueAsDate("CN_PLAN_START") = 0 Then
                 Else
@@ -1350,7 +1350,6 @@ Module ThreadClass
                 '--------------------------------------------------------------------------------------
                 For i = 0 To SimpleQuery.QueryResult.RecordCount - 1
                     NewMSPjResource = NewMSPjTask.Resources.Add(SimpleQuery.QueryResult.Value("LOGIN", i))
-                    NewMSPjTask.ResourceNames = SimpleQuery.QueryResult.Value("LOGIN", i)
                 Next i
 
                 SimpleQuery.QueryResult.Clear()
