@@ -65,7 +65,7 @@
                     <tr id='row<%# Eval("ObjectId") %>_<%# Eval("ClassId") %>' data-oid='<%# Eval("ObjectId") %>' data-cid='<%# Eval("ClassId") %>'>
                         <td><input type="checkbox" name="chkDoc" /> <%# Eval("No") %></td>
                         <td><%# Server.HtmlEncode(Eval("DocNo")) %></td>
-                        <td><input type="text" name="txtWeight" size="4" /></td>
+                        <td><input type="text" name="txtWeight" size="4" value='<%# Server.HtmlEncode(Eval("Weight")) %>' /></td>
                         <td><%# Server.HtmlEncode(Eval("Duration")) %></td>
                         <td><%# Server.HtmlEncode(Eval("Cost")) %></td>
                         <td><%# Server.HtmlEncode(Eval("Progress")) %></td>

@@ -1003,8 +1003,8 @@ Public Class TaskAttrib
         dPlanEnd = TruncateTime(dPlanEnd)
 
         'textarea
-        Me.txtCommentPL.Text = SelectedTask.Data.Value("CN_COMMENT_PL")
-        Me.txtCommentIssue.Text = SelectedTask.Data.Value("CN_COMMENT_ISSUE")
+        Me.txtCommentPL.Text = SelectedTask.Data.ValueAsString("CN_COMMENT_PL")
+        Me.txtCommentIssue.Text = SelectedTask.Data.ValueAsString("CN_COMMENT_ISSUE")
 
     End Sub
 
