@@ -637,9 +637,8 @@ Module PMS
         Dim RecCount As Integer
         RecCount = sq.QueryResult.RecordCount
         If RecCount > 0 Then
-            ' Only rows 0 to RecCount - 2 are unlinked, so of the parents other than the new
-            ' one, the last row the query returns stays linked to the son.
-            For i = 0 To RecCount - 2
+            ' Every parent other than the new one is unlinked from the son.
+            For i = 0 To RecCount - 1
                 ParObj = SmSession.ObjectStore.RetrieveObject(sq.QueryResult.Value("CLASS_ID", i), sq.QueryResult.Value("PAR_OBJECT_ID", i))
                 PMSSonObj.UnlinkParentEx(0, ParObj, b)
             Next

@@ -8,11 +8,11 @@ Module Workflow
     ''' <summary>
     ''' For each object attached to the flow process, finds its linked PMS items and recalculates
     ''' each item's CN_PROGRESS from link weights, caps it at 100, widens the result dates to cover
-    ''' today and saves the item. It reads the module-level SmSession, which only OnSendAfter
-    ''' assigns.
+    ''' today and saves the item. It sets the module-level SmSession, as OnSendAfter does.
     ''' </summary>
     Public Function OnSendBefore(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Try
+            SmSession = FlowSession.FlowStore.Session
             Dim objectsData As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMultiObjects = FlowProcess.ObjectsData
             Dim I, J, K As Integer
             For I = 0 To objectsData.Count - 1
@@ -64,7 +64,7 @@ Module Workflow
                             q.SelectStatement = qq
                             q.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.RQM_REPORT
                             q.Run()
-                            Dim partp As Double
+                            Dim partp As Double = 0
                             ' partp is assigned only when the document belongs to some flow
                             ' process.
                             If q.QueryResult.RecordCount > 0 Then
@@ -130,7 +130,7 @@ Module Workflow
     ''' </summary>
     Public Function OnSendAfter(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Try
-            ' Sets the module-level session that OnSendBefore also reads.
+            ' Sets the module-level session, as OnSendBefore does.
             SmSession = FlowSession.FlowStore.Session
             If Response.ResponseType = ResponseTypeEnum.RTP_CONTINUE Then
                 Dim objectsData As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMultiObjects = FlowProcess.ObjectsData
@@ -155,7 +155,7 @@ Module Workflow
                             Dim savQuery2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
                             Dim sa2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryResultAttributes = savQuery2.Select
                             Dim sr2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryRoles = savQuery2.Roles
-                            sr2.Add(PmsCls.ClassId, "S")
+                            sr2.Add(SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "DOC_CLASS")).ClassId, "S")
                             sr2.Add(smDocRel.ClassId, "L")
                             sa2.Add("CN_PROGRESS", "S")
                             sa2.Add("CN_RESULT_END", "S")
@@ -168,7 +168,7 @@ Module Workflow
                                 partp_value = 0
                                 Dim prsDoc, prsPc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
                                 ' The role letters match those registered on savQuery2, with "L"
-                                ' for the link and "S" for the PMS side.
+                                ' for the link and "S" for the document side.
                                 prsPc = smList2(DOCCOUNT).ItemByRole("L")
                                 prsDoc = smList2(DOCCOUNT).ItemByRole("S")
                                 Dim savQuery3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition = smPMS.ObjectStore.NewQueryDefinition()
@@ -189,7 +189,7 @@ Module Workflow
                                 Next
                                 new_value = new_value + (CType(prsPc.Data, ISmRecord).Value("CN_WEIGHT") * partp_value)
                             Next
-                            CType(smPMS.Data, ISmRecord).ValueAsDate("CN_PROGRESS") = new_value
+                            CType(smPMS.Data, ISmRecord).ValueAsInteger("CN_PROGRESS") = new_value
                             smPMS.UpdateEx(behavior)
                             ' Called only after UpdateEx has saved the new progress value.
                             Propagation2(SmSession, smPMS, smPMS.ClassId)
