@@ -117,7 +117,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Workbooks
         Private ReadOnly App As Application
-        Private Count As Integer
+        Private Shared Count As Integer
 
         Friend Sub New(ByVal App As Application)
             Me.App = App

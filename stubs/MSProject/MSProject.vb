@@ -130,6 +130,7 @@ Namespace Microsoft.Office.Interop.MSProject
         Friend ReadOnly AllResources As New List(Of Resource)
         Friend ReadOnly Links As New List(Of TaskDependency)
         Private ShownAt As String
+        Private Shared Shown As Integer
         Private Const Ns As String = "http://schemas.microsoft.com/project"
 
         Friend Sub New(ByVal App As Application)
@@ -274,7 +275,10 @@ Namespace Microsoft.Office.Interop.MSProject
 
         Friend Sub Show()
             Dim First As Boolean = ShownAt Is Nothing
-            If First Then ShownAt = Path.Combine(Path.GetTempPath(), "Project-" & Process.GetCurrentProcess().Id & "-" & Application.Plans.IndexOf(Me) + 1 & ".xml")
+            If First Then
+                Shown += 1
+                ShownAt = Path.Combine(Path.GetTempPath(), "Project-" & Process.GetCurrentProcess().Id & "-" & Shown & ".xml")
+            End If
             Write(ShownAt)
             If First Then System.Console.WriteLine("MS Project shows the plan " & ShownAt)
         End Sub
