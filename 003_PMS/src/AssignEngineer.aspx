@@ -60,9 +60,9 @@
                 if (rows[i].cells[6].getElementsByTagName('input')[0].checked) charge = rows[i].getAttribute('data-oid');
             }
             if (rows.length > 0) {
-                if (charge == '') { alert('<%= sAlertMsg1 %>'); return false; }
-                if (sum > 100) { alert('<%= sAlertMsg2 %>'); return false; }
-                if (sum < 100) { alert('<%= sAlertMsg3 %>'); return false; }
+                if (charge == '') { alert("<%= sAlertMsg1 %>"); return false; }
+                if (sum > 100) { alert("<%= sAlertMsg2 %>"); return false; }
+                if (sum < 100) { alert("<%= sAlertMsg3 %>"); return false; }
             }
             getRef('hidObjectID').value = ids.join(',');
             getRef('hidRatio').value = ratios.join(',');

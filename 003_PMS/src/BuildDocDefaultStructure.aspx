@@ -5,7 +5,7 @@
     <title>Documents Copy</title>
     <script type="text/javascript">
         // Start asks first; Cancel closes the window without posting.
-        function fnStart() { return confirm('<%= sAlertMsg3 %>'); }
+        function fnStart() { return confirm("<%= sAlertMsg3 %>"); }
         function fnCancel() { window.close(); return false; }
         // Shows the opener the copied structure.
         function refresh() { if (window.opener && !window.opener.closed) window.opener.location.reload(); }

@@ -81,7 +81,7 @@ Public Class CopyLinkClass
                     For i = 0 To q.QueryResult.RecordCount - 1
 
                         TaskInsp = WBS.ObjectCollection.Item(q.QueryResult.ValueAsString("OBJECT_ID2", i))
-                        TaskDocLink = Doc.ObjectCollection.Item(q.QueryResult.ValueAsString("OBJECT_ID1", i))
+                        TaskDocLink = If(Doc.ObjectCollection.Contains(q.QueryResult.ValueAsString("OBJECT_ID1", i)), Doc.ObjectCollection.Item(q.QueryResult.ValueAsString("OBJECT_ID1", i)), Nothing)
 
                         If Not TaskInsp Is Nothing And Not TaskDocLink Is Nothing Then
 
@@ -118,7 +118,7 @@ Public Class CopyLinkClass
                     For i = 0 To q.QueryResult.RecordCount - 1
 
                         TaskInsp = WBS.ObjectCollection.Item(q.QueryResult.ValueAsString("OBJECT_ID1", i))
-                        TaskDocLink = Doc.ObjectCollection.Item(q.QueryResult.ValueAsString("OBJECT_ID2", i))
+                        TaskDocLink = If(Doc.ObjectCollection.Contains(q.QueryResult.ValueAsString("OBJECT_ID2", i)), Doc.ObjectCollection.Item(q.QueryResult.ValueAsString("OBJECT_ID2", i)), Nothing)
 
                         If Not TaskInsp Is Nothing And Not TaskDocLink Is Nothing Then
 

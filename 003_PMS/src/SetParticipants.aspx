@@ -37,7 +37,7 @@
             for (var i = rows.length - 1; i >= 0; i--) {
                 if (!rows[i].cells[0].getElementsByTagName('input')[0].checked) continue;
                 var oid = rows[i].getAttribute('data-oid');
-                if (oid == getRef('hidUserId').value) { alert('<%= AlertMsg10 %>'); continue; }
+                if (oid == getRef('hidUserId').value) { alert("<%= AlertMsg10 %>"); continue; }
                 if (parseInt(rows[i].getAttribute('data-tasknum'), 10) > 0)
                     window.open('DelParticipant.aspx?uid=' + oid + '&ProjectObjectId=' + getRef('hidProjectObjectId').value +
                         '&tblName=' + tbl + '&idx=' + oid, 'DelParticipant' + oid, 'width=800,height=500,resizable=yes,scrollbars=yes');

@@ -13,7 +13,7 @@
         // Shows what is left of 100 after the typed weights.
         function fnRate() { getRef('spnRate').innerText = Math.round((100 - fnSum()) * 100) / 100; }
         function fnSave() {
-            if (fnSum() > 100) { alert('<%= sAlertMsg %>'); return false; }
+            if (fnSum() > 100) { alert("<%= sAlertMsg %>"); return false; }
             return true;
         }
     </script>

@@ -4,7 +4,7 @@
 <head>
     <title>Project Work Calendar</title>
     <script type="text/javascript">
-        function confirm_delete() { return confirm('<%= sConfirmMsg %>'); }
+        function confirm_delete() { return confirm("<%= sConfirmMsg %>"); }
     </script>
 </head>
 <body style="font-family:Arial;font-size:9pt">
