@@ -91,7 +91,7 @@ Public Class HookEngine
 
     ''' <summary>Updates the object: Before_Update_PMS with the update's record (CLASS_ID, OBJECT_ID and the values), the
     ''' update with ThirdPar's record (FirstPar's when the hook leaves ThirdPar empty), then the after hook of its class
-    ''' with that record. False when refused.</summary>
+    ''' with that record. False when a hook refused or failed.</summary>
     Public Function Update(ByVal obj As ISmObject, ByVal ParamArray values() As Object) As Boolean
         Dim first As SmRecordList = Record(values)
         first.Value("CLASS_ID", 0) = obj.ClassId
@@ -100,15 +100,16 @@ Public Class HookEngine
         If IsKind(obj, "PMS") AndAlso Not RunHook(AddressOf Hooks.Before_Update_PMS, "Before_Update_PMS", obj.ClassId, "Update", HookStageEnum.Before, first, third) Then Return False
         If third.RecordCount = 0 Then third = first
         Session.ObjectStore.ObjectFromData(third.GetRecord(0), True).UpdateEx(Session.ObjectStore.DefaultBehavior)
+        Dim done As Boolean = True
         If IsKind(obj, "Task") Then
-            RunHook(AddressOf Hooks.After_Update_Task, "After_Update_Task", obj.ClassId, "Update", HookStageEnum.After, third, New SmRecordList)
+            done = RunHook(AddressOf Hooks.After_Update_Task, "After_Update_Task", obj.ClassId, "Update", HookStageEnum.After, third, New SmRecordList)
         ElseIf IsKind(obj, "Schedule") Then
-            RunHook(AddressOf Hooks.After_Update_Schedule, "After_Update_Schedule", obj.ClassId, "Update", HookStageEnum.After, third, New SmRecordList)
+            done = RunHook(AddressOf Hooks.After_Update_Schedule, "After_Update_Schedule", obj.ClassId, "Update", HookStageEnum.After, third, New SmRecordList)
         ElseIf IsKind(obj, "Projects") Then
-            RunHook(AddressOf Hooks.After_Update_Pjt, "After_Update_Pjt", obj.ClassId, "Update", HookStageEnum.After, third, New SmRecordList)
+            done = RunHook(AddressOf Hooks.After_Update_Pjt, "After_Update_Pjt", obj.ClassId, "Update", HookStageEnum.After, third, New SmRecordList)
         End If
         obj.Retrieve()
-        Return True
+        Return done
     End Function
 
     ''' <summary>Deletes the object; a PMS object's delete is Instead_Delete_PMS's alone. False when refused.</summary>
@@ -119,7 +120,7 @@ Public Class HookEngine
     End Function
 
     ''' <summary>Hangs the child under the parent by the WBS tree link: Before_Add_PMSTree with the link's record, the
-    ''' link, After_Add_PMSTree with the link saved. False when refused.</summary>
+    ''' link, After_Add_PMSTree with the link saved. False when a hook refused or failed.</summary>
     Public Function LinkToParent(ByVal parent As ISmObject, ByVal child As ISmObject) As Boolean
         Dim linkClassId As Integer = parent.SmClass.DefaultHierachicalClassId
         Dim first As SmRecordList = Record("CLASS_ID", linkClassId, "CLASS_ID1", parent.ClassId, "OBJECT_ID1", parent.ObjectId,
@@ -127,18 +128,17 @@ Public Class HookEngine
                                            "PAR_OBJECT_ID", parent.ObjectId, "SON_CLASS_ID", child.ClassId, "SON_OBJECT_ID", child.ObjectId)
         If Not RunHook(AddressOf Hooks.Before_Add_PMSTree, "Before_Add_PMSTree", linkClassId, "Add", HookStageEnum.Before, first, New SmRecordList) Then Return False
         Dim link As ISmObject = child.LinkToParentEx(linkClassId, parent, Nothing, Session.ObjectStore.DefaultBehavior)
-        RunHook(AddressOf Hooks.After_Add_PMSTree, "After_Add_PMSTree", linkClassId, "Add", HookStageEnum.After, Data(link), New SmRecordList)
-        Return True
+        Return RunHook(AddressOf Hooks.After_Add_PMSTree, "After_Add_PMSTree", linkClassId, "Add", HookStageEnum.After, Data(link), New SmRecordList)
     End Function
 
-    ''' <summary>Removes the WBS tree link from the parent to the child, between Before_ and After_Delete_PMSTree.</summary>
+    ''' <summary>Removes the WBS tree link from the parent to the child, between Before_ and After_Delete_PMSTree. False
+    ''' when a hook refused or failed.</summary>
     Public Function UnlinkFromParent(ByVal parent As ISmObject, ByVal child As ISmObject) As Boolean
         Dim linkClassId As Integer = parent.SmClass.DefaultHierachicalClassId
         Dim link As ISmObject = Session.ObjectStore.RetrieveGeneralLinks(linkClassId, parent.ClassId, parent.ObjectId, child.ClassId, child.ObjectId)(0)
         If Not RunHook(AddressOf Hooks.Before_Delete_PMSTree, "Before_Delete_PMSTree", linkClassId, "Delete", HookStageEnum.Before, Data(link), New SmRecordList) Then Return False
         child.UnlinkParentEx(linkClassId, parent, Session.ObjectStore.DefaultBehavior)
-        RunHook(AddressOf Hooks.After_Delete_PMSTree, "After_Delete_PMSTree", linkClassId, "Delete", HookStageEnum.After, Data(link), New SmRecordList)
-        Return True
+        Return RunHook(AddressOf Hooks.After_Delete_PMSTree, "After_Delete_PMSTree", linkClassId, "Delete", HookStageEnum.After, Data(link), New SmRecordList)
     End Function
 
     ''' <summary>The lifecycle operation that makes a new revision: Before_Lifecycle_PMS with the object's record, a copy of
