@@ -128,7 +128,7 @@ Friend Module Schedules
 
     ''' <summary>The rows of a query, each as its values joined by "|" (dates as yyyy-MM-dd); @p0, @p1 ... are Args.</summary>
     Friend Function Rows(ByVal Sql As String, ByVal ParamArray Args() As Object) As List(Of String)
-        Dim Settings As String = File.ReadAllLines("SmTeam32.ini").First(Function(Line) Line.StartsWith("ConnectionString=")).Substring(17)
+        Dim Settings As String = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmTeam32.ini")).First(Function(Line) Line.StartsWith("ConnectionString=")).Substring(17)
         Dim Result As New List(Of String)
         Using Connection As New NpgsqlConnection(Settings)
             Connection.Open()
