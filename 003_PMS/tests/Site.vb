@@ -135,7 +135,15 @@ Public Class SiteClient
     End Function
 
     Private Function Send(ByVal Page As String, ByVal Query As String, ByVal Form As String, ByVal Setup As ISessionSetup) As PageResponse
-        Dim Response = Site.Host.Process(Page, Query, Form, Cookie, Setup)
+        Dim Response As PageResponse
+        Try
+            Response = Site.Host.Process(Page, Query, Form, Cookie, Setup)
+        Catch ex As AppDomainUnloadedException
+            ' ASP.NET restarts the site when its bin changes (a new build): a new domain serves it, with new web sessions.
+            Site.Restart()
+            Cookie = ""
+            Response = Site.Host.Process(Page, Query, Form, Cookie, Setup)
+        End Try
         For Each c In Response.Cookies
             Cookie = If(Cookie = "", "", Cookie & "; ") & c.Split(";"c)(0)
         Next
@@ -164,6 +172,12 @@ Public NotInheritable Class Site
             Return New Uri(GetType(Site).Assembly.CodeBase).LocalPath
         End Get
     End Property
+
+    Friend Shared Sub Restart()
+        SyncLock GetType(Site)
+            _host = Nothing
+        End SyncLock
+    End Sub
 
     Friend Shared ReadOnly Property Host As PageHost
         Get
@@ -199,6 +213,7 @@ Public Class PageHost
         ' The set-ups the tests send are of this assembly, which was loaded here from its own folder.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, Function(s, e) If(e.Name = GetType(PageHost).Assembly.FullName, GetType(PageHost).Assembly, Nothing)
         GetType(ApplicationHost).GetMethod("SetHostingEnvironment", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        CType(GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain), AppDomainSetup).ShadowCopyFiles = "false"
         HttpApplication.RegisterModule(GetType(SetupModule))
     End Sub
 
