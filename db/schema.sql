@@ -326,3 +326,8 @@ language sql stable as $$
   )
   select count(distinct cn_task_id)::integer from t where cn_reltask_id = p_next
 $$;
+
+-- ---------------------------------------------------------------------------------------------------------
+-- Issue 9 (SetParticipants): a new project-user link has no type until the page compares it with the role it
+-- gives (CN_LINK_TYPE <> the role's lookup id) and sets it; 0 is "no type yet" (no lookup row has it).
+alter table tn_usr_prj_rel alter cn_link_type set default 0;

@@ -85,8 +85,8 @@
             <asp:Repeater id="rptParticipants" runat="server">
                 <ItemTemplate>
                     <tr data-oid='<%# Eval("ObjectId") %>'>
-                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("Login")) %></td><td><%# Server.HtmlEncode(Eval("KoreanName")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("UserTitle")) %></td><td><%# Server.HtmlEncode(Eval("UserDivision")) %></td>
+                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("Login").ToString()) %></td><td><%# Server.HtmlEncode(Eval("KoreanName").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("UserTitle").ToString()) %></td><td><%# Server.HtmlEncode(Eval("UserDivision").ToString()) %></td>
                         <td><%# Server.HtmlEncode(Eval("UserRole").ToString()) %></td><td><%# Eval("ObjectId") %></td>
                     </tr>
                 </ItemTemplate>
@@ -104,9 +104,9 @@
             <asp:Repeater id="rptOperators" runat="server">
                 <ItemTemplate>
                     <tr data-oid='<%# Eval("RelUserId") %>'>
-                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("Login")) %></td><td><%# Server.HtmlEncode(Eval("KoreanName")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("UserTitle")) %></td><td><%# Server.HtmlEncode(Eval("UserDivision")) %></td>
-                        <td><input type="text" size="4" value='<%# Server.HtmlEncode(Eval("PRate")) %>' /></td>
+                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("Login").ToString()) %></td><td><%# Server.HtmlEncode(Eval("KoreanName").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("UserTitle").ToString()) %></td><td><%# Server.HtmlEncode(Eval("UserDivision").ToString()) %></td>
+                        <td><input type="text" size="4" value='<%# Server.HtmlEncode(Eval("PRate").ToString()) %>' /></td>
                         <td><input type="radio" name="rdoCharge" value='<%# Eval("RelUserId") %>'<%# Eval("BChecked") %> /></td>
                         <td><%# Eval("RelUserId") %></td>
                     </tr>

@@ -217,7 +217,7 @@ Public Class BuildDocDefaultStructure
 
                 If TempForObject.ClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId Then
                     If TargetID <> TempActiveObject.ObjectId Then
-                        ProjectsList.Items.Add(TempActiveObjectString & " / " & TempActiveObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PRJ_NAME")) & " , " & TempActiveObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PRJ_CODE")))
+                        ProjectsList.Items.Add(Parents & " / " & TempActiveObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PRJ_NAME")) & " , " & TempActiveObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PRJ_CODE")))
                     End If
                 Else
                     ' Rebuilt from Parents each time, so one sibling's name never leaks into the

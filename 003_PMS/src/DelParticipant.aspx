@@ -28,9 +28,9 @@
             <asp:Repeater id="rptTask" runat="server">
                 <ItemTemplate>
                     <tr>
-                        <td><img src='<%# Eval("ICON") %>' alt="" /> <%# Server.HtmlEncode(Eval("SON_TASK_CODE")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("SON_TASK_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("PARTICIPANT_RATE")) %></td>
+                        <td><img src='<%# Eval("ICON") %>' alt="" /> <%# Server.HtmlEncode(Eval("SON_TASK_CODE").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("SON_TASK_NAME").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("PARTICIPANT_RATE").ToString()) %></td>
                         <td><%# Eval("SON_TASK_ID") %></td>
                         <td><%# Eval("SON_CLASS_ID") %></td>
                     </tr>

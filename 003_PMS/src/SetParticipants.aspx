@@ -74,9 +74,9 @@
             <asp:Repeater id="rptPM" runat="server">
                 <ItemTemplate>
                     <tr data-oid='<%# Eval("OBJECT_ID") %>' data-tasknum='<%# Eval("TASKNUM") %>'>
-                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("LOGIN")) %></td><td><%# Server.HtmlEncode(Eval("USER_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("USER_TITLE")) %></td><td><%# Server.HtmlEncode(Eval("USER_DIVISION")) %></td><td><%# Eval("ROLE") %></td>
-                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1")) %></td><td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2")) %></td>
+                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("LOGIN").ToString()) %></td><td><%# Server.HtmlEncode(Eval("USER_NAME").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("USER_TITLE").ToString()) %></td><td><%# Server.HtmlEncode(Eval("USER_DIVISION").ToString()) %></td><td><%# Eval("ROLE") %></td>
+                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1").ToString()) %></td><td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2").ToString()) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>
@@ -92,9 +92,9 @@
             <asp:Repeater id="rptPL" runat="server">
                 <ItemTemplate>
                     <tr data-oid='<%# Eval("OBJECT_ID") %>' data-tasknum='<%# Eval("TASKNUM") %>'>
-                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("LOGIN")) %></td><td><%# Server.HtmlEncode(Eval("USER_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("USER_TITLE")) %></td><td><%# Server.HtmlEncode(Eval("USER_DIVISION")) %></td><td><%# Eval("ROLE") %></td>
-                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1")) %></td><td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2")) %></td>
+                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("LOGIN").ToString()) %></td><td><%# Server.HtmlEncode(Eval("USER_NAME").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("USER_TITLE").ToString()) %></td><td><%# Server.HtmlEncode(Eval("USER_DIVISION").ToString()) %></td><td><%# Eval("ROLE") %></td>
+                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1").ToString()) %></td><td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2").ToString()) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>
@@ -110,9 +110,9 @@
             <asp:Repeater id="rptParticipants" runat="server">
                 <ItemTemplate>
                     <tr data-oid='<%# Eval("OBJECT_ID") %>' data-tasknum='<%# Eval("TASKNUM") %>'>
-                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("LOGIN")) %></td><td><%# Server.HtmlEncode(Eval("USER_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("USER_TITLE")) %></td><td><%# Server.HtmlEncode(Eval("USER_DIVISION")) %></td><td><%# Eval("ROLE") %></td>
-                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1")) %></td><td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2")) %></td>
+                        <td><input type="checkbox" /></td><td><%# Server.HtmlEncode(Eval("LOGIN").ToString()) %></td><td><%# Server.HtmlEncode(Eval("USER_NAME").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("USER_TITLE").ToString()) %></td><td><%# Server.HtmlEncode(Eval("USER_DIVISION").ToString()) %></td><td><%# Eval("ROLE") %></td>
+                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1").ToString()) %></td><td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2").ToString()) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

@@ -29,7 +29,7 @@
                 <ItemTemplate>
                     <tr>
                         <td><%# Eval("Number") %></td>
-                        <td><%# Server.HtmlEncode(Eval("ScheduleName")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("ScheduleName").ToString()) %></td>
                         <td><%# Eval("Duration") %></td>
                         <td><input type="text" size="6" name='txtWeight_<%# Eval("ObjectId") %>' value='<%# Server.HtmlEncode(Eval("Weight").ToString()) %>' oninput="fnRate()" /></td>
                     </tr>

@@ -42,8 +42,8 @@
                     <tr data-cid='<%# Eval("ClassId") %>' data-oid='<%# Eval("ObjectId") %>'>
                         <td><input type="radio" name="rdoRow" /></td>
                         <td><%# Eval("NewCode") %></td>
-                        <td><%# Server.HtmlEncode(Eval("OldCode")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Name")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("OldCode").ToString()) %></td>
+                        <td><%# Server.HtmlEncode(Eval("Name").ToString()) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

@@ -17,6 +17,11 @@
             <asp:ImageButton id="btnInitCalendar" runat="server" AlternateText="Initialize" />
         </p>
         <asp:Calendar id="PWCalendar" runat="server" Width="100%" DayStyle-Height="60px" DayStyle-VerticalAlign="Top" />
+        <script type="text/javascript">
+            // The day's editor list posts the form when a value is picked (its AutoPostBack; Mono renders no
+            // postback call for a list made while the calendar renders).
+            if (document.getElementById('lstOffDay')) document.getElementById('lstOffDay').onchange = function () { document.forms[0].submit(); };
+        </script>
     </form>
 </body>
 </html>
