@@ -68,6 +68,7 @@ End Class
     Public Status As Integer
     Public Body As String
     Public Location As String
+    Public Headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Friend Cookies As New List(Of String)
 
     ''' <summary>The text of the element with that id (its inner HTML, decoded), or Nothing.</summary>
@@ -213,6 +214,8 @@ Public Class PageHost
         ' The set-ups the tests send are of this assembly, which was loaded here from its own folder.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, Function(s, e) If(e.Name = GetType(PageHost).Assembly.FullName, GetType(PageHost).Assembly, Nothing)
         GetType(ApplicationHost).GetMethod("SetHostingEnvironment", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        ' Mono's ASP.NET reads hostingEnvironment before the site's web.config is mapped; the site asks for no shadow copies
+        ' (shadowCopyBinAssemblies="false"), so that CreateObject finds the stand-ins beside PMS.dll in bin.
         CType(GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain), AppDomainSetup).ShadowCopyFiles = "false"
         HttpApplication.RegisterModule(GetType(SetupModule))
     End Sub
@@ -294,6 +297,7 @@ Public Class PageHost
         End Sub
 
         Public Overrides Sub SendUnknownResponseHeader(ByVal name As String, ByVal value As String)
+            Response.Headers(name) = value
             If String.Equals(name, "Set-Cookie", StringComparison.OrdinalIgnoreCase) Then Response.Cookies.Add(value)
             If String.Equals(name, "Location", StringComparison.OrdinalIgnoreCase) Then Response.Location = value
         End Sub
