@@ -7,6 +7,9 @@
         body { font-family: Arial; font-size: 9pt; }
         .trigger { cursor: pointer; }
         .branch { display: block; }
+        /* Every row is a table of its own: a fixed layout of the same width keeps the columns in line. */
+        #Form1 table { table-layout: fixed; width: <%= ScreenWidth + 580 %>px; }
+        #Form1 td[width='100%'] { width: 300px; overflow: hidden; }
     </style>
     <script type="text/javascript">
         // Shows or hides the rows below a WBS item (the span that DrawBarGraph names B<wbs code>).

@@ -3,6 +3,12 @@
 <html>
 <head>
     <title>Individual Resource Report</title>
+    <style type="text/css">
+        /* Every task is a table of its own: a fixed layout of the same width keeps the columns in line. */
+        #Form1 table { table-layout: fixed; width: <%= ScreenWidth + 550 %>px; }
+        #Form1 td[width='40%'] { width: 200px; overflow: hidden; }
+        #Form1 td[width='60%'] { width: 300px; overflow: hidden; }
+    </style>
 </head>
 <body style="font-family:Arial;font-size:9pt">
     <form id="Form1" method="post" runat="server">

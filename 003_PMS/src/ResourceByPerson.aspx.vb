@@ -295,7 +295,7 @@ Partial Public Class ResourceByPerson
                         SumMMByMonth += CDbl(row)
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                     Else
-                        row = CDbl((1 + DateDiff(DateInterval.Day, StartDateMinTemp, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTemp.Year) & "-" & CStr(StartDateMinTemp.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTemp).Year, DateAdd(DateInterval.Month, j, StartDateMinTemp).Month)))
+                        row = CDbl((DateDiff(DateInterval.Day, StartDateMinTemp, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTemp.Year) & "-" & CStr(StartDateMinTemp.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTemp).Year, DateAdd(DateInterval.Month, j, StartDateMinTemp).Month)))
                         SumMMByMonth += CDbl(row)
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                     End If
@@ -304,9 +304,9 @@ Partial Public Class ResourceByPerson
                     SumMMByMonth += CDbl(row)
                     PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                 Else
-                    row += 1
+                    row = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
                     SumMMByMonth += CDbl(row)
-                    PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + 1, k + j)
+                    PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                 End If
             Next
 
@@ -348,7 +348,7 @@ Partial Public Class ResourceByPerson
                         SumProgress += CDbl(row)
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                     Else
-                        row = CDbl((1 + DateDiff(DateInterval.Day, StartDateMinTempZ, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTempZ.Year) & "-" & CStr(StartDateMinTempZ.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, CDate(StartDateMinTempZ)).Year, DateAdd(DateInterval.Month, j, CDate(StartDateMinTempZ)).Month)))
+                        row = CDbl((DateDiff(DateInterval.Day, StartDateMinTempZ, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTempZ.Year) & "-" & CStr(StartDateMinTempZ.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, CDate(StartDateMinTempZ)).Year, DateAdd(DateInterval.Month, j, CDate(StartDateMinTempZ)).Month)))
                         SumProgress += CDbl(row)
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                     End If
@@ -357,9 +357,9 @@ Partial Public Class ResourceByPerson
                     SumProgress += CDbl(row)
                     ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                 Else
-                    row += 1
+                    row = CDbl(sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / 10000)
                     SumProgress += CDbl(row)
-                    ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + 1, k + j)
+                    ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                 End If
             Next
             sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;font-family:Arial;border-collapse:collapse;border:none;mso-border-alt:solid'><tr>")

@@ -176,7 +176,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         Public Property ValueAsDouble(ByVal name As String, Optional ByVal row As Integer = 0) As Double
             Get
                 Dim v = Value(name, row)
-                Return If(IsEmpty(v), 0, CDbl(v))
+                Return If(TypeOf v Is Date, ToOADate(v), If(IsEmpty(v), 0, CDbl(v)))
             End Get
             Set(ByVal v As Double)
                 SetCell(name, row, v)
