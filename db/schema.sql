@@ -331,3 +331,6 @@ $$;
 -- Issue 9 (SetParticipants): a new project-user link has no type until the page compares it with the role it
 -- gives (CN_LINK_TYPE <> the role's lookup id) and sets it; 0 is "no type yet" (no lookup row has it).
 alter table tn_usr_prj_rel alter cn_link_type set default 0;
+-- (ProjectCopy, BuildDocDefaultStructure) a document without a file has an empty file name, which the copy
+-- compares with "" before it fetches a file from the vault.
+alter table tn_documents alter file_name set default '';
