@@ -4,7 +4,7 @@
 <head>
     <title>User Portal</title>
 </head>
-<frameset rows="90,*">
+<frameset rows="100,*">
     <frame name="frUserPortalTop" src="UserPortalTop.aspx?<%= Server.HtmlEncode(Request.QueryString.ToString()) %>" />
     <frameset cols="25%,*">
         <frame name="frUserPortalList" src="UserPortalList.aspx?<%= Server.HtmlEncode(Request.QueryString.ToString()) %>" />

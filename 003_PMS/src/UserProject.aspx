@@ -4,7 +4,7 @@
 <head>
     <title>User Project</title>
 </head>
-<frameset rows="90,*">
+<frameset rows="100,*">
     <frame name="frUserProjectTop" src="UserProjectTop.aspx?<%= Server.HtmlEncode(Request.QueryString.ToString()) %>" />
     <frame name="frUserPortalInfo" src="UserPortalInfo.aspx?<%= Server.HtmlEncode(Request.QueryString.ToString()) %>" />
 </frameset>
