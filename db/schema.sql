@@ -328,9 +328,20 @@ language sql stable as $$
 $$;
 
 -- ---------------------------------------------------------------------------------------------------------
+-- Issue 8 (ProjectList, ProjectStat, ProjectBasicInfo): the code joins the Projects table to the table of the
+-- leaf class (PRJ_LEAF_CLASS) to keep the projects and leave the project groups out, so class "Project" holds
+-- its rows of tn_projects through a view of its own (a simple view: the stand-in writes through it).
+create view tn_project as select * from tn_projects where class_id = 102;
+update sm_class set table_name = 'tn_project' where class_id = 102;
+
+-- ---------------------------------------------------------------------------------------------------------
 -- Issue 9 (SetParticipants): a new project-user link has no type until the page compares it with the role it
 -- gives (CN_LINK_TYPE <> the role's lookup id) and sets it; 0 is "no type yet" (no lookup row has it).
 alter table tn_usr_prj_rel alter cn_link_type set default 0;
 -- (ProjectCopy, BuildDocDefaultStructure) a document without a file has an empty file name, which the copy
 -- compares with "" before it fetches a file from the vault.
 alter table tn_documents alter file_name set default '';
+-- Issue 8 (UserSearch, UserSearchForResource): their division lists read an empty division as one blank
+-- (decode(length(user_division),1,'Others',user_division)), so a user without a division holds ' '.
+alter table users alter column user_division set default ' ';
+update users set user_division = ' ' where user_division is null;

@@ -12,8 +12,8 @@
             <legend><asp:Label id="lblSearch" runat="server" /></legend>
             <asp:Label id="lblProjectNo" runat="server" /> <input type="text" id="txtProjectNo" runat="server" />
             <asp:Label id="lblProjectName" runat="server" /> <input type="text" id="txtProjectName" runat="server" />
-            <asp:Label id="lblPM" runat="server" /> <input type="hidden" id="txtPM" runat="server" />
-            <asp:Label id="lblPL" runat="server" /> <input type="hidden" id="txtPL" runat="server" />
+            <asp:Label id="lblPM" runat="server" /> <input type="text" id="txtPM" runat="server" />
+            <asp:Label id="lblPL" runat="server" /> <input type="text" id="txtPL" runat="server" />
             <asp:Label id="lblType" runat="server" /> <asp:DropDownList id="ddlType" runat="server" />
             <asp:Label id="FinishedOrNot" runat="server" /> <asp:DropDownList id="Finish" runat="server" />
             <asp:ImageButton id="btnFind" runat="server" ImageUrl="images/btn_find.gif" AlternateText="Find" />

@@ -47,13 +47,13 @@
             <asp:Repeater id="rptUser" runat="server">
                 <ItemTemplate>
                     <tr>
-                        <td><input type="checkbox" name="chkUser" value='<%# Server.HtmlEncode(Eval("OBJECT_ID")) %>' /></td>
-                        <td><%# Server.HtmlEncode(Eval("LOGIN")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("USER_NAME")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("USER_TITLE")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("USER_DIVISION")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2")) %></td>
+                        <td><input type="checkbox" name="chkUser" value='<%# Server.HtmlEncode(Eval("OBJECT_ID", "{0}")) %>' /></td>
+                        <td><%# Server.HtmlEncode(Eval("LOGIN", "{0}")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("USER_NAME", "{0}")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("USER_TITLE", "{0}")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("USER_DIVISION", "{0}")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY1", "{0}")) %></td>
+                        <td><%# Server.HtmlEncode(Eval("CN_SKILL_CATEGORY2", "{0}")) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

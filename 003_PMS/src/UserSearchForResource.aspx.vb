@@ -388,8 +388,6 @@ Public Class UserSearchForResource
                     drUser(2) = smQry.QueryResult.ValueAsString("LAST_NAME", i) & " " & smQry.QueryResult.ValueAsString("FIRST_NAME", i)
                     drUser(3) = smQry.QueryResult.ValueAsString("USER_TITLE", i)
                     drUser(4) = smQry.QueryResult.ValueAsString("USER_DIVISION", i)
-                    drUser(5) = smQry.QueryResult.ValueAsString("CN_SKILL_CATEGORY1", i)
-                    drUser(6) = smQry.QueryResult.ValueAsString("CN_SKILL_CATEGORY2", i)
                     dtUser.Rows.Add(drUser)
                 Next i
             End If
