@@ -31,7 +31,7 @@
                         <td><%# Eval("Number") %></td>
                         <td><%# Server.HtmlEncode(Eval("ScheduleName").ToString()) %></td>
                         <td><%# Eval("Duration") %></td>
-                        <td><input type="text" size="6" name='txtWeight_<%# Eval("ObjectId") %>' value='<%# Server.HtmlEncode(Eval("Weight").ToString()) %>' oninput="fnRate()" /></td>
+                        <td><input type="text" size="6" name="txtWeight_<%# Eval("ObjectId") %>" value="<%# Server.HtmlEncode(Eval("Weight").ToString()) %>" oninput="fnRate()" /></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>
