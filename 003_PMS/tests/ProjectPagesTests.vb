@@ -52,10 +52,17 @@ Friend Class ProjectSet
         Return s
     End Function
 
-    ''' <summary>The tree's nodes in order as "data:text" (P a project, S a schedule), e.g. "P:Alpha S:Alpha plan a".</summary>
+    ''' <summary>
+    ''' The tree's nodes as "data:text" (P a project, S a schedule), each project with its schedules after it, in name order
+    ''' (the pages' SQL gives no order), e.g. "P:Alpha S:Alpha plan a P:Beta".
+    ''' </summary>
     Public Shared Function Nodes(ByVal Page As PageResponse) As String
-        Return String.Join(" ", From m In Regex.Matches(Page.Body, "<li nodeid=""\d+,\d+"" nodedata=""(\w)""><img[^>]*><a[^>]*>([^<]*)</a>").Cast(Of Match)()
-                                Select m.Groups(1).Value & ":" & m.Groups(2).Value)
+        Dim Tree As New List(Of List(Of String))
+        For Each m As Match In Regex.Matches(Page.Body, "<li nodeid=""\d+,\d+"" nodedata=""(\w)""><img[^>]*><a[^>]*>([^<]*)</a>")
+            If m.Groups(1).Value = "P" Then Tree.Add(New List(Of String))
+            Tree(Tree.Count - 1).Add(m.Groups(1).Value & ":" & m.Groups(2).Value)
+        Next
+        Return String.Join(" ", Tree.Select(Function(p) String.Join(" ", p.Take(1).Concat(p.Skip(1).OrderBy(Function(n) n)))).OrderBy(Function(p) p))
     End Function
 
     Public Shared Function Fields(ByVal ParamArray NameValues() As String) As List(Of KeyValuePair(Of String, String))
@@ -192,7 +199,7 @@ Public Class ProjectPagesTests
         Dim Page = Client.PostBack("ProjectStat.aspx", "", First, "txtProjectNo", p.No, "Finish", Finish, "ddlType", If(MyOem, p.Oem, "All"), "btnFind.x", "1", "btnFind.y", "1")
 
         Assert.Equal(Expected, String.Join(" ", From m In Regex.Matches(Page.Body, ">([^<>]*)</td>\s*<td[^>]*>\s*<IMG height='10' src='./images/(\w+).gif' width='(\d+)%'").Cast(Of Match)()
-                                                Select m.Groups(1).Value.Trim() & ":" & m.Groups(2).Value & ":" & m.Groups(3).Value))
+                                                Select e = m.Groups(1).Value.Trim() & ":" & m.Groups(2).Value & ":" & m.Groups(3).Value Order By e))
     End Sub
 
     <Fact>

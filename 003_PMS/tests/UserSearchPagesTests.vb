@@ -25,11 +25,11 @@ Friend Class UserSet
         Return u
     End Function
 
-    ''' <summary>The listed users as "login (name, skill group, skill)" in order.</summary>
+    ''' <summary>The listed users as "login (name, skill group, skill)" in login order (the search gives no order).</summary>
     Public Shared Function Rows(ByVal Page As PageResponse) As String
         Return String.Join(" ", From m In Regex.Matches(Page.Body, "<td><input type=""checkbox"" name=""chkUser"" value='\d+' /></td>\s*<td>([^<]*)</td>\s*<td>([^<]*)</td>\s*" &
                                                                   "<td>[^<]*</td>\s*<td>[^<]*</td>\s*<td>([^<]*)</td>\s*<td>([^<]*)</td>").Cast(Of Match)()
-                                Select m.Groups(1).Value & " (" & m.Groups(2).Value & ", " & m.Groups(3).Value & ", " & m.Groups(4).Value & ")")
+                                Select r = m.Groups(1).Value & " (" & m.Groups(2).Value & ", " & m.Groups(3).Value & ", " & m.Groups(4).Value & ")" Order By r)
     End Function
 
     Public Function Login(ByVal u As ISmObject) As String
