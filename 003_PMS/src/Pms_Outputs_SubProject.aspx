@@ -64,12 +64,12 @@
                 <ItemTemplate>
                     <tr id='row<%# Eval("ObjectId") %>_<%# Eval("ClassId") %>' data-oid='<%# Eval("ObjectId") %>' data-cid='<%# Eval("ClassId") %>'>
                         <td><input type="checkbox" name="chkDoc" /> <%# Eval("No") %></td>
-                        <td><%# Server.HtmlEncode(Eval("DocNo")) %></td>
-                        <td><input type="text" name="txtWeight" size="4" value='<%# Server.HtmlEncode(Eval("Weight")) %>' /></td>
-                        <td><%# Server.HtmlEncode(Eval("Duration")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Cost")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Progress")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Description")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("DocNo")) %></td>
+                        <td><input type="text" name="txtWeight" size="4" value='<%# HttpUtility.HtmlEncode(Eval("Weight")) %>' /></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Duration")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Cost")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Progress")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Description")) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

@@ -60,11 +60,11 @@
                 <ItemTemplate>
                     <tr id='row<%# Eval("ObjectId") %>_<%# Eval("ClassId") %>' data-oid='<%# Eval("ObjectId") %>' data-cid='<%# Eval("ClassId") %>'>
                         <td><input type="checkbox" name="chkDoc" /> <img src='<%# Eval("Icon") %>' alt="" /> <%# Eval("No") %></td>
-                        <td><%# Server.HtmlEncode(Eval("DocNo")) %></td>
-                        <td><input type="text" name="txtWeight" size="4" value='<%# Server.HtmlEncode(Eval("Weight")) %>' /></td>
-                        <td><%# Server.HtmlEncode(Eval("Revision")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("State")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Description")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("DocNo")) %></td>
+                        <td><input type="text" name="txtWeight" size="4" value='<%# HttpUtility.HtmlEncode(Eval("Weight")) %>' /></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Revision")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("State")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Description")) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

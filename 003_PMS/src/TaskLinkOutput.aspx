@@ -38,10 +38,10 @@
                 <ItemTemplate>
                     <tr>
                         <td><input type="checkbox" name="chkDoc" data-oid='<%# Eval("ObjectId") %>' data-cid='<%# Eval("ClassId") %>' /> <%# Eval("No") %></td>
-                        <td><%# Server.HtmlEncode(Eval("DocNo")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Revision")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("State")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Description")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("DocNo")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Revision")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("State")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Description")) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

@@ -41,11 +41,11 @@
                 <ItemTemplate>
                     <tr>
                         <td><input type="checkbox" name="chkDoc" data-oid='<%# Eval("ObjectId") %>' data-cid='<%# Eval("ClassId") %>' /> <%# Eval("No") %></td>
-                        <td><%# Server.HtmlEncode(Eval("DocNo")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Duration")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Cost")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Progress")) %></td>
-                        <td><%# Server.HtmlEncode(Eval("Description")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("DocNo")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Duration")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Cost")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Progress")) %></td>
+                        <td><%# HttpUtility.HtmlEncode(Eval("Description")) %></td>
                     </tr>
                 </ItemTemplate>
             </asp:Repeater>

@@ -69,6 +69,8 @@ End Class
     Public Body As String
     Public Location As String
     Public Headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>The body as sent, byte for byte (an image's).</summary>
+    Public Bytes As Byte()
     Friend Cookies As New List(Of String)
 
     ''' <summary>The text of the element with that id (its inner HTML, decoded), or Nothing.</summary>
@@ -232,6 +234,7 @@ Public Class PageHost
         Worker.Done.WaitOne(TimeSpan.FromMinutes(5))
         Setups.TryRemove(Worker, Nothing)
         Worker.Response.Body = Output.ToString()
+        Worker.Response.Bytes = Worker.Sent.ToArray()
         Return Worker.Response
     End Function
 
@@ -258,6 +261,7 @@ Public Class PageHost
 
         Friend ReadOnly Response As New PageResponse With {.Status = 200}
         Friend ReadOnly Done As New ManualResetEvent(False)
+        Friend ReadOnly Sent As New MemoryStream
         Private ReadOnly Body As Byte()
         Private ReadOnly Cookie As String
 
@@ -300,6 +304,11 @@ Public Class PageHost
             Response.Headers(name) = value
             If String.Equals(name, "Set-Cookie", StringComparison.OrdinalIgnoreCase) Then Response.Cookies.Add(value)
             If String.Equals(name, "Location", StringComparison.OrdinalIgnoreCase) Then Response.Location = value
+        End Sub
+
+        Public Overrides Sub SendResponseFromMemory(ByVal data As Byte(), ByVal length As Integer)
+            Sent.Write(data, 0, length)
+            MyBase.SendResponseFromMemory(data, length)
         End Sub
 
         Public Overrides Sub EndOfRequest()
