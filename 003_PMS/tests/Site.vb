@@ -216,9 +216,6 @@ Public Class PageHost
         ' The set-ups the tests send are of this assembly, which was loaded here from its own folder.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, Function(s, e) If(e.Name = GetType(PageHost).Assembly.FullName, GetType(PageHost).Assembly, Nothing)
         GetType(ApplicationHost).GetMethod("SetHostingEnvironment", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
-        ' Mono's ASP.NET reads hostingEnvironment before the site's web.config is mapped; the site asks for no shadow copies
-        ' (shadowCopyBinAssemblies="false"), so that CreateObject finds the stand-ins beside PMS.dll in bin.
-        CType(GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain), AppDomainSetup).ShadowCopyFiles = "false"
         HttpApplication.RegisterModule(GetType(SetupModule))
     End Sub
 
