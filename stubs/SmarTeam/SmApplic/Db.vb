@@ -1,6 +1,6 @@
 ' Part of the SmarTeam stand-in: its link to the database (PostgreSQL 15 with orafce, through Npgsql).
-' Every statement runs on its own (autocommit), so a failed statement undoes only itself, as the
-' callers expect. Result headers come back upper case and are found without regard to case.
+' Every statement runs on its own (autocommit) on a connection of Npgsql's pool, so a failed statement
+' undoes only itself, as the callers expect, and a session holds no connection between statements. Result headers come back upper case and are found without regard to case.
 Imports System.Globalization
 Imports Npgsql
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
@@ -8,20 +8,25 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Partial Friend Class SmDb
-        Private ReadOnly Conn As NpgsqlConnection
+        Private ReadOnly ConnectionString As String
         Private ReadOnly ColumnCache As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
 
         Friend Sub New(ByVal connectionString As String)
-            Conn = New NpgsqlConnection(connectionString)
-            Conn.Open()
+            Me.ConnectionString = connectionString
+            Open().Close()
         End Sub
 
         Friend Sub Close()
-            Conn.Close()
         End Sub
 
-        Private Function Command(ByVal sql As String, ByVal args() As Object) As NpgsqlCommand
-            Dim cmd As New NpgsqlCommand(sql, Conn)
+        Private Function Open() As NpgsqlConnection
+            Dim conn As New NpgsqlConnection(ConnectionString)
+            conn.Open()
+            Return conn
+        End Function
+
+        Private Function Command(ByVal conn As NpgsqlConnection, ByVal sql As String, ByVal args() As Object) As NpgsqlCommand
+            Dim cmd As New NpgsqlCommand(sql, conn)
             For i As Integer = 0 To args.Length - 1
                 cmd.Parameters.AddWithValue("p" & i, If(args(i) Is Nothing, DBNull.Value, args(i)))
             Next
@@ -30,11 +35,9 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ''' <summary>Runs a statement; values for @p0, @p1 ... follow it.</summary>
         Friend Function Exec(ByVal sql As String, ByVal ParamArray args() As Object) As Integer
-            SyncLock Conn
-                Using cmd = Command(sql, args)
-                    Return cmd.ExecuteNonQuery()
-                End Using
-            End SyncLock
+            Using conn = Open(), cmd = Command(conn, sql, args)
+                Return cmd.ExecuteNonQuery()
+            End Using
         End Function
 
         Friend Function Query(ByVal sql As String, ByVal ParamArray args() As Object) As SmRecordList
@@ -45,42 +48,38 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ''' <summary>Replaces the list's headers and rows with the statement's result.</summary>
         Friend Sub Fill(ByVal list As ISmRecordList, ByVal sql As String, ByVal args() As Object, Optional ByVal maxRows As Integer = -1)
-            SyncLock Conn
-                Using cmd = Command(sql, args), reader = cmd.ExecuteReader()
-                    list.HeaderSet = New SmHeaders
-                    list.Rows.Clear()
-                    list.Dirty.Clear()
+            Using conn = Open(), cmd = Command(conn, sql, args), reader = cmd.ExecuteReader()
+                list.HeaderSet = New SmHeaders
+                list.Rows.Clear()
+                list.Dirty.Clear()
+                For i As Integer = 0 To reader.FieldCount - 1
+                    Dim t As Type = reader.GetFieldType(i)
+                    Dim kind As SmDataTypesEnum = SmDataTypesEnum.dtString
+                    If t Is GetType(Date) Then
+                        kind = SmDataTypesEnum.dtDate
+                    ElseIf t IsNot GetType(String) AndAlso t.IsPrimitive OrElse t Is GetType(Decimal) Then
+                        kind = SmDataTypesEnum.dtNumber
+                    End If
+                    list.HeaderSet.List.Add(New SmHeader With {.Name = reader.GetName(i).ToUpperInvariant(), .Size = -1, .DataType = kind})
+                Next
+                While reader.Read() AndAlso (maxRows < 0 OrElse list.Rows.Count < maxRows)
+                    Dim row As New List(Of Object)
                     For i As Integer = 0 To reader.FieldCount - 1
-                        Dim t As Type = reader.GetFieldType(i)
-                        Dim kind As SmDataTypesEnum = SmDataTypesEnum.dtString
-                        If t Is GetType(Date) Then
-                            kind = SmDataTypesEnum.dtDate
-                        ElseIf t IsNot GetType(String) AndAlso t.IsPrimitive OrElse t Is GetType(Decimal) Then
-                            kind = SmDataTypesEnum.dtNumber
-                        End If
-                        list.HeaderSet.List.Add(New SmHeader With {.Name = reader.GetName(i).ToUpperInvariant(), .Size = -1, .DataType = kind})
+                        Try
+                            row.Add(reader.GetValue(i))
+                        Catch ex As OverflowException
+                            row.Add(reader.GetDouble(i))
+                        End Try
                     Next
-                    While reader.Read() AndAlso (maxRows < 0 OrElse list.Rows.Count < maxRows)
-                        Dim row As New List(Of Object)
-                        For i As Integer = 0 To reader.FieldCount - 1
-                            Try
-                                row.Add(reader.GetValue(i))
-                            Catch ex As OverflowException
-                                row.Add(reader.GetDouble(i))
-                            End Try
-                        Next
-                        list.Rows.Add(row)
-                    End While
-                End Using
-            End SyncLock
+                    list.Rows.Add(row)
+                End While
+            End Using
         End Sub
 
         Friend Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
-            SyncLock Conn
-                Using cmd = Command(sql, args)
-                    Return cmd.ExecuteScalar()
-                End Using
-            End SyncLock
+            Using conn = Open(), cmd = Command(conn, sql, args)
+                Return cmd.ExecuteScalar()
+            End Using
         End Function
 
         ''' <summary>The table's columns (upper case name to PostgreSQL data type); empty for an unknown table.</summary>
