@@ -11,9 +11,7 @@ Imports Xunit
 Friend Module PageRows
     ''' <summary>The rows of a select with values for @p0, @p1 ...</summary>
     Friend Function Query(ByVal Statement As String, ByVal ParamArray Values() As Object) As DataTable
-        Dim Settings = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmTeam32.ini"))
-        Using Conn As New NpgsqlConnection(Settings.First(Function(l) l.StartsWith("ConnectionString=")).Substring(17))
-            Conn.Open()
+        Using Conn = Connect()
             Using Cmd As New NpgsqlCommand(Statement, Conn)
                 For i As Integer = 0 To Values.Length - 1
                     Cmd.Parameters.AddWithValue("p" & i, Values(i))

@@ -147,9 +147,7 @@ Public Class PortalWorkflowExcelTests
 
     ''' <summary>A new object id of the stand-in's sequence (for rows of its workflow tables).</summary>
     Private Shared Function NewId() As Integer
-        Dim Settings = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmTeam32.ini"))
-        Using Conn As New NpgsqlConnection(Settings.First(Function(l) l.StartsWith("ConnectionString=")).Substring(17))
-            Conn.Open()
+        Using Conn = Connect()
             Using Cmd As New NpgsqlCommand("select nextval('sm_object_id_seq')", Conn)
                 Return CInt(Cmd.ExecuteScalar())
             End Using

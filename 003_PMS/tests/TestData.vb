@@ -65,11 +65,17 @@ Friend Module TestData
         Return Session.ObjectStore.RetrieveObject(o.ClassId, o.ObjectId)
     End Function
 
+    ''' <summary>An open connection to the stand-in's database (the connection string of SmTeam32.ini).</summary>
+    Friend Function Connect() As NpgsqlConnection
+        Dim Settings = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmTeam32.ini"))
+        Dim Conn As New NpgsqlConnection(Settings.First(Function(l) l.StartsWith("ConnectionString=")).Substring(17))
+        Conn.Open()
+        Return Conn
+    End Function
+
     ''' <summary>Runs a statement with values for @p0, @p1 ...</summary>
     Friend Sub Sql(ByVal Statement As String, ByVal ParamArray Values() As Object)
-        Dim Settings = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmTeam32.ini"))
-        Using Conn As New NpgsqlConnection(Settings.First(Function(l) l.StartsWith("ConnectionString=")).Substring(17))
-            Conn.Open()
+        Using Conn = Connect()
             Using Cmd As New NpgsqlCommand(Statement, Conn)
                 For i As Integer = 0 To Values.Length - 1
                     Cmd.Parameters.AddWithValue("p" & i, Values(i))
