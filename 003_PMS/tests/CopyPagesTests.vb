@@ -101,8 +101,6 @@ Friend Class SourceProject
 End Class
 
 Public Class CopyPagesTests
-    Implements IDisposable
-
     ''' <summary>The schedules linked to the project.</summary>
     Private Shared Function Schedules(ByVal Project As ISmObject) As String()
         Return Column("select object_id2 from tn_pms_prj_rel where object_id1 = @p0", Project.ObjectId)
@@ -129,13 +127,6 @@ Public Class CopyPagesTests
     Private Shared Function FileOf(ByVal Doc As DataRow) As String
         Return File.ReadAllText(Path.Combine(CStr(Doc("directory")), CStr(Doc("file_name"))))
     End Function
-
-    ''' <summary>The document copy leaves its folder of fetched files in the site's folder (the SmarTeam home): removed.</summary>
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each Folder In Directory.GetDirectories(Path.Combine(Site.Root, "003_PMS", "src"), "*WebEditor*")
-            Directory.Delete(Folder, True)
-        Next
-    End Sub
 
     <Fact>
     Public Sub ProjectCopyCopiesTheScheduleWithUsersAndPrecedencesThenTheDocumentsThenTheTaskDocumentLinks()

@@ -16,9 +16,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Open().Close()
         End Sub
 
-        Friend Sub Close()
-        End Sub
-
         Private Function Open() As NpgsqlConnection
             Dim conn As New NpgsqlConnection(ConnectionString)
             conn.Open()

@@ -45,7 +45,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
 
         Friend Sub CloseConnection()
-            If Db IsNot Nothing Then Db.Close()
             Db = Nothing
         End Sub
 
