@@ -683,6 +683,8 @@ Module PMS
         ' This relies on Before_Delete_PMSTree having stored the parent ids in the same
         ' session.
         Dim CurParentObj As Interop.SmarTeam.SmApplic.ISmObject = SmSession.ObjectStore.RetrieveObject(CInt(SmSession.GlobalData.Value("M1PAR_CLASS_ID")), CLng(SmSession.GlobalData.Value("M1PAR_OBJECT_ID")))
+        ' The old parent itself is recomputed from the children it keeps, then the levels above it.
+        Recalculateduration(SmSession, CurParentObj, GetDBOwner(SmSession))
         Propagation2(SmSession, CurParentObj, CurParentObj.ClassId)
         Remove_Temp_Record(SmSession)
     End Function

@@ -227,14 +227,21 @@ Public Class HookTests
     End Sub
 
     <Fact>
-    Public Sub UnlinkingATaskHandsItsParentToTheRollUpAndRemovesTheLink()
-        Dim phase As ISmObject = Hang(NewSchedule())
-        Dim task As ISmObject = Hang(phase)
+    Public Sub UnlinkingATaskRemovesTheLinkAndRollsItsOldParentUpFromTheChildrenItKeeps()
+        Dim schedule As ISmObject = NewSchedule()
+        Dim phase As ISmObject = Hang(schedule, "CN_WEIGHT", 100)
+        Dim group As ISmObject = Hang(phase, "CN_WEIGHT", 100)
+        Hang(group, "CN_WEIGHT", 50, "CN_PROGRESS", 100, "CN_PLAN_START", #3/2/2093#, "CN_PLAN_END", #3/6/2093#)
+        Dim task As ISmObject = Hang(group, "CN_WEIGHT", 50, "CN_PLAN_START", #3/2/2093#, "CN_PLAN_END", #3/11/2093#)
+        Assert.Equal(#3/11/2093#, Reread(schedule).Data.Value("CN_PLAN_END"))
 
-        Assert.True(Engine.UnlinkFromParent(phase, task))
+        Assert.True(Engine.UnlinkFromParent(group, task))
 
-        Assert.Equal(CStr(phase.ObjectId), Engine.Session.GlobalData.Value("M1PAR_OBJECT_ID"))
         Assert.Equal(0, task.RetrieveParents(Nothing).Count)
+        For Each level In {Reread(group), Reread(phase), Reread(schedule)}
+            Assert.Equal(#3/6/2093#, level.Data.Value("CN_PLAN_END"))
+            Assert.Equal(50.0, level.Data.ValueAsDouble("CN_PROGRESS"))
+        Next
     End Sub
 
     <Fact>

@@ -316,6 +316,8 @@ Public Class SetWeight
             sq.SelectMode = SelectModeEnum.TransientObjects
 
 
+            ' The parent itself is recomputed from its children's new weights, then the levels above it.
+            PMSModule.Recalculateduration(SmSession, ScheduleObject, PMSModule.GetDBOwner(SmSession))
             ' When propagation returns ERR_GEN for an item that is not of class Schedule, the
             ' handler leaves before the rebind and before any message is shown.
             If PMSModule.Propagation2(SmSession, CType(ScheduleObject, ISmObject), TaskClassId) = ERR_GEN Then

@@ -39,8 +39,9 @@ Public Class WbsCalendarPagesTests
     End Sub
 
     <Fact>
-    Public Sub SetWeightSavesTheChildrensChangedWeights()
+    Public Sub SetWeightSavesTheChildrensChangedWeightsAndRecomputesTheParentsProgress()
         Dim Nodes = ScheduleWith("01", "02")
+        Sql("update tn_pms set cn_progress = 100 where object_id = @p0", Nodes(1).ObjectId)
         Dim Client As New SiteClient
         Dim Opened = Client.Get("SetWeight.aspx", Query(Nodes(0)), SessionSetup.LicenseCheckPassed())
         Assert.Contains("name=""txtWeight_" & Nodes(1).ObjectId & """ value=""50""", Opened.Body)
@@ -50,6 +51,8 @@ Public Class WbsCalendarPagesTests
 
         Assert.Contains("alert('Successfully Saved.');window.close();", Saved.Body)
         Assert.Equal({30.0, 70.5}, {Nodes(1), Nodes(2)}.Select(Function(n) Reread(n).Data.ValueAsDouble("CN_WEIGHT")))
+        ' 30% of the first child's 100 and 70.5% of the second's 0.
+        Assert.Equal(30.0, Reread(Nodes(0)).Data.ValueAsDouble("CN_PROGRESS"))
     End Sub
 
     <Fact>
