@@ -105,7 +105,7 @@ Module ThreadClass
                     For J = 0 To PredTasks.Length - 1
                         ' Both ends are looked up by the WBS text of rows created in this run,
                         ' under the same "A" + WBS keys written when each object was inserted.
-                        If Not Me.AddObjectsList("A" & PredTasks(J)) Is Nothing And Not Me.AddObjectsList("A" & QueryStr) Is Nothing Then
+                        If Me.AddObjectsList.Contains("A" & PredTasks(J)) And Me.AddObjectsList.Contains("A" & QueryStr) Then
                             TaskTask = Me.SmSession.DatabaseConnection
                             ' The sheet carries no relation type, so every dependency read from
                             ' Excel is stored as 'FS'. CN_TASK_ID is the row's own task and

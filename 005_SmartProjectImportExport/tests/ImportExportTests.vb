@@ -13,12 +13,13 @@ Public Class ImportExportTests
         Return Rows("select get_duration(1, @p0, @p1)", Date.Parse(Start), Date.Parse(Finish))(0)
     End Function
 
-    ''' <summary>Two levels with dates, progress, users and predecessors, as ImportExport's Excel import takes them.</summary>
+    ''' <summary>Two levels with dates, progress, users and predecessors, as ImportExport's Excel import takes them; the
+    ''' last row's " 1.1" (a space after the comma) is a code that no row has, which the import skips.</summary>
     Private Shared Function Plan(ByVal User1 As String, ByVal User2 As String) As String()
         Return {"1|Design",
                 "1.1|Requirements|5|2024-03-04|2024-03-08|2024-03-04|2024-03-08|100|" & User1 & "|",
                 "1.2|Drafts|5|2024-03-11|2024-03-15|2024-03-11||50|" & User1 & "," & User2 & "|1.1",
-                "2|Build|1|2024-03-18|2024-03-18|||0|admin|1.2"}
+                "2|Build|1|2024-03-18|2024-03-18|||0|admin|1.2, 1.1"}
     End Function
 
     <Fact>
