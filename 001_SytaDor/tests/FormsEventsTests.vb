@@ -31,8 +31,8 @@ Public Class FormsEventsTests
         Dim h As New Host()
         h.Req("A").SetAttribute("TDMX_NAME", "")
         h.Validate()
-        Dim e = h.Save(False, XdConfirmChoice.xdNo)
-        Assert.Equal({"Name field cannot be left empty!", "/Requirements_Module[1]/Requirement[1.1]/@TDMX_NAME"}, h.DialogRows)
+        Dim e = h.Save(False, h.Saved, XdConfirmChoice.xdNo)
+        Assert.Equal({"Name field cannot be left empty! | /Requirements_Module[1]/Requirement[1.1]/@TDMX_NAME"}, h.DialogRows)
         Assert.Equal("Name field cannot be left be empty!", h.DialogDetail)
         Assert.StartsWith("1 errors in the form, cannot save to ZENMEZO!", Assert.Single(h.Doc.UI.Confirms))
         Assert.True(e.IsCancelled)
@@ -45,7 +45,7 @@ Public Class FormsEventsTests
     Public Sub Save_WithoutErrors_GoesToTheBackEndOnly()
         Dim h As New Host()
         h.Validate()
-        Dim e = h.Save(False, XdConfirmChoice.xdNo)
+        Dim e = h.Save(False, h.Saved, XdConfirmChoice.xdNo)
         Assert.Contains("CHAPTERID=""1.1.1""", File.ReadAllText(h.BackEnd("imported/form.xml")))
         Assert.False(File.Exists(e.FileName))
         Assert.Empty(h.Doc.UI.Confirms)
@@ -55,8 +55,8 @@ Public Class FormsEventsTests
     <Fact>
     Public Sub Changes_SetNeedSync()
         Dim h As New Host()
-        h.Insert(h.Req("A"), "N")
-        h.Change("A1", "TDM_DESCRIPTION", "new")
+        h.Insert(h.Req("A"), h.Requirement("N"))
+        h.Change(h.Req("A1"), "TDM_DESCRIPTION", "new")
         Assert.Equal("BOTH", h.Attr("N", "NEED_SYNC"))
         Assert.Equal("ATTRIBUTES", h.Attr("A1", "NEED_SYNC"))
         ' The events that reach the ancestors' sites flag nothing there.
@@ -68,7 +68,7 @@ Public Class FormsEventsTests
     <Fact>
     Public Sub InsertAndDelete_RenumberTheSiblings()
         Dim h As New Host()
-        h.Insert(h.Req("A"), "N")
+        h.Insert(h.Req("A"), h.Requirement("N"))
         Assert.Equal({"1.1.1", "1.1.2"}, {h.Attr("N", "CHAPTERID"), h.Attr("A1", "CHAPTERID")})
         h.Delete(h.Req("N"))
         Assert.Equal("1.1.1", h.Attr("A1", "CHAPTERID"))
@@ -77,7 +77,7 @@ Public Class FormsEventsTests
     <Fact>
     Public Sub Insert_FillsEmptyAttributesFromTheLookupTable()
         Dim h As New Host()
-        h.Insert(h.Req("A"), "N")
+        h.Insert(h.Req("A"), h.Requirement("N"))
         Assert.Equal({"New", "Medium", "N", ""}, {"STATE", "PRIORITY", "TDMX_NAME", "OBJECT_ID"}.Select(Function(a) h.Attr("N", a)))
     End Sub
 
@@ -131,7 +131,7 @@ Public Class FormsEventsTests
     <Fact>
     Public Sub Insert_RenumbersTheSubtreesOfShiftedSiblings()
         Dim h As New Host()
-        h.Insert(h.Root, "N")
+        h.Insert(h.Root, h.Requirement("N"))
         Assert.Equal({"1.1", "1.2", "1.2.1", "1.3", "1.4"}, {"N", "A", "A1", "B", "C"}.Select(Function(n) h.Attr(n, "CHAPTERID")))
     End Sub
 
@@ -146,7 +146,7 @@ Public Class FormsEventsTests
     Public Sub RichTextChange_FlagsTheFormElementThatHoldsIt()
         Dim h As New Host()
         Dim p = h.Req("A1").FirstChild
-        h.InsertNode(p, h.Root.OwnerDocument.CreateElement("xhtml", "i", "http://www.w3.org/1999/xhtml"), Nothing)
+        h.Insert(p, h.Root.OwnerDocument.CreateElement("xhtml", "i", "http://www.w3.org/1999/xhtml"))
         Assert.Equal("BOTH", h.Attr("A1", "NEED_SYNC"))
         Assert.Equal("", h.Attr("A", "NEED_SYNC"))
     End Sub
@@ -154,9 +154,9 @@ Public Class FormsEventsTests
     <Fact>
     Public Sub AttributeChange_KeepsBOTH_AndIgnoresTheTreesOwnAttributes()
         Dim h As New Host()
-        h.Change("B", "TDM_DESCRIPTION", "new")
-        h.Change("A", "COLLAPSE", "true")
-        h.Change("A", "CHAPTERID", "9")
+        h.Change(h.Req("B"), "TDM_DESCRIPTION", "new")
+        h.Change(h.Req("A"), "COLLAPSE", "true")
+        h.Change(h.Req("A"), "CHAPTERID", "9")
         Assert.Equal("BOTH", h.Attr("B", "NEED_SYNC"))
         Assert.Equal("", h.Attr("A", "NEED_SYNC"))
     End Sub
@@ -164,17 +164,17 @@ Public Class FormsEventsTests
     <Fact>
     Public Sub Change_OfANodeWithoutNeedSync_GivesTheAlert()
         Dim h As New Host()
-        h.Change("C", "TDMX_NAME", "new")
+        h.Change(h.Req("C"), "TDMX_NAME", "new")
         Assert.StartsWith("No NEED_SYNC_ATTR", Assert.Single(h.Doc.UI.Alerts))
     End Sub
 
     <Fact>
     Public Sub Insert_IsJudgedByTheParentsState()
         Dim h As New Host()
-        Dim e = h.Insert(h.Req("C"), "N")
+        Dim e = h.Insert(h.Req("C"), h.Requirement("N"))
         Assert.False(e.ReturnStatus)
         Assert.Equal("Objects in ""Obsolete"" state can't be modified.", e.ReturnMessage)
-        Assert.True(h.Insert(h.Req("A1"), "N").ReturnStatus)
+        Assert.True(h.Insert(h.Req("A1"), h.Requirement("N")).ReturnStatus)
     End Sub
 
     <Fact>
@@ -190,7 +190,7 @@ Public Class FormsEventsTests
         Dim h As New Host()
         h.Req("A").SetAttribute("TDM_DESCRIPTION", "")
         h.Validate()
-        Dim e = h.Save(False, XdConfirmChoice.xdYes)
+        Dim e = h.Save(False, h.Saved, XdConfirmChoice.xdYes)
         Assert.Contains("CHAPTERID=""1.1.1""", File.ReadAllText(e.FileName))
         Assert.False(Directory.Exists(h.BackEnd("imported")))
     End Sub
@@ -199,7 +199,7 @@ Public Class FormsEventsTests
     Public Sub SaveAs_SavesToAFileOnly()
         Dim h As New Host()
         h.Validate()
-        Dim e = h.Save(True, XdConfirmChoice.xdNo)
+        Dim e = h.Save(True, h.Saved, XdConfirmChoice.xdNo)
         Assert.True(File.Exists(e.FileName))
         Assert.False(Directory.Exists(h.BackEnd("imported")))
     End Sub
