@@ -22,6 +22,10 @@ create table tn_projects (
   cn_comment        varchar(2000),
   cn_project_comnt  varchar(2000)
 );
+-- The code joins the Projects table to the table of the leaf class (PRJ_LEAF_CLASS) to keep the projects and
+-- leave the project groups out (ProjectList, ProjectStat, ProjectBasicInfo), so class "Project" holds its rows
+-- of tn_projects through a view of its own (a simple view: the stand-in writes through it).
+create view tn_project as select * from tn_projects where class_id = 102;
 
 -- PMS: the super class of schedules and tasks (PMS_CLASS), one table for both. PMS_ID cn_pms_id,
 -- PMS_NAME cn_pms_name. A negative CN_PROJECT_ID / CN_REF_PMS_ID means "not set yet" to the hooks.
@@ -77,7 +81,7 @@ create table tn_documents (
   tdm_description   varchar(250),
   cn_doc_prjcode    varchar(50),
   cn_doc_prjname    varchar(250),
-  file_name         varchar(250),
+  file_name         varchar(250) default '',    -- empty without a file: the document copy compares it with ""
   cad_ref_file_name varchar(250),
   directory         varchar(250),
   file_type         integer,                    -- a row of tn_file_type
@@ -101,7 +105,8 @@ create table tdmx_admin_setting (
 -- Link tables: left / parent side 1, right / child side 2. The tree links also name their sides
 -- PAR_ / SON_, as the code's SQL reads them (the stand-in writes both).
 create table tn_usr_prj_rel  (class_id integer not null, object_id integer primary key, class_id1 integer, object_id1 integer, class_id2 integer, object_id2 integer,
-                              cn_link_type integer);           -- a row of tn_link_type
+                              cn_link_type integer default 0); -- a row of tn_link_type; 0: no type yet, until
+                                                               -- SetParticipants compares it with the role it gives
 create table tn_pms_prj_rel  (class_id integer not null, object_id integer primary key, class_id1 integer, object_id1 integer, class_id2 integer, object_id2 integer);
 create table tn_pms_doc_rel  (class_id integer not null, object_id integer primary key, class_id1 integer, object_id1 integer, class_id2 integer, object_id2 integer,
                               cn_weight numeric default 0);
@@ -191,7 +196,7 @@ alter table users
 insert into sm_class (class_id, class_name, table_name, super_class_id, class_kind, hierarchical) values
   (100, 'Projects', 'tn_projects', null, 'OBJECT', false),
   (101, 'Project Group', 'tn_projects', 100, 'OBJECT', false),
-  (102, 'Project', 'tn_projects', 100, 'OBJECT', false),
+  (102, 'Project', 'tn_project', 100, 'OBJECT', false),
   (110, 'PMS', 'tn_pms', null, 'OBJECT', false),
   (111, 'Schedule', 'tn_schedule', 110, 'OBJECT', false),
   (112, 'Task', 'tn_pms', 110, 'OBJECT', false),
@@ -327,21 +332,3 @@ language sql stable as $$
   select count(distinct cn_task_id)::integer from t where cn_reltask_id = p_next
 $$;
 
--- ---------------------------------------------------------------------------------------------------------
--- Issue 8 (ProjectList, ProjectStat, ProjectBasicInfo): the code joins the Projects table to the table of the
--- leaf class (PRJ_LEAF_CLASS) to keep the projects and leave the project groups out, so class "Project" holds
--- its rows of tn_projects through a view of its own (a simple view: the stand-in writes through it).
-create view tn_project as select * from tn_projects where class_id = 102;
-update sm_class set table_name = 'tn_project' where class_id = 102;
-
--- ---------------------------------------------------------------------------------------------------------
--- Issue 9 (SetParticipants): a new project-user link has no type until the page compares it with the role it
--- gives (CN_LINK_TYPE <> the role's lookup id) and sets it; 0 is "no type yet" (no lookup row has it).
-alter table tn_usr_prj_rel alter cn_link_type set default 0;
--- (ProjectCopy, BuildDocDefaultStructure) a document without a file has an empty file name, which the copy
--- compares with "" before it fetches a file from the vault.
-alter table tn_documents alter file_name set default '';
--- Issue 8 (UserSearch, UserSearchForResource): their division lists read an empty division as one blank
--- (decode(length(user_division),1,'Others',user_division)), so a user without a division holds ' '.
-alter table users alter column user_division set default ' ';
-update users set user_division = ' ' where user_division is null;

@@ -208,6 +208,15 @@ Public Class HookEngine
         Return user
     End Function
 
+    ''' <summary>The number a count query (its column N) gives, with values for @p0, @p1 ...</summary>
+    Public Function Count(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
+        Dim rows As New SmRecordList
+        Dim queryId As Long
+        Session.DatabaseConnection.OpenQuery(sql, values, SelectModeEnum.stQueryOnData, queryId)
+        Session.DatabaseConnection.AppendRecordFromDBCursor(queryId, rows)
+        Return CInt(rows.Value("N", 0))
+    End Function
+
     ''' <summary>Assigns the user to the task with that share in percent, as the product's assignment page does.</summary>
     Public Sub Assign(ByVal task As ISmObject, ByVal user As ISmObject, ByVal share As Double)
         Session.DatabaseConnection.ExecSQL("insert into pms_taskuser (cn_task_id, cn_reluser_id, cn_prate, cn_delegate) values (@p0, @p1, @p2, 'N')", task.ObjectId, user.ObjectId, share)

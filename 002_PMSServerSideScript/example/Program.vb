@@ -21,15 +21,6 @@ Module Program
         Console.WriteLine(text)
     End Sub
 
-    ''' <summary>The number a count query (its column N) gives, with values for @p0, @p1 ...</summary>
-    Private Function Count(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
-        Dim rows As New SmRecordList
-        Dim queryId As Long
-        Engine.Session.DatabaseConnection.OpenQuery(sql, values, SelectModeEnum.stQueryOnData, queryId)
-        Engine.Session.DatabaseConnection.AppendRecordFromDBCursor(queryId, rows)
-        Return CInt(rows.Value("N", 0))
-    End Function
-
     Private Function Parents(ByVal obj As ISmObject) As String
         Dim list As ISmObjects = obj.RetrieveParents(Nothing)
         Dim names As New List(Of String)
@@ -46,7 +37,7 @@ Module Program
     Sub Main()
         Dim run As String = Date.Now.ToString("HHmmss")
         Dim behavior As ISmBehavior
-        Console.WriteLine("11. Login (After_OnLogin) of the engine's user, admin, in no group:")
+        Console.WriteLine("1. Login (After_OnLogin) of the engine's user, admin, in no group:")
         Engine = New HookEngine("admin", "admin")
         behavior = Engine.Session.ObjectStore.DefaultBehavior
         Console.WriteLine("  GROUP_ROLE=" & CStr(Engine.Session.Engine.GlobalData.Value("GROUP_ROLE")))
@@ -58,7 +49,7 @@ Module Program
 
         Dim project As ISmObject = Engine.Add("Project", "TDM_ID", "PRJ-" & run, "CN_PROJECT_NO", "PRJ-" & run, "CN_PROJECT_NM", "Example project")
 
-        Console.WriteLine("1. Add a schedule (Before/After_Add_PMS) to the project:")
+        Console.WriteLine("2. Add a schedule (Before/After_Add_PMS) to the project:")
         Dim schedule As ISmObject = Engine.Add("Schedule", "CN_PMS_ID", NewId(), "CN_PMS_NAME", "typed name", "CN_PROJECT_ID", project.ObjectId, "CN_ADDITIONAL_COST", 1000)
         project.LinkOneLevelEx(0, schedule, Nothing, behavior)
         Show("schedule " & schedule.ObjectId, schedule, "CN_PMS_NAME", "CN_COST", "CN_REF_PMS_ID", "CN_PROJECT_ID")
@@ -83,7 +74,7 @@ Module Program
         Engine.Assign(spec, lee, 50)
         Engine.Assign(code, lee, 100)
 
-        Console.WriteLine("2. Update a task (Before_Update_PMS): end before start")
+        Console.WriteLine("3. Update a task (Before_Update_PMS): end before start")
         Engine.Update(spec, "CN_PLAN_START", #3/8/2024#, "CN_PLAN_END", #3/4/2024#)
         Show("Spec", spec, "CN_PLAN_START", "CN_PLAN_END")
         Console.WriteLine("   progress 50 with actual dates 4 to 7 March, then the same dates again (kim 200/day, lee 300/day, 50% each):")
@@ -92,20 +83,20 @@ Module Program
         Engine.Update(spec, "CN_RESULT_START", #3/4/2024#, "CN_RESULT_END", #3/7/2024#)
         Show("Spec", spec, "CN_TERM", "CN_PROGRESS", "CN_LABOR_COST", "CN_COST")
 
-        Console.WriteLine("3. Roll-up after that update (After_Update_Task):")
+        Console.WriteLine("4. Roll-up after that update (After_Update_Task):")
         For Each t In {design, schedule}
             Show(CStr(t.Data.Value("CN_PMS_NAME")), t, "CN_PLAN_START", "CN_PLAN_END", "CN_RESULT_START", "CN_RESULT_END", "CN_TERM", "CN_PROGRESS")
         Next
         Show("schedule, phase 01", schedule, "CN_PLAN_PL_S", "CN_PLAN_PL_E", "CN_ACTUAL_PL_S", "CN_ACTUAL_PL_E")
 
-        Console.WriteLine("4. Update the schedule (After_Update_Schedule): another project for the whole tree:")
+        Console.WriteLine("5. Update the schedule (After_Update_Schedule): another project for the whole tree:")
         Dim project2 As ISmObject = Engine.Add("Project", "TDM_ID", "PRJ2-" & run, "CN_PROJECT_NM", "Second project")
         Engine.Update(schedule, "CN_PROJECT_ID", project2.ObjectId)
         For Each t In {schedule, design, spec, review, build, code}
             Show(CStr(t.Data.Value("CN_PMS_NAME")), t, "CN_PROJECT_ID", "CN_REF_PMS_ID")
         Next
 
-        Console.WriteLine("7. WBS links: a second schedule (no project yet), a released and an obsolete phase:")
+        Console.WriteLine("6. WBS links: a second schedule (no project yet), a released and an obsolete phase:")
         Dim other As ISmObject = Engine.Add("Schedule", "CN_PMS_ID", NewId())
         Dim released As ISmObject = Engine.Add("Task", "CN_PMS_ID", NewId(), "CN_PMS_NAME", "Released phase", "STATE", 3, "CN_PROJECT_ID", project.ObjectId)
         Dim obsolete As ISmObject = Engine.Add("Task", "CN_PMS_ID", NewId(), "CN_PMS_NAME", "Obsolete phase", "STATE", 4, "CN_PROJECT_ID", project.ObjectId)
@@ -123,11 +114,11 @@ Module Program
         Console.WriteLine("  Code's parents: " & Parents(code) & "; M1PAR_OBJECT_ID=" & CStr(Engine.Session.GlobalData.Value("M1PAR_OBJECT_ID")) & " (Build " & build.ObjectId & ")")
         Engine.LinkToParent(build, code)
 
-        Console.WriteLine("8. Rename the project (After_Update_Pjt):")
+        Console.WriteLine("7. Rename the project (After_Update_Pjt):")
         Engine.Update(project, "CN_PROJECT_NM", "Example project, renamed")
         Show("schedule", schedule, "CN_PMS_NAME")
 
-        Console.WriteLine("9. Release documents linked to tasks (After_Release_Doc, SPW_After_Release_Doc):")
+        Console.WriteLine("8. Release documents linked to tasks (After_Release_Doc, SPW_After_Release_Doc):")
         Dim docRel As Integer = Engine.Session.MetaInfo.SmClassByName("PMS Documents Relation").ClassId
         Dim drawing As ISmObject = Engine.Add("Document", "TDM_ID", "DOC-A-" & run, "TDM_DESCRIPTION", "Spec drawing")
         Dim notes As ISmObject = Engine.Add("Document", "TDM_ID", "DOC-B-" & run, "TDM_DESCRIPTION", "Spec notes")
@@ -142,25 +133,25 @@ Module Program
         Show("Code", code, "CN_PROGRESS", "CN_RESULT_START", "CN_RESULT_END", "CN_TERM", "CN_LABOR_COST", "CN_COST")
         Show("Build", build, "CN_RESULT_START", "CN_RESULT_END", "CN_PROGRESS")
 
-        Console.WriteLine("10. A flow process on the drawing (OnSendBefore/OnSendAfter); Spec's documents: drawing 30, notes 40:")
+        Console.WriteLine("9. A flow process on the drawing (OnSendBefore/OnSendAfter); Spec's documents: drawing 30, notes 40:")
         Dim process As ISmObject = Engine.NewProcess("Drawing approval " & run, drawing, "Start", "Check", "Approve", "Release")
         Dim shown As Action = Sub() Show("Spec", spec, "CN_PROGRESS", "CN_RESULT_START", "CN_RESULT_END")
         Engine.Send(process, shown)
         Engine.Send(process, shown)
 
-        Console.WriteLine("6. Lifecycle: a new revision of Spec (Before/After_LifeCycle_PMS), then the old one again:")
+        Console.WriteLine("10. Lifecycle: a new revision of Spec (Before/After_LifeCycle_PMS), then the old one again:")
         Dim spec2 As ISmObject = Engine.NewRevision(spec)
         Show("Spec's new revision", spec2, "REVISION", "PAR_REVISION", "CN_PMS_ID")
-        Console.WriteLine("  its assignments: " & Count("select count(*) n from pms_taskuser where cn_task_id = @p0", spec2.ObjectId))
+        Console.WriteLine("  its assignments: " & Engine.Count("select count(*) n from pms_taskuser where cn_task_id = @p0", spec2.ObjectId))
         Engine.NewRevision(spec)
 
-        Console.WriteLine("5. Delete the first schedule (Instead_Delete_PMS) with its tree, assignments and precedences:")
+        Console.WriteLine("11. Delete the first schedule (Instead_Delete_PMS) with its tree, assignments and precedences:")
         Engine.Session.DatabaseConnection.ExecSQL("insert into pms_prectask (cn_task_id, cn_reltask_id, cn_relation) values (@p0, @p1, 'FS')", review.ObjectId, spec.ObjectId)
         Dim ids() As Integer = {schedule.ObjectId, design.ObjectId, spec.ObjectId, review.ObjectId, build.ObjectId, code.ObjectId}
-        Dim counts As Func(Of String) = Function() "objects " & Count("select count(*) n from tn_pms where object_id = any (@p0)", ids) &
-                                                   ", assignments " & Count("select count(*) n from pms_taskuser where cn_task_id = any (@p0)", ids) &
-                                                   ", precedences " & Count("select count(*) n from pms_prectask where cn_task_id = any (@p0)", ids) &
-                                                   ", tree links " & Count("select count(*) n from pms_tree where par_object_id = any (@p0) or son_object_id = any (@p0)", ids)
+        Dim counts As Func(Of String) = Function() "objects " & Engine.Count("select count(*) n from tn_pms where object_id = any (@p0)", ids) &
+                                                   ", assignments " & Engine.Count("select count(*) n from pms_taskuser where cn_task_id = any (@p0)", ids) &
+                                                   ", precedences " & Engine.Count("select count(*) n from pms_prectask where cn_task_id = any (@p0)", ids) &
+                                                   ", tree links " & Engine.Count("select count(*) n from pms_tree where par_object_id = any (@p0) or son_object_id = any (@p0)", ids)
         Console.WriteLine("  before: " & counts())
         Engine.Delete(schedule)
         Console.WriteLine("  after: " & counts())

@@ -126,7 +126,7 @@ Module Workflow
     ''' <summary>
     ''' Runs only for RTP_CONTINUE responses. Each linked document contributes 0.25 of its link
     ''' weight when the working node is named "Start" and nothing otherwise. The result is written
-    ''' to CN_PROGRESS, the item is saved, and Propagation3 is called for it.
+    ''' to CN_PROGRESS, the item is saved, and Propagation2 rolls it up.
     ''' </summary>
     Public Function OnSendAfter(ByVal FlowSession As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowSession, ByVal FlowProcess As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess, ByVal Node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmNode, ByVal Response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Try

@@ -14,14 +14,6 @@ Public Class HookTests
         Return Engine.Session.ObjectStore.RetrieveObject(obj.ClassId, obj.ObjectId)
     End Function
 
-    Private Shared Function Count(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
-        Dim rows As New SmRecordList
-        Dim queryId As Long
-        Engine.Session.DatabaseConnection.OpenQuery(sql, values, SelectModeEnum.stQueryOnData, queryId)
-        Engine.Session.DatabaseConnection.AppendRecordFromDBCursor(queryId, rows)
-        Return CInt(rows.Value("N", 0))
-    End Function
-
     ''' <summary>A schedule added to a project of its own.</summary>
     Private Shared Function NewSchedule(Optional ByRef project As ISmObject = Nothing) As ISmObject
         project = Engine.Add("Project", "CN_PROJECT_NO", Unique("P"), "CN_PROJECT_NM", Unique("Project "))
@@ -152,10 +144,10 @@ Public Class HookTests
 
         Assert.True(Engine.Delete(schedule))
 
-        Assert.Equal(0, Count("select count(*) n from tn_pms where object_id = any (@p0)", ids))
-        Assert.Equal(0, Count("select count(*) n from pms_taskuser where cn_task_id = any (@p0)", ids))
-        Assert.Equal(0, Count("select count(*) n from pms_prectask where cn_task_id = any (@p0) or cn_reltask_id = any (@p0)", ids))
-        Assert.Equal(0, Count("select count(*) n from pms_tree where par_object_id = any (@p0) or son_object_id = any (@p0)", ids))
+        Assert.Equal(0, Engine.Count("select count(*) n from tn_pms where object_id = any (@p0)", ids))
+        Assert.Equal(0, Engine.Count("select count(*) n from pms_taskuser where cn_task_id = any (@p0)", ids))
+        Assert.Equal(0, Engine.Count("select count(*) n from pms_prectask where cn_task_id = any (@p0) or cn_reltask_id = any (@p0)", ids))
+        Assert.Equal(0, Engine.Count("select count(*) n from pms_tree where par_object_id = any (@p0) or son_object_id = any (@p0)", ids))
     End Sub
 
     <Fact>
@@ -179,7 +171,7 @@ Public Class HookTests
         Dim revision As ISmObject = Engine.NewRevision(task)
 
         Assert.Equal("b", revision.Data.Value("REVISION"))
-        Assert.Equal(2, Count("select count(*) n from pms_taskuser where cn_task_id = @p0", revision.ObjectId))
+        Assert.Equal(2, Engine.Count("select count(*) n from pms_taskuser where cn_task_id = @p0", revision.ObjectId))
         Assert.Null(Engine.NewRevision(task))
         Assert.Equal("Current object is not last revision. Please check revision.", Engine.Refusal)
     End Sub

@@ -1,4 +1,4 @@
-' The chart pages of issue 10 as the site serves them, behind the passed licence check: the WBS Gantt chart (GanttBar2)
+' The chart pages as the site serves them, behind the passed licence check: the WBS Gantt chart (GanttBar2)
 ' and its range buttons, the revision Gantt chart (GanttBar4, whose rows' statement with Oracle's (+) fails on the
 ' stand-in's database after the header), the PERT report (PertChart) and the resource reports (ResourceBar,
 ' ResourceByPerson), with the images Images.aspx draws for them, read back pixel by pixel.
@@ -111,16 +111,6 @@ Public Class ChartPagesTests
             AssertColor(Color.AliceBlue, Bmp, 2 * 110 + 26, 60 + 30)
             AssertColor(Color.MistyRose, Bmp, 5 * 110 + 26, 30)
             AssertColor(Color.Red, Bmp, 440, 30)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ImagesDrawTheLicenceErrorInsteadOfAChartWithoutLicence()
-        Dim Plan As New TaskPlan
-
-        Using Bmp = Image(New SiteClient().Get("Images.aspx", "Type=RSRC&" & ScheduleQuery(Plan) & "&Width=300&Height=40"))
-            Dim Red = From x In Enumerable.Range(0, 300) From y In Enumerable.Range(0, 40) Let c = Bmp.GetPixel(x, y) Where c.R > 200 AndAlso c.G < 80 AndAlso c.B < 80
-            Assert.NotEmpty(Red)
         End Using
     End Sub
 

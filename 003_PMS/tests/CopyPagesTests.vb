@@ -1,4 +1,4 @@
-' The copy pages of issue 9 as the site serves them: ProjectCopy (schedules, tasks, their users and precedences, then
+' The copy pages as the site serves them: ProjectCopy (schedules, tasks, their users and precedences, then
 ' documents, then the task-document links), WBSCopy (the WBS alone) and BuildDocDefaultStructure (the document tree,
 ' files through the vault), each behind the passed licence check.
 Imports System.IO
@@ -7,7 +7,7 @@ Imports Npgsql
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports Xunit
 
-''' <summary>Rows the tests of issue 9 read back.</summary>
+''' <summary>Rows the copy tests read back.</summary>
 Friend Module PageRows
     ''' <summary>The rows of a select with values for @p0, @p1 ...</summary>
     Friend Function Query(ByVal Statement As String, ByVal ParamArray Values() As Object) As DataTable

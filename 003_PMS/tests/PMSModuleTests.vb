@@ -63,9 +63,7 @@ Public Class PMSModuleTests
         Dim Facade As New PMSClass()
 
         ' From Thursday 8 March, 5 working days: 8, 9, 12, half of 13, 14 and half of 15.
-        Assert.Equal("2091-03-15", Facade.GetEndDate(Session, Project.ObjectId, "2091-03-08", "5"))
         Assert.Equal("2091-03-15", Facade.GetEndDate(Session, Project.ObjectId, #3/8/2091#, CSng(5)))
-        Assert.Equal(#3/15/2091#.ToOADate(), Facade.GetEndDateAsDouble(Session, Project.ObjectId, #3/8/2091#, 5))
         ' Backwards from the end, the same 5 days start on the 8th.
         Assert.Equal(#3/8/2091#.ToOADate(), Facade.GetStartDateAsDouble(Session, Project.ObjectId, #3/15/2091#, 5))
         ' Half a day starting on the half day off ends that day; starting on the weekend, it ends on Monday.

@@ -1,4 +1,4 @@
-' The participant pages of issue 9 as the site serves them: SetParticipants (a project's managers, leaders and
+' The participant pages as the site serves them: SetParticipants (a project's managers, leaders and
 ' engineers), DelParticipant (a participant's task assignments in a project) and AssignEngineer (a task's engineers,
 ' their shares and the cost), behind the passed licence check.
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic

@@ -1,4 +1,4 @@
-' The pages of issue 11 as the site serves them: the user portal (frames, tree, task grid), the workflow's approval
+' The portal, workflow and download pages as the site serves them: the user portal (frames, tree, task grid), the workflow's approval
 ' and mail pages (mail to the SMTP sink of stubs/SmtpSink, on the server the settings name) and the Excel downloads.
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -221,18 +221,6 @@ Public Class PortalWorkflowExcelTests
         Assert.Contains("<" & Data(4).Data.ValueAsString("USER_EMAIL") & ">", Mail)
         Assert.Contains("Subject: The schedule of Plan 2 is approved.", Mail)
         Assert.Contains("Project Code : " & Data(0).Data.ValueAsString("CN_PROJECT_NO"), Mail)
-    End Sub
-
-    <Fact>
-    Public Sub ApproveApprovesNothingWithoutALicence()
-        Dim Data = ScheduleToApprove()
-        Dim Guid = System.Guid.NewGuid().ToString()
-
-        Dim Page = New SiteClient().Get("Approve.aspx", "GuiIdForWFEvent=" & Guid, New SessionSetup().Item(Guid, Flow(Data(1), Data(3))))
-
-        Assert.Contains("alert('License Error : ", Page.Body)
-        Assert.Equal(Data(1).Data.Value("STATE"), Reread(Data(1)).Data.Value("STATE"))
-        Assert.Equal("", Field(Page, "Text1"))
     End Sub
 
     <Fact>

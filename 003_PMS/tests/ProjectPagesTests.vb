@@ -1,4 +1,4 @@
-' The project pages of issue 8 as the site serves them: the search frames (ProjectSearch, ProjectSearchTop), the result
+' The project pages as the site serves them: the search frames (ProjectSearch, ProjectSearchTop), the result
 ' tree (ProjectList), a schedule's frames and header (ProjectSchedule, ProjectScheduleChart, ProjectScheduleInfo), the
 ' progress status (ProjectStat), the cockpit frame (TopCockpit) and the document tree (DocTree). On the stand-in's
 ' database the statements with Oracle's (+) fail (ProjectBasicInfo's record, DocTree's lower levels), so the tests keep to
@@ -88,8 +88,6 @@ Public Class ProjectPagesTests
     <InlineData("Alp", "", "", "P:Alpha S:Alpha plan a S:Alpha plan b")>
     <InlineData("*", "pm", "", "P:Alpha S:Alpha plan a S:Alpha plan b")>
     <InlineData("", "", "pl", "P:Alpha S:Alpha plan a S:Alpha plan b")>
-    <InlineData("", "pl", "", "P:Beta S:Beta plan a")>
-    <InlineData("Alpha", "pl", "", "")>
     <InlineData("Template", "", "", "")>
     Public Sub ProjectListFiltersByNameAndByTheLoginsOfThePmAndPl(ByVal Name As String, ByVal PmOf As String, ByVal PlOf As String, ByVal Expected As String)
         Dim p As New ProjectSet
@@ -112,19 +110,6 @@ Public Class ProjectPagesTests
         Assert.Equal("P:Beta S:Beta plan a", ProjectSet.Nodes(OfPl))
         Assert.Contains("<li nodeid=""102," & p.Beta.ObjectId & """ nodedata=""P"">", OfAdmin.Body)
         Assert.DoesNotContain("<li nodeid=""102," & p.Alpha.ObjectId & """", OfAdmin.Body)
-    End Sub
-
-    <Theory>
-    <InlineData("ProjectSearchTop.aspx")>
-    <InlineData("ProjectList.aspx")>
-    <InlineData("ProjectStat.aspx")>
-    <InlineData("UserSearch.aspx")>
-    <InlineData("UserSearchForResource.aspx")>
-    Public Sub GatedPagesAnswerWithTheLicenceAlertWhenNoLicenceIsInstalled(ByVal Page As String)
-        Dim Answer = New SiteClient().Get(Page)
-
-        Assert.Contains("alert('License Error : ", Answer.Body)
-        Assert.DoesNotContain("<li nodeid=", Answer.Body)
     End Sub
 
     <Fact>

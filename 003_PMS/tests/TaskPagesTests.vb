@@ -1,4 +1,4 @@
-' The task pages of issue 10 as the site serves them: the task sheet (TaskAttrib), its location dialog (TaskInfoCall,
+' The task pages as the site serves them: the task sheet (TaskAttrib), its location dialog (TaskInfoCall,
 ' TaskInfo), the frame page (TaskSetting), the search dialogs for deliverables and sub-projects (TaskLinkOutput,
 ' TaskLinkSubProject), the sub-project and deliverable lists (Pms_Outputs_SubProject, RetrieveOutputs) and the
 ' precedence legend (PrecRelation). On the stand-in's database the statements with Oracle's (+), ROWNUM and CONNECT BY

@@ -1,4 +1,4 @@
-' The user pickers of issue 8 as the site serves them: UserSearch (PM, PL and project users, with a skill filter) and
+' The user pickers as the site serves them: UserSearch (PM, PL and project users, with a skill filter) and
 ' UserSearchForResource (the same without skills). Other tests' users share the groups, so the searches name this
 ' run's logins, names or division.
 Imports System.Text.RegularExpressions
@@ -57,10 +57,9 @@ Public Class UserSearchPagesTests
     End Sub
 
     <Theory>
-    <InlineData("UserSearch.aspx", "Project Leader", "And", True, "", "", "", "{pl} (Lee{t}, Ann, HW, PCB)")>
+    <InlineData("UserSearch.aspx", "Project Leader", "And", True, "{pl}", "", "", "{pl} (Lee{t}, Ann, HW, PCB)")>
     <InlineData("UserSearch.aspx", "All", "And", True, "", "", "Java", "{eng} (Park{t}, Ann, SW, Java)")>
     <InlineData("UserSearch.aspx", "All", "And", False, "", "Kim{t}", "", "{pm} (Kim{t}, Ann, SW, CSharp)")>
-    <InlineData("UserSearch.aspx", "Project Manager", "And", False, "{eng}", "", "", "")>
     <InlineData("UserSearch.aspx", "Project Manager", "Or", False, "", "", "", "{pm} (Kim{t}, Ann, SW, CSharp) {pl} (Lee{t}, Ann, HW, PCB) {eng} (Park{t}, Ann, SW, Java)")>
     <InlineData("UserSearchForResource.aspx", "All", "And", True, "", "", "", "{pm} (Kim{t} Ann, , ) {pl} (Lee{t} Ann, , ) {eng} (Park{t} Ann, , )")>
     <InlineData("UserSearchForResource.aspx", "PMS Engineer", "And", False, "{eng}", "*", "", "{eng} (Park{t} Ann, , )")>

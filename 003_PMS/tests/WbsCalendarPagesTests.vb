@@ -1,4 +1,4 @@
-' The WBS and calendar pages of issue 9 as the site serves them: WBSOrderChange (renumbering a node's children and
+' The WBS and calendar pages as the site serves them: WBSOrderChange (renumbering a node's children and
 ' their descendants), SetWeight (the children's weights), WorkCalendar (the off days of every project) and the
 ' calendar pop-ups DatePicker, PopupCalendar and PopupCalendar2, behind the passed licence check where it gates them.
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic

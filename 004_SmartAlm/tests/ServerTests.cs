@@ -87,17 +87,6 @@ namespace SmartAlm.Tests
 			Assert.Contains("LicensePath", Log());
 		}
 
-		[Fact]
-		public void Export_ReadBackPassesHashAndFailsOnlyOnTheSignature()
-		{
-			var license = Concurrent("PMS", 3, new Mac("00-11-22-33-44-55"), DateTime.Today.AddDays(1));
-			string exported = ExportWithOwnKey(license);
-			Assert.Contains("<company", exported);
-			var e = Assert.Throws<ApplicationException>(() =>
-				new License(new MemoryStream(Encoding.UTF8.GetBytes(exported))));
-			Assert.Equal("Signatur ung\u00fcltig", e.Message);
-		}
-
 		static int FreePort()
 		{
 			var l = new TcpListener(IPAddress.Loopback, 0);

@@ -375,17 +375,11 @@ Namespace Microsoft.Office.Interop.MSProject
             End Set
         End Property
 
-        ''' <summary>The assigned resources' names, comma-separated; set, the assignments become that list.</summary>
-        Public Property ResourceNames As String
+        ''' <summary>The assigned resources' names, comma-separated.</summary>
+        Public ReadOnly Property ResourceNames As String
             Get
                 Return String.Join(",", Assigned.Select(Function(Person) Person.Name))
             End Get
-            Set(ByVal value As String)
-                Assigned.Clear()
-                For Each Each1 As String In value.Split(","c).Where(Function(Name) Name <> "")
-                    Resources.Add(Each1)
-                Next
-            End Set
         End Property
 
         Public ReadOnly Property Resources As Resources

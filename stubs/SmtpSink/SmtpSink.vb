@@ -93,11 +93,8 @@ Public Class SmtpSink
         End Using
     End Sub
 
-    ' Written under another name first, so a reader of the folder never sees half a message.
     Private Sub Keep(ByVal Message As String)
-        Dim Name As String = Path.Combine(Folder, Date.Now.ToString("yyyyMMdd-HHmmss-fff") & "-" & Interlocked.Increment(Count))
-        File.WriteAllText(Name & ".tmp", Message, Wire)
-        File.Move(Name & ".tmp", Name & ".eml")
+        File.WriteAllText(Path.Combine(Folder, Date.Now.ToString("yyyyMMdd-HHmmss-fff") & "-" & Interlocked.Increment(Count) & ".eml"), Message, Wire)
     End Sub
 
     Public Shared Sub Main(ByVal Args() As String)

@@ -13,9 +13,6 @@ Namespace SmarTeam.Std.SystemConfiguration.Service.Client
 
     Partial Public Class ConfigurationHelper
         Public Const FileName As String = "Ds.Bpc.SmartProject.config"
-        Private Shared Cache As Dictionary(Of String, String)
-        Private Shared CachePath As String
-        Private Shared CacheTime As Date
 
         ''' <summary>The settings seen by that user, site, application and database (all see the same file).</summary>
         Public Function Create(ByVal userId As String, ByVal siteId As String, ByVal applicationName As String, ByVal databaseId As String, ByVal extra As String) As SmConfiguration
@@ -39,24 +36,17 @@ Namespace SmarTeam.Std.SystemConfiguration.Service.Client
         End Function
 
         Private Shared Function Load() As Dictionary(Of String, String)
-            Dim file = FindFile()
-            SyncLock GetType(ConfigurationHelper)
-                If Cache IsNot Nothing AndAlso CachePath = file AndAlso CacheTime = IO.File.GetLastWriteTimeUtc(file) Then Return Cache
-                Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                Dim doc As New XmlDocument
-                doc.Load(file)
-                For Each el As XmlElement In doc.SelectNodes("//*")
-                    If el.HasAttribute("key") AndAlso el.HasAttribute("value") Then
-                        values(el.GetAttribute("key")) = el.GetAttribute("value")
-                    ElseIf Not el.HasChildNodes OrElse (el.ChildNodes.Count = 1 AndAlso el.FirstChild.NodeType = XmlNodeType.Text) Then
-                        If el.InnerText <> "" Then values(el.LocalName) = el.InnerText
-                    End If
-                Next
-                Cache = values
-                CachePath = file
-                CacheTime = IO.File.GetLastWriteTimeUtc(file)
-                Return values
-            End SyncLock
+            Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            Dim doc As New XmlDocument
+            doc.Load(FindFile())
+            For Each el As XmlElement In doc.SelectNodes("//*")
+                If el.HasAttribute("key") AndAlso el.HasAttribute("value") Then
+                    values(el.GetAttribute("key")) = el.GetAttribute("value")
+                ElseIf Not el.HasChildNodes OrElse (el.ChildNodes.Count = 1 AndAlso el.FirstChild.NodeType = XmlNodeType.Text) Then
+                    If el.InnerText <> "" Then values(el.LocalName) = el.InnerText
+                End If
+            Next
+            Return values
         End Function
     End Class
 

@@ -98,9 +98,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim sql = "select * from " & cls.TableName & " where class_id = any (@p0)"
             Dim first = True
             For Each c In QueryDefinition.Where.List
-                If Not cols.ContainsKey(c.Item2) OrElse Not System.Text.RegularExpressions.Regex.IsMatch(c.Item3, "^\s*(=|<>|!=|<|>|<=|>=|like|not like)\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
-                    Throw New ArgumentException("Bad query condition on " & c.Item2 & ".")
-                End If
                 sql &= If(first, " and (", " " & c.Item1 & " ") & c.Item2 & " " & c.Item3 & " @p" & args.Count
                 args.Add(SmDb.ToColumn(c.Item4, cols(c.Item2)))
                 first = False

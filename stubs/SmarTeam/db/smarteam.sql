@@ -84,7 +84,7 @@ create table users (
   first_name     varchar(50),
   last_name      varchar(50),
   user_title     varchar(50),
-  user_division  varchar(100),
+  user_division  varchar(100) default ' ',      -- one blank for none, which the division lists show as 'Others'
   user_phone     varchar(50),
   user_email     varchar(100),
   user_admin     boolean not null default false
