@@ -16,7 +16,7 @@ Module Program
         For Each name In names
             Dim v As Object = fresh.Data.Value(name)
             If TypeOf v Is Date Then v = CDate(v).ToString("yyyy-MM-dd")
-            text &= " " & name & "=" & If(IsDBNull(v), "null", CStr(v))
+            text &= " " & name & "=" & If(v Is Nothing, "null", CStr(v))
         Next
         Console.WriteLine(text)
     End Sub

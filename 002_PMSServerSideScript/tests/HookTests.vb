@@ -91,6 +91,16 @@ Public Class HookTests
     End Sub
 
     <Fact>
+    Public Sub ATaskNotStartedTakesANewPlanEnd()
+        Dim task As ISmObject = Hang(NewSchedule(), "CN_PLAN_START", #3/2/2093#, "CN_PLAN_END", #3/4/2093#)
+
+        Assert.True(Engine.Update(task, "CN_PLAN_END", #3/6/2093#))
+
+        Assert.Equal(#3/6/2093#, task.Data.Value("CN_PLAN_END"))
+        Assert.Equal(5.0, task.Data.ValueAsDouble("CN_TERM"))
+    End Sub
+
+    <Fact>
     Public Sub CostTakesTheStoredProgressAndNoNegativeAdditionalCost()
         Dim task As ISmObject = Hang(NewSchedule(), "CN_PROGRESS", 40, "CN_PLAN_START", #3/2/2093#, "CN_PLAN_END", #3/3/2093#)
         Engine.Assign(task, NewUser(100), 100)

@@ -68,6 +68,19 @@ Public Class TaskPagesTests
         Assert.Matches("fnLinkURL\(" & Plan.Spec.ObjectId & "," & Plan.Spec.ClassId & "\)"".*Spec</td><td[^>]*>FS</td><td[^>]*>2090-03-01</td>", Regex.Replace(Page.Text("tblPrecedence"), "\s+<", "<"))
     End Sub
 
+    <Fact>
+    Public Sub TaskAttribListsAPredecessorNotStartedYetWithoutActualDates()
+        Dim Before = Add("Task", "CN_PMS_NAME", "Draft", "CN_PLAN_START", #5/1/2090#, "CN_PLAN_END", #5/31/2090#, "CN_TERM", 20)
+        Dim Task = Add("Task", "CN_PMS_NAME", "Print")
+        Sql("insert into pms_prectask values (@p0, @p1, 'FS')", Task.ObjectId, Before.ObjectId)
+
+        Dim Page = New SiteClient().Get("TaskAttrib.aspx", TaskPlan.Ids(Task))
+
+        Assert.DoesNotContain("DBNull", Page.Body)
+        Assert.Matches("Draft</td><td[^>]*>FS</td><td[^>]*>2090-05-01</td><td[^>]*>2090-05-31</td><td[^>]*>20</td><td[^>]*>0</td><td[^>]*></td><td[^>]*></td>",
+                       Regex.Replace(Page.Text("tblPrecedence"), "\s+<", "<"))
+    End Sub
+
     <Theory>
     <InlineData(0, 3, 9, "Not Started", "Progress is acceptable. 3days are left until the plan start date.")>
     <InlineData(0, 0, 9, "Not Started", "You should start this task today!")>

@@ -129,7 +129,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Property
     End Class
 
-    ''' <summary>Named values kept for a session (or the engine); an unset name reads as DBNull.</summary>
+    ''' <summary>Named values kept for a session (or the engine); an unset name reads as Nothing.</summary>
     Partial Public Class SmGlobalData
         Private ReadOnly Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
@@ -137,8 +137,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Get
                 SyncLock Values
                     Dim v As Object = Nothing
-                    If Values.TryGetValue(name, v) Then Return v
-                    Return DBNull.Value
+                    Values.TryGetValue(name, v)
+                    Return v
                 End SyncLock
             End Get
             Set(ByVal v As Object)

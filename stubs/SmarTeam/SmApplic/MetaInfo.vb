@@ -26,7 +26,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                             .TableName = CStr(rows.Value("TABLE_NAME", i)),
                             .Kind = CStr(rows.Value("CLASS_KIND", i)).ToUpperInvariant(),
                             .Hierarchical = CBool(rows.Value("HIERARCHICAL", i))}
-                        If Not TypeOf rows.Value("SUPER_CLASS_ID", i) Is DBNull Then c.SuperClassId = CShort(rows.Value("SUPER_CLASS_ID", i))
+                        If rows.Value("SUPER_CLASS_ID", i) IsNot Nothing Then c.SuperClassId = CShort(rows.Value("SUPER_CLASS_ID", i))
                         all(c.ClassId) = c
                     Next
                     _classes = all
@@ -98,7 +98,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim rows = Session.Db.Query("select operation_id, operation_name, class_id from sm_operation" & where & " order by operation_id")
             For i As Integer = 0 To rows.RecordCount - 1
                 Dim cls = rows.Value("CLASS_ID", i)
-                If TypeOf cls Is DBNull OrElse forClass < 0 OrElse IsKindOf(forClass, CInt(cls)) Then
+                If cls Is Nothing OrElse forClass < 0 OrElse IsKindOf(forClass, CInt(cls)) Then
                     ops.List.Add(New ISmOperation With {.Id = CInt(rows.Value("OPERATION_ID", i)), .Name = CStr(rows.Value("OPERATION_NAME", i))})
                 End If
             Next

@@ -33,7 +33,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim rows = Session.Db.Query("select * from " & cls.TableName & " where object_id = @p0", objectId)
             If rows.RecordCount = 0 Then Return Nothing
             Dim actual As Integer = classId
-            If rows.Headers.HeaderExists("CLASS_ID") AndAlso Not TypeOf rows.Value("CLASS_ID", 0) Is DBNull Then actual = CInt(rows.Value("CLASS_ID", 0))
+            If rows.Headers.HeaderExists("CLASS_ID") AndAlso rows.Value("CLASS_ID", 0) IsNot Nothing Then actual = CInt(rows.Value("CLASS_ID", 0))
             Dim obj As New ISmObject(Session, CShort(actual), objectId)
             obj.SetData(rows)
             Return obj

@@ -295,7 +295,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                                         " and g.grp_object_id = u.grp_object_id and u.usr_object_id = @p1", operationId, Session.UserMetaInfo.UserId)
             For i As Integer = 0 To rows.RecordCount - 1
                 Dim cls = rows.Value("CLASS_ID", i)
-                If TypeOf cls Is DBNull OrElse obj Is Nothing OrElse Session.MetaInfo.IsKindOf(obj.ClassId, CInt(cls)) Then Return True
+                If cls Is Nothing OrElse obj Is Nothing OrElse Session.MetaInfo.IsKindOf(obj.ClassId, CInt(cls)) Then Return True
             Next
             Return False
         End Function

@@ -1,6 +1,7 @@
 ' Stand-in for SmarTeam's record list library (SmRecList): a table of named columns (headers) and
 ' rows, as query results and object data are handed around. Names are matched without regard to
-' case; a record is a one-row view that shares its row with the list it came from.
+' case; a record is a one-row view that shares its row with the list it came from. An empty value (NULL in the
+' database, or never set) reads as Nothing, which the code compares and converts as an empty or zero value.
 Imports System.Globalization
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
@@ -123,7 +124,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
         Friend Function Cell(ByVal col As Integer, ByVal row As Integer) As Object
             Dim r = Rows(row)
-            If col >= r.Count OrElse r(col) Is Nothing Then Return DBNull.Value
+            If col >= r.Count OrElse TypeOf r(col) Is DBNull Then Return Nothing
             Return r(col)
         End Function
 
@@ -156,7 +157,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
         Public Property ValueAsString(ByVal name As String, Optional ByVal row As Integer = 0) As String
             Get
-                Return AsString(Value(name, row))
+                Return CStr(Value(name, row))
             End Get
             Set(ByVal v As String)
                 SetCell(name, row, v)
@@ -195,11 +196,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
         Friend Shared Function IsEmpty(ByVal v As Object) As Boolean
             Return v Is Nothing OrElse TypeOf v Is DBNull OrElse (TypeOf v Is String AndAlso CStr(v) = "")
-        End Function
-
-        Friend Shared Function AsString(ByVal v As Object) As String
-            If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
-            Return CStr(v)
         End Function
 
         Friend Shared Function ToOADate(ByVal v As Object) As Double
