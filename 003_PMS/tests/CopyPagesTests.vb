@@ -93,9 +93,10 @@ Friend Class SourceProject
                                "cboSourceGroup", Group.Data.ValueAsString("CN_PROJECT_NO") & " , " & Group.Data.ValueAsString("CN_PROJECT_NM"), "__EVENTTARGET", "cboSourceGroup")
     End Function
 
-    ''' <summary>Runs the copy page for the target: picks the group, then Start on its first project (the source).</summary>
-    Public Function Copy(ByVal Page As String, ByVal Target As ISmObject) As PageResponse
-        Dim Client As New SiteClient
+    ''' <summary>Runs the copy page for the target: picks the group, then Start on its first project (the source); in the
+    ''' client's web session when one is given.</summary>
+    Public Function Copy(ByVal Page As String, ByVal Target As ISmObject, Optional ByVal Client As SiteClient = Nothing) As PageResponse
+        If Client Is Nothing Then Client = New SiteClient
         Return Client.PostBack(Page, "cid=" & Target.ClassId & "&oid=" & Target.ObjectId, Pick(Client, Page, Target), "btnStart.x", "1", "btnStart.y", "1")
     End Function
 End Class
@@ -204,6 +205,19 @@ Public Class CopyPagesTests
         Assert.Equal("specification", FileOf(Docs.Rows(0)))
         Assert.Equal("Checked In", Column("select tdm_name from state where object_id = @p0", Docs.Rows(0)("state")).Single())
         Assert.Empty(Schedules(Target))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectCopyThenBuildDocDefaultStructureInOneSessionLeaveBothCopiesTheirFiles()
+        Dim Source As New SourceProject
+        Dim Client As New SiteClient
+        Dim First = Source.Target(), Second = Source.Target()
+
+        Source.Copy("ProjectCopy.aspx", First, Client)
+        Source.Copy("BuildDocDefaultStructure.aspx", Second, Client)
+
+        Assert.Equal("specification", FileOf(Documents(First).Rows(0)))
+        Assert.Equal("specification", FileOf(Documents(Second).Rows(0)))
     End Sub
 
     <Fact>

@@ -1,5 +1,8 @@
 ' Stand-in for SmarTeam's session utilities (SmUtil): operation checks and the life-cycle steps
-' check-in and approve, which set the object's STATE to the state of that name (table state).
+' check-in and approve, which set the object's STATE to the state of that name (table state). Check-in first takes
+' the object's file (FILE_NAME in the folder DIRECTORY) into the vault, the folder Vault/<OBJECT_ID> in the home
+' directory, and points DIRECTORY there.
+Imports System.IO
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
@@ -21,6 +24,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmUtil
         End Function
 
         Public Sub CheckIn(ByVal obj As ISmObject, ByVal report As ISmRecordList)
+            Dim name As String = If(obj.Data.Headers.HeaderExists("FILE_NAME"), obj.Data.ValueAsString("FILE_NAME"), "")
+            If name <> "" Then
+                Dim vault As String = Directory.CreateDirectory(Path.Combine(Session.Config.HomeDirectory, "Vault", CStr(obj.ObjectId))).FullName
+                File.Copy(Path.Combine(obj.Data.ValueAsString("DIRECTORY"), name), Path.Combine(vault, name), True)
+                obj.Data.Value("DIRECTORY") = vault
+            End If
             SetState(obj, "Checked In")
         End Sub
 
