@@ -115,7 +115,8 @@ create table tn_doc_tree     (class_id integer not null, object_id integer prima
                               par_class_id integer, par_object_id integer, son_class_id integer, son_object_id integer);
 
 -- The schedule rows of tn_pms: the table of class "Schedule". The code joins it to the PMS table and reads
--- CN_COMMENT_ISSUE unqualified (ProjectScheduleInfo), so that column is the PMS table's alone.
+-- CN_COMMENT_ISSUE unqualified (ProjectScheduleInfo), so that column is the PMS table's alone: the stand-in writes a
+-- schedule's CN_COMMENT_ISSUE there, in the table of its super class PMS.
 -- A simple view, with tn_pms's defaults: the stand-in inserts, updates and deletes schedules through it.
 create view tn_schedule as select class_id, object_id, revision, par_revision, state, cn_pms_id, cn_pms_name,
   cn_wbs_code, cn_plan_start, cn_plan_end, cn_result_start, cn_result_end, cn_term, cn_progress, cn_weight, cn_cost,

@@ -168,6 +168,7 @@ Public Class ProjectPagesTests
 
         Assert.DoesNotContain("alert(", Page.Body)
         Assert.Matches("id=""txtRevision""[^>]*value=""b""", Page.Body)
+        Assert.Equal("Late parts", Page.Text("txtIssue"))
         Assert.Equal("Go on", Page.Text("txtDirector"))
         Assert.Equal("On track", Page.Text("txtPMComment"))
         Assert.Equal("Staff", Page.Text("txtPLComment"))

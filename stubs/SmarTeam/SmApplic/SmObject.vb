@@ -2,6 +2,7 @@
 ' its class's table; a link is a row of its link class's table, side 1 (CLASS_ID1 / OBJECT_ID1 or
 ' PAR_CLASS_ID / PAR_OBJECT_ID) being the parent or left object, side 2 (CLASS_ID2 / OBJECT_ID2 or
 ' SON_CLASS_ID / SON_OBJECT_ID) the child or right one. Tree links are those of hierarchical link classes.
+' An attribute that the class's table lacks is written to the table of a super class that has it (by OBJECT_ID).
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -136,6 +137,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Next
             Session.Db.Exec("insert into " & Table & " (" & String.Join(", ", names) & ") values (" &
                             String.Join(", ", Enumerable.Range(0, names.Count).Select(Function(i) "@p" & i)) & ")", args.ToArray())
+            WriteInherited(_data.HeaderSet.List.Select(Function(h) h.Name).Where(Function(n) Not ISmRecordList.IsEmpty(_data.Value(n))))
             Retrieve()
         End Sub
 
@@ -153,7 +155,22 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 args.Add(_objectId)
                 Session.Db.Exec("update " & Table & " set " & String.Join(", ", sets) & " where object_id = @p" & (args.Count - 1), args.ToArray())
             End If
+            WriteInherited(_data.Dirty)
             _data.Dirty.Clear()
+        End Sub
+
+        ''' <summary>Writes the attributes that the class's table lacks to the super classes' tables that have them
+        ''' (a schedule's CN_COMMENT_ISSUE: tn_schedule shows the schedule's own columns of tn_pms).</summary>
+        Private Sub WriteInherited(ByVal names As IEnumerable(Of String))
+            Dim own = Session.Db.Columns(Table)
+            Dim cls As ISmClass = SmClass
+            While cls.SuperClassId <> 0
+                cls = Session.MetaInfo.SmClass(cls.SuperClassId)
+                Dim cols = Session.Db.Columns(cls.TableName)
+                For Each name In names.Where(Function(n) cols.ContainsKey(n) AndAlso Not own.ContainsKey(n)).ToList()
+                    Session.Db.Exec("update " & cls.TableName & " set " & name & " = @p0 where object_id = @p1", SmDb.ToColumn(_data.Value(name), cols(name)), _objectId)
+                Next
+            End While
         End Sub
 
         ''' <summary>Deletes the object and every link to it.</summary>
