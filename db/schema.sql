@@ -327,6 +327,12 @@ language sql stable as $$
   select count(distinct cn_task_id)::integer from t where cn_reltask_id = p_next
 $$;
 
+-- LIKE on a number compares the text Oracle's implicit conversion gives it (TO_CHAR: 15, .5, -.25), as the
+-- searches' cost and progress filters expect.
+create function number_like(p_number numeric, p_pattern text) returns boolean language sql immutable
+  as $$ select regexp_replace(trim_scale(p_number)::text, '^(-?)0\.', '\1.') like p_pattern $$;
+create operator ~~ (leftarg = numeric, rightarg = text, function = number_like);
+
 -- ---------------------------------------------------------------------------------------------------------
 -- Issue 8 (ProjectList, ProjectStat, ProjectBasicInfo): the code joins the Projects table to the table of the
 -- leaf class (PRJ_LEAF_CLASS) to keep the projects and leave the project groups out, so class "Project" holds

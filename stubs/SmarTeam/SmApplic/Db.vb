@@ -1,6 +1,7 @@
 ' Part of the SmarTeam stand-in: its link to the database (PostgreSQL 15 with orafce, through Npgsql).
 ' Every statement runs on its own (autocommit) on a connection of Npgsql's pool, so a failed statement
 ' undoes only itself, as the callers expect, and a session holds no connection between statements. Result headers come back upper case and are found without regard to case.
+' A statement's Oracle forms that PostgreSQL lacks are rewritten on the way (OracleSql).
 Imports System.Globalization
 Imports Npgsql
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
@@ -23,7 +24,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         Private Function Command(ByVal conn As NpgsqlConnection, ByVal sql As String, ByVal args() As Object) As NpgsqlCommand
-            Dim cmd As New NpgsqlCommand(sql, conn)
+            Dim cmd As New NpgsqlCommand(OracleSql.ToPostgres(sql), conn)
             For i As Integer = 0 To args.Length - 1
                 cmd.Parameters.AddWithValue("p" & i, If(args(i) Is Nothing, DBNull.Value, args(i)))
             Next

@@ -1,4 +1,4 @@
-' Part of the SmarTeam stand-in: queries. ISmSimpleQuery runs the code's SQL text as it is and keeps
+' Part of the SmarTeam stand-in: queries. ISmSimpleQuery runs the code's SQL text (see OracleSql) and keeps
 ' the rows (QueryResult); ISmQueryDefinition names classes by role ("S" objects, "L" links, any
 ' other alias for a query of its own), attributes to select and conditions; ISmQuery runs a
 ' definition over its first role's class.

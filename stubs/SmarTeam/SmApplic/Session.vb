@@ -136,7 +136,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    ''' <summary>Hands the code's SQL to the database as it is, each statement on its own.</summary>
+    ''' <summary>Hands the code's SQL to the database (its Oracle forms rewritten, see OracleSql), each statement on its own.</summary>
     Partial Public Class ISmDatabaseConnection
         Private ReadOnly Session As ISmSession
         Private ReadOnly Cursors As New Dictionary(Of Long, SmRecordList)
