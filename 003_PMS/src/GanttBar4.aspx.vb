@@ -415,7 +415,8 @@ Partial Class GanttBar4
                     sb.Append("</tr>")
                 Else
                     sb.Append("<tr>")
-                    Call DrawLineActual(sb, MSmRevision.Item(0), StartDate, CInt(qryChild.QueryResult.ValueAsString("CN_PROGRESS", Count)), Ratio)
+                    ' The rows' statement selects no CN_PROGRESS: the row's own object (MProjectSchedule) holds it.
+                    Call DrawLineActual(sb, MSmRevision.Item(0), StartDate, MProjectSchedule.Data.ValueAsInteger("CN_PROGRESS"), Ratio)
                     sb.Append("</tr>")
                 End If
             Next
