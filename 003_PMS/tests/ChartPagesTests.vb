@@ -1,7 +1,6 @@
 ' The chart pages of issue 10 as the site serves them, behind the passed licence check: the WBS Gantt chart (GanttBar2)
-' and its range buttons, the revision Gantt chart (GanttBar4, whose rows' statement with Oracle's (+) fails on the
-' stand-in's database after the header), the PERT report (PertChart) and the resource reports (ResourceBar,
-' ResourceByPerson), with the images Images.aspx draws for them, read back pixel by pixel.
+' and its range buttons, the revision Gantt chart (GanttBar4), the PERT report (PertChart) and the resource reports
+' (ResourceBar, ResourceByPerson), with the images Images.aspx draws for them, read back pixel by pixel.
 Imports System.Drawing
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -88,6 +87,16 @@ Public Class ChartPagesTests
 
         Assert.Equal("Plan>Project Schedule Report", Page.Text("lblPageNav"))
         Assert.Equal({"3", "4", "5", "6"}, Months(Page))
+    End Sub
+
+    <Fact>
+    Public Sub GanttBar4ListsTheWbsOfTheScheduleWithItsDates()
+        Dim Plan As New TaskPlan
+
+        Dim Page = New SiteClient().Get("GanttBar4.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800", SessionSetup.LicenseCheckPassed())
+
+        Assert.Equal({"01 Design", "0101 Spec", "0102 Review", "02 Manual", "03 Build", "04 Test"}, (From m As Match In Regex.Matches(Page.Body, "'>(\d+ \w+)") Select m.Groups(1).Value).ToArray())
+        Assert.Matches(">3/21/2090</td>.*>4/30/2090</td>.*>3/21/2090</td>.*>5/5/2090</td>", Row(Page, "03 Build"))
     End Sub
 
     <Fact>

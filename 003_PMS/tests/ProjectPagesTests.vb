@@ -1,9 +1,8 @@
 ' The project pages of issue 8 as the site serves them: the search frames (ProjectSearch, ProjectSearchTop), the result
 ' tree (ProjectList), a schedule's frames and header (ProjectSchedule, ProjectScheduleChart, ProjectScheduleInfo), the
-' progress status (ProjectStat), the cockpit frame (TopCockpit) and the document tree (DocTree). On the stand-in's
-' database the statements with Oracle's (+) fail (ProjectBasicInfo's record, DocTree's lower levels), so the tests keep to
-' what runs before them. Searches always name this run's project numbers: other tests leave projects without a name,
-' which the pages' full scans cannot read.
+' progress status (ProjectStat), the cockpit frame (TopCockpit), the project's record (ProjectBasicInfo) and the document
+' tree (DocTree). Searches always name this run's project numbers: other tests leave projects without a name, which the
+' pages' full scans cannot read.
 Imports System.Text.RegularExpressions
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports Xunit
@@ -186,6 +185,18 @@ Public Class ProjectPagesTests
         Assert.Contains("<input name=""txtProjectNo"" id=""txtProjectNo"" type=""text"" />", Page.Body)
     End Sub
 
+    <Fact>
+    Public Sub ProjectBasicInfoShowsTheProjectWithItsDates()
+        Dim No = Unique("N")
+        Dim Project = Add("Project", "CN_PROJECT_NO", No, "CN_PROJECT_NM", "Gamma", "CN_UNT_SYR", #1/2/2090#, "CN_UNT_END", #6/28/2090#, "CN_COMMENT", "Pilot")
+
+        Dim Page = New SiteClient().Get("ProjectBasicInfo.aspx", "coid=102," & Project.ObjectId)
+
+        Assert.DoesNotContain("alert(", Page.Body)
+        Assert.Equal({No, "Gamma", "1/2/2090", "6/28/2090"}, (From f In Page.FormFields() Where {"txtProjectNo", "txtProjectName", "txtStartDate", "txtEndDate"}.Contains(f.Key) Select f.Value).ToArray())
+        Assert.Equal("Pilot", Page.Text("txtRemark"))
+    End Sub
+
     <Theory>
     <InlineData("All", False, "0 Alpha plan:delayed:40 0 Beta plan:earlyfinished:100")>
     <InlineData("In Progress", False, "0 Alpha plan:delayed:40")>
@@ -210,12 +221,18 @@ Public Class ProjectPagesTests
     End Sub
 
     <Fact>
-    Public Sub DocTreeShowsTheDocumentsOfTheProjectOfTheObject()
+    Public Sub DocTreeShowsTheDocumentsOfTheProjectOfTheObjectAtEveryLevel()
         Dim p As New ProjectSet
+        Dim Drawing = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Drawing", "STATE", 2)
+        Dim Detail = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Detail", "STATE", Nothing)
+        Hang(p.Folder, Drawing)
+        Hang(Drawing, Detail)
 
         Dim Page = New SiteClient().Get("DocTree.aspx", "cid=111&oid=" & p.AlphaB.ObjectId)
 
         Assert.Matches("<a[^>]*>Documents</a><ul>\s*<li nodeid=""" & p.Folder.ObjectId & ",121"" nodedata=""" & p.Folder.Data.ValueAsString("TDM_ID") &
-                       "¤ýa¤ýReleased¤ýSpecs""><img src=""/WebEditor/PMS/images/treeimages/folder_open_16.gif"" /><a[^>]*>[^<]* Specs</a>", Page.Body)
+                       "¤ýa¤ýReleased¤ýSpecs""><img src=""/WebEditor/PMS/images/treeimages/folder_open_16.gif"" /><a[^>]*>[^<]* Specs</a><ul>\s*" &
+                       "<li nodeid=""" & Drawing.ObjectId & ",122"" nodedata=""" & Drawing.Data.ValueAsString("TDM_ID") & "¤ýa¤ýChecked In¤ýDrawing"">.*?<ul>\s*" &
+                       "<li nodeid=""" & Detail.ObjectId & ",122"" nodedata=""" & Detail.Data.ValueAsString("TDM_ID") & "¤ýa¤ý¤ýDetail"">", Page.Body)
     End Sub
 End Class

@@ -1,9 +1,7 @@
 ' The task pages of issue 10 as the site serves them: the task sheet (TaskAttrib), its location dialog (TaskInfoCall,
 ' TaskInfo), the frame page (TaskSetting), the search dialogs for deliverables and sub-projects (TaskLinkOutput,
 ' TaskLinkSubProject), the sub-project and deliverable lists (Pms_Outputs_SubProject, RetrieveOutputs) and the
-' precedence legend (PrecRelation). On the stand-in's database the statements with Oracle's (+), ROWNUM and CONNECT BY
-' fail (TaskAttrib's deliverables, RetrieveOutputs' list, the two searches, PrecRelation's loop check), so the tests
-' keep to what runs before or without them.
+' precedence dialog with its loop check (PrecRelation).
 Imports System.Text.RegularExpressions
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports Xunit
@@ -86,6 +84,19 @@ Public Class TaskPagesTests
     End Sub
 
     <Fact>
+    Public Sub TaskAttribListsTheDeliverablesOfTheTask()
+        Dim Plan As New TaskPlan
+        Dim Drawing = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Drawing", "STATE", 3)
+        Link("PMS Documents Relation", Plan.Spec, Drawing)
+        Sql("update tn_pms_doc_rel set cn_weight = 70 where object_id1 = @p0", Plan.Spec.ObjectId)
+
+        Dim Page = New SiteClient().Get("TaskAttrib.aspx", TaskPlan.Ids(Plan.Spec))
+
+        Assert.Matches("fnLinkURL\(" & Drawing.ObjectId & "," & Drawing.ClassId & "\)""><td[^>]*><img[^>]*> " & Drawing.Data.ValueAsString("TDM_ID") &
+                       "</td><td[^>]*>70</td><td[^>]*>a</td><td[^>]*>Released</td><td[^>]*>Drawing</td>", Regex.Replace(Page.Text("tblDeliver"), "\s+<", "<"))
+    End Sub
+
+    <Fact>
     Public Sub TaskInfoCallKeepsTheTaskForTheDialogThatShowsItsLocation()
         Dim Plan As New TaskPlan
         Dim Client As New SiteClient
@@ -119,6 +130,54 @@ Public Class TaskPagesTests
         Assert.Equal("Task>SubProject Link", Page.Text("lblPageNav"))
         Assert.Equal("Cost", Page.Text("lblCost"))
         Assert.Contains("alert('You can link sub project only one.')", Page.Body)
+    End Sub
+
+    ''' <summary>Searches in the dialog with the number prefix and the filter set, and gives the found rows ("oid|cid").</summary>
+    Private Shared Function Search(ByVal Dialog As String, ByVal Task As ISmObject, ByVal No As String, ByVal Filter As String, ByVal Value As String) As String()
+        Dim Client As New SiteClient
+        Dim Query = TaskPlan.Ids(Task)
+        Dim Found = Client.PostBack(Dialog, Query, Client.Get(Dialog, Query, SessionSetup.LicenseCheckPassed()),
+                                    "txtDocNo", No, Filter, If(Filter = "txtDocNo", No, "") & Value, "btnFind.x", "1", "btnFind.y", "1")
+        Return (From m As Match In Regex.Matches(Found.Body, "data-oid='(\d+)' data-cid='(\d+)'") Select m.Groups(1).Value & "|" & m.Groups(2).Value).ToArray()
+    End Function
+
+    <Theory>
+    <InlineData("txtDocNo", "-1")>
+    <InlineData("txtRevision", "b")>
+    <InlineData("cboState", "3")>
+    <InlineData("txtDescription", "Gear")>
+    Public Sub TaskLinkOutputFindsDocumentsByEachFilterForTheDeliverablesToLink(ByVal Filter As String, ByVal Value As String)
+        Dim Plan As New TaskPlan
+        Dim No = Unique("D")
+        Dim Gear = Add("Document", "TDM_ID", No & "-1", "REVISION", "b", "TDM_DESCRIPTION", "Gear", "STATE", 3)
+        Add("Document", "TDM_ID", No & "-2", "TDM_DESCRIPTION", "Shaft", "STATE", 1)
+
+        Dim Found = Search("TaskLinkOutput.aspx", Plan.Spec, No, Filter, Value)
+        Dim Client As New SiteClient
+        Dim Query = TaskPlan.Ids(Plan.Spec)
+        Client.PostBack("RetrieveOutputs.aspx", Query, Client.Get("RetrieveOutputs.aspx", Query), "hidObjectIds", Found(0).Split("|"c)(0),
+                        "hidClassIds", Found(0).Split("|"c)(1), "hidWeights", "100", "btnSave.x", "1", "btnSave.y", "1")
+
+        Assert.Equal({Gear.ObjectId & "|" & Gear.ClassId}, Found)
+        Assert.Equal({Gear.ObjectId & ":100"}, Column("select object_id2 || ':' || cn_weight from tn_pms_doc_rel where object_id1 = @p0", Plan.Spec.ObjectId))
+    End Sub
+
+    <Theory>
+    <InlineData("txtDocNo", "-1")>
+    <InlineData("txtCost", "5")>
+    <InlineData("txtProgress", "5")>
+    <InlineData("txtDescription", "Supplier")>
+    Public Sub TaskLinkSubProjectFindsSchedulesByEachFilterForTheSubProjectToLink(ByVal Filter As String, ByVal Value As String)
+        Dim Plan As New TaskPlan
+        Dim No = Unique("S")
+        Dim Supplier = Add("Schedule", "CN_PMS_ID", No & "-1", "CN_PMS_NAME", "Supplier plan", "CN_COST", 150, "CN_PROGRESS", 50)
+        Add("Schedule", "CN_PMS_ID", No & "-2", "CN_PMS_NAME", "Inhouse plan", "CN_COST", 300, "CN_PROGRESS", 40)
+
+        Dim Found = Search("TaskLinkSubProject.aspx", Plan.Build, No, Filter, Value)
+        SaveSubProjects(Plan.Build, "," & Found(0), ",100")
+
+        Assert.Equal({Supplier.ObjectId & "|" & Supplier.ClassId}, Found)
+        Assert.Equal({Supplier.ObjectId & ":100"}, SubProjects(Plan.Build))
     End Sub
 
     ''' <summary>The sub-project links of the task: "schedule id:weight" each.</summary>
@@ -186,10 +245,40 @@ Public Class TaskPagesTests
     End Sub
 
     <Fact>
-    Public Sub PrecRelationExplainsTheFourRelations()
-        Dim Page = New SiteClient().Get("PrecRelation.aspx", "nb=Build")
+    Public Sub RetrieveOutputsListsTheLinkedDocumentsAndUnlinksTheOnesLeftOut()
+        Dim Plan As New TaskPlan
+        Dim Drawing = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Drawing", "STATE", 3)
+        Dim Sheet = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Sheet", "STATE", Nothing)
+        Link("PMS Documents Relation", Plan.Spec, Drawing)
+        Link("PMS Documents Relation", Plan.Spec, Sheet)
+        Sql("update tn_pms_doc_rel set cn_weight = case object_id2 when @p1 then 70 else 30 end where object_id1 = @p0", Plan.Spec.ObjectId, Drawing.ObjectId)
+        Dim Client As New SiteClient
+        Dim Query = TaskPlan.Ids(Plan.Spec)
 
-        Assert.Equal("Build>All Precedence Task", Page.Text("lblPageNav"))
+        Dim Listed = Client.Get("RetrieveOutputs.aspx", Query)
+        Dim Saved = Client.PostBack("RetrieveOutputs.aspx", Query, Listed, "hidObjectIds", CStr(Drawing.ObjectId), "hidClassIds", CStr(Drawing.ClassId), "hidWeights", "70",
+                                    "btnSave.x", "1", "btnSave.y", "1")
+
+        For Each d In {Drawing, Sheet}
+            Assert.Matches("(?s)data-oid='" & d.ObjectId & "' data-cid='122'>.*?<td>" & d.Data.ValueAsString("TDM_ID") & "</td>\s*<td><input[^>]*value='" & If(d Is Drawing, "70", "30") &
+                           "' /></td>\s*<td>a</td>\s*<td>" & If(d Is Drawing, "Released", "") & "</td>\s*<td>" & d.Data.ValueAsString("TDM_DESCRIPTION") & "</td>", Listed.Body)
+        Next
+        Assert.Contains("alert('0 documents have been added to the task.\n1 documents have been removed from the task.')", Saved.Body)
+        Assert.Equal({Drawing.ObjectId & ":70"}, Column("select object_id2 || ':' || cn_weight from tn_pms_doc_rel where object_id1 = @p0", Plan.Spec.ObjectId))
+    End Sub
+
+    <Fact>
+    Public Sub PrecRelationRefusesAPrecedenceThatClosesALoopAndOffersTheFourRelationsForOneThatDoesNot()
+        Dim Plan As New TaskPlan
+
+        ' Test follows Build, Build Review and Review Spec: Spec after Test would close a loop; Manual after Build would not.
+        Dim Looping = New SiteClient().Get("PrecRelation.aspx", "PrevOID=" & Plan.Test.ObjectId & "&NextOID=" & Plan.Spec.ObjectId & "&nb=Spec")
+        Dim Page = New SiteClient().Get("PrecRelation.aspx", "PrevOID=" & Plan.Build.ObjectId & "&NextOID=" & Plan.Manual.ObjectId & "&nb=Manual")
+
+        Assert.Contains("alert('Task makes Endless Loop in Precedence. Cannot add to Preceding Task.')", Looping.Body)
+        Assert.Equal("", Looping.Text("lblPrec1"))
+        Assert.DoesNotContain("alert(", Page.Body)
+        Assert.Equal("Manual>All Precedence Task", Page.Text("lblPageNav"))
         Assert.StartsWith("FS : After Preceding Task finishes", Page.Text("lblPrec1"))
         Assert.StartsWith("SF : After Preceding Task starts", Page.Text("lblPrec4"))
     End Sub
