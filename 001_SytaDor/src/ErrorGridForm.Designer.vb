@@ -131,9 +131,9 @@ Partial Class ErrorGridForm
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(976, 357)
+        Me.Controls.Add(Me.Panel2)
         Me.Controls.Add(Me.Splitter1)
         Me.Controls.Add(Me.GroupBox1)
-        Me.Controls.Add(Me.Panel2)
         Me.Controls.Add(Me.Panel1)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "ErrorGridForm"

@@ -42,6 +42,21 @@ Public Class FormsEventsTests
     End Sub
 
     <Fact>
+    Public Sub ErrorDialog_WithMoreErrorsThanFit_KeepsTheListAboveTheDetail()
+        Dim h As New Host(Host.Form.Replace("<ns1:Requirement TDMX_NAME='B'", String.Concat(Enumerable.Repeat("<ns1:Requirement TDMX_NAME='' TDM_DESCRIPTION='d' OBJECT_ID='' STATE='New' COLLAPSE='' NEED_SYNC=''/>", 40)) & "<ns1:Requirement TDMX_NAME='B'"))
+        h.Validate()
+        Using f As New ErrorGridForm()
+            f.Errors = h.Doc.Errors
+            f.Show()
+            Dim list = f.Controls.Find("ListViewErrors", True)(0)
+            Dim shown = f.RectangleToClient(list.RectangleToScreen(list.ClientRectangle))
+            For Each name In {"Splitter1", "GroupBox1"}
+                Assert.False(shown.IntersectsWith(f.Controls(name).Bounds), name)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Save_WithoutErrors_GoesToTheBackEndOnly()
         Dim h As New Host()
         h.Validate()
