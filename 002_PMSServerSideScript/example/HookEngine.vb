@@ -172,6 +172,19 @@ Public Class HookEngine
         End Try
     End Sub
 
+    ''' <summary>Retrieves the documents, a row each (CLASS_ID, OBJECT_ID, TDM_ID), then After_DocsRetrieve with that
+    ''' list; the list shown is FirstPar as the hook leaves it.</summary>
+    Public Function RetrieveDocuments(ByVal ParamArray docs() As ISmObject) As SmRecordList
+        Dim list As New SmRecordList
+        For i As Integer = 0 To docs.Length - 1
+            list.Value("CLASS_ID", i) = docs(i).ClassId
+            list.Value("OBJECT_ID", i) = docs(i).ObjectId
+            list.Value("TDM_ID", i) = docs(i).Data.Value("TDM_ID")
+        Next
+        RunHook(AddressOf Hooks.After_DocsRetrieve, "After_DocsRetrieve", docs(0).ClassId, "", HookStageEnum.After, list, New SmRecordList)
+        Return list
+    End Function
+
     ''' <summary>A flow process (SmartFlow's part) with the document attached and the nodes, in order, not reached yet.</summary>
     Public Function NewProcess(ByVal name As String, ByVal doc As ISmObject, ByVal ParamArray nodes() As String) As ISmObject
         Dim process As ISmObject = Add("Flow Process", "TDM_NAME", name)

@@ -155,5 +155,13 @@ Module Program
         Console.WriteLine("  before: " & counts())
         Engine.Delete(schedule)
         Console.WriteLine("  after: " & counts())
+
+        Console.WriteLine("12. Retrieve the three documents (After_DocsRetrieve), the notes marked as a security document:")
+        notes.Data.Value("CN_SECURITY") = True
+        notes.UpdateEx(behavior)
+        Dim docs As SmRecordList = Engine.RetrieveDocuments(drawing, notes, listing)
+        For i As Integer = 0 To docs.RecordCount - 1
+            Console.WriteLine("  " & CStr(docs.Value("TDM_ID", i)))
+        Next
     End Sub
 End Module

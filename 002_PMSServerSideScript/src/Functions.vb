@@ -152,7 +152,7 @@ Public Class Functions
 
     <CLSCompliant(False)> Public Function After_DocsRetrieve(ByVal SmSession As ISmSession, ByVal ClassId As Integer, ByVal Operation As ISmOperation, ByVal Stage As HookStageEnum, ByVal Str As String, ByVal FirstPar As SmRecordList, ByVal SecondPar As SmRecordList, ByVal ThirdPar As SmRecordList) As ErrorCodeEnum
         Try
-
+            Return Project.After_DocsRetrieve(SmSession, ClassId, Operation, Stage, Str, FirstPar, SecondPar, ThirdPar)
         Catch ex As Exception
             Throw New Exception("<br><br><br><font color='#ff0000'><b>" & ex.Message & "</b></font><br><br><br>")
         End Try

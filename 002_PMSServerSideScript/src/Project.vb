@@ -93,9 +93,17 @@ Module Project
                 LineObject.Retrieve()
                 isSecurity = LineObject.Data.ValueAsBoolean("CN_SECURITY")
             End If
+            ' Only the records of documents not marked as security documents are kept.
+            If Not isSecurity Then
+                Dim row As Integer = PartRecords.AddRecord()
+                For j As Integer = spos To FirstPar.Headers.Count - 1
+                    PartRecords.Value(FirstPar.Headers(j).Name, row) = FirstPar.Value(FirstPar.Headers(j).Name, i)
+                Next
+            End If
         Next
 
-        FirstPar = PartRecords
+        ' FirstPar is passed by value, so the kept records are copied into the list it names.
+        FirstPar.Copy(PartRecords)
 
     End Function
 

@@ -288,6 +288,18 @@ Public Class HookTests
     End Sub
 
     <Fact>
+    Public Sub RetrievingDocumentsLeavesOutTheSecurityDocuments()
+        Dim open As ISmObject = Engine.Add("Document", "TDM_ID", Unique("D"))
+        Dim secret As ISmObject = Engine.Add("Document", "TDM_ID", Unique("D"), "CN_SECURITY", True)
+
+        Dim list As SmRecordList = Engine.RetrieveDocuments(secret, open)
+
+        Assert.Equal(1, list.RecordCount)
+        Assert.Equal(open.ObjectId, list.ValueAsInteger("OBJECT_ID", 0))
+        Assert.Equal(open.Data.Value("TDM_ID"), list.Value("TDM_ID", 0))
+    End Sub
+
+    <Fact>
     Public Sub SendingAProcessSetsProgressFromTheWeightsAndTheNodeReached()
         Dim task As ISmObject = Hang(NewSchedule())
         Dim drawing As ISmObject = Deliverable(task, 30)
