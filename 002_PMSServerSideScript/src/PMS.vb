@@ -681,7 +681,8 @@ Module PMS
 
     Function After_Delete_PMSTree(SmSession As Interop.SmarTeam.SmApplic.ISmSession, ClassId As Integer, Operation As Interop.SmarTeam.SmApplic.ISmOperation, Stage As Interop.SmarTeam.SmartServerHook.HookStageEnum, Str As String, FirstPar As Interop.SmarTeam.SmRecList.SmRecordList, SecondPar As Interop.SmarTeam.SmRecList.SmRecordList, ThirdPar As Interop.SmarTeam.SmRecList.SmRecordList) As Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         ' This relies on Before_Delete_PMSTree having stored the parent ids in the same
-        ' session.
+        ' session. An empty id (the parent could not be retrieved) leaves nothing to roll up.
+        If SmSession.GlobalData.Value("M1PAR_OBJECT_ID") = "" Then Exit Function
         Dim CurParentObj As Interop.SmarTeam.SmApplic.ISmObject = SmSession.ObjectStore.RetrieveObject(CInt(SmSession.GlobalData.Value("M1PAR_CLASS_ID")), CLng(SmSession.GlobalData.Value("M1PAR_OBJECT_ID")))
         ' The old parent itself is recomputed from the children it keeps, then the levels above it.
         Recalculateduration(SmSession, CurParentObj, GetDBOwner(SmSession))
