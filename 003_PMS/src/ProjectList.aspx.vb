@@ -115,13 +115,13 @@ Public Class ProjectList
                 If pmname <> "" Then
                     sqlstr = sqlstr + " AND PMUser.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PM)).id
                     sqlstr = sqlstr + " AND ((p.OBJECT_ID = PMUser.OBJECT_ID1 AND PMUser.OBJECT_ID2 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID2 = " & UsersClassId & ")"
-                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = " + CStr(UsersId) + " AND PMUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
                     sqlstr = sqlstr + " AND PMUSERS.LOGIN LIKE '%" + pmname.Replace("'", "''") + "%'"
                 End If
                 If plname <> "" Then
                     sqlstr = sqlstr + " AND PLUser.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PL)).id
                     sqlstr = sqlstr + " AND ((p.OBJECT_ID = PLUser.OBJECT_ID1 AND PLUser.OBJECT_ID2 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID2 = " & UsersClassId & ")"
-                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = " + CStr(UsersId) + " AND PLUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
 
                     sqlstr = sqlstr + " AND PLUSERS.LOGIN LIKE '%" + plname.Replace("'", "''") + "%'"
                 End If
@@ -169,6 +169,7 @@ Public Class ProjectList
                         rs1.Run()
                     Catch ex As Exception
                         MyPMSModule.SmShowAlert(Page, ex, False)
+                        Continue For
                     End Try
                     For j = 0 To rs1.QueryResult.RecordCount() - 1
                         ChildNode = New Microsoft.Web.UI.WebControls.TreeNode

@@ -99,6 +99,18 @@ Public Class ProjectPagesTests
     End Sub
 
     <Fact>
+    Public Sub ProjectListFindsThePmAndPlOfLinksStoredFromTheUsersSide()
+        Dim p As New ProjectSet
+        Sql("update tn_usr_prj_rel set class_id1 = class_id2, object_id1 = object_id2, class_id2 = class_id1, object_id2 = object_id1 where object_id1 = @p0", p.Alpha.ObjectId)
+
+        Dim ByPm = New SiteClient().Post("ProjectList.aspx", "", ProjectSet.Fields("txtProjectNo", p.No, "txtPM", p.Pm.Data.ValueAsString("LOGIN")), SessionSetup.LicenseCheckPassed())
+        Dim ByPl = New SiteClient().Post("ProjectList.aspx", "", ProjectSet.Fields("txtProjectNo", p.No, "txtPL", p.Pl.Data.ValueAsString("LOGIN")), SessionSetup.LicenseCheckPassed())
+
+        Assert.Equal("P:Alpha S:Alpha plan a S:Alpha plan b", ProjectSet.Nodes(ByPm))
+        Assert.Equal("P:Alpha S:Alpha plan a S:Alpha plan b", ProjectSet.Nodes(ByPl))
+    End Sub
+
+    <Fact>
     Public Sub ProjectListInUserModeListsTheProjectsWhereTheUserOrElseTheSignedInUserIsPm()
         Dim p As New ProjectSet
         Dim Client As New SiteClient
