@@ -71,16 +71,16 @@ Public Class ProjectStat
             ' The dropdowns are filled only on the first request. On postback, view state restores
             ' the items and the user's choice, and refilling would add duplicates.
             If Not IsPostBack Then
-                Finish.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLALL", "All")))
-                Finish.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLINPROGRESS", "In Progress")))
-                Finish.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLFINISHED", "Finished")))
+                Finish.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLALL", "All"), "All"))
+                Finish.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLINPROGRESS", "In Progress"), "In Progress"))
+                Finish.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLFINISHED", "Finished"), "Finished"))
 
                 Dim intCount As Integer
                 strSelect = "SELECT p.DESCRIPTION FROM TN_OEM_NAME p"
                 SimpleQueryObj.SelectStatement = strSelect
                 SimpleQueryObj.RunQueryMode = SmApplic.RunQueryModeEnum.QrmOnDemand
                 SimpleQueryObj.Run()
-                ddlType.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLALL", "All")))
+                ddlType.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLALL", "All"), "All"))
                 For intCount = 0 To SimpleQueryObj.QueryResult.RecordCount - 1
                     ddlType.Items.Add(New ListItem(SimpleQueryObj.QueryResult.Value("DESCRIPTION", intCount)))
                 Next
@@ -152,9 +152,8 @@ Public Class ProjectStat
 
                     Dim indexchild As Integer
                     For indexchild = 0 To SimpleQueryObjChild.QueryResult.RecordCount - 1
-                        ' The filter compares against the literal values "All", "In Progress" and
-                        ' "Finished". A ListItem built from text alone takes that text as its
-                        ' value, so these items carry the translated labels as values.
+                        ' The filter compares against the values "All", "In Progress" and
+                        ' "Finished", which the items carry whatever their translated labels.
                         If Finish.SelectedValue = "All" Or (Finish.SelectedValue = "In Progress" And SimpleQueryObjChild.QueryResult.Value("CN_PROGRESS", indexchild) < 100) Or (Finish.SelectedValue = "Finished" And SimpleQueryObjChild.QueryResult.Value("CN_PROGRESS", indexchild) = 100) Then
 
                             Dim objPms As SmApplic.ISmObject
