@@ -261,11 +261,12 @@ Public Class SetWeight
             Next
 
             ' CInt rounds to the nearest whole number, ties to even, so 33.3 + 33.3 + 33.3 = 99.9
-            ' becomes 100 and passes. Only totals below 100 are rejected; a total above 100 is
-            ' accepted.
+            ' becomes 100 and passes. Totals below or above 100 are rejected.
             Dim iSum As Integer = CInt(WeightSum())
             If iSum < 100 Then
                 Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.ALERTMSG4", "The sum of weights are less than 100. Please, make the sum be 100."))
+            ElseIf iSum > 100 Then
+                Throw New Exception(sAlertMsg)
             End If
 
             Dim iu As Integer = 0

@@ -56,15 +56,17 @@ Public Class WbsCalendarPagesTests
     End Sub
 
     <Fact>
-    Public Sub SetWeightRefusesASumUnder100SavesNothingUnchangedAndGivesALoneChild100()
+    Public Sub SetWeightRefusesASumUnderOrOver100SavesNothingUnchangedAndGivesALoneChild100()
         Dim Nodes = ScheduleWith("01", "02")
         Dim Client As New SiteClient
         Dim Opened = Client.Get("SetWeight.aspx", Query(Nodes(0)), SessionSetup.LicenseCheckPassed())
 
         Dim Under = Client.PostBack("SetWeight.aspx", Query(Nodes(0)), Opened, "txtWeight_" & Nodes(1).ObjectId, "30", "txtWeight_" & Nodes(2).ObjectId, "60", "btnSave.x", "1", "btnSave.y", "1")
+        Dim Over = Client.PostBack("SetWeight.aspx", Query(Nodes(0)), Opened, "txtWeight_" & Nodes(1).ObjectId, "80", "txtWeight_" & Nodes(2).ObjectId, "70", "btnSave.x", "1", "btnSave.y", "1")
         Dim Same = Client.PostBack("SetWeight.aspx", Query(Nodes(0)), Opened, "btnSave.x", "1", "btnSave.y", "1")
 
         Assert.Contains("alert('The sum of weights are less than 100. Please, make the sum be 100.')", Under.Body)
+        Assert.Contains("alert('assignable weight is not available.')", Over.Body)
         Assert.Contains("alert('Nothing has been modified since last save. Save has been canceled.')", Same.Body)
         Assert.Equal({50.0, 50.0}, {Nodes(1), Nodes(2)}.Select(Function(n) Reread(n).Data.ValueAsDouble("CN_WEIGHT")))
         Dim Lone = ScheduleWith("01")
