@@ -630,13 +630,13 @@ Public Class TaskAttrib
                 nRow.Cells.Add(nCell)
 
                 nCell = New TableCell()
-                nCell.Controls.Add(New LiteralControl(PrecedenceSearch.QueryResult.Value("CN_RESULT_START", rec_idx)))
+                nCell.Controls.Add(New LiteralControl(Convert.ToString(PrecedenceSearch.QueryResult.Value("CN_RESULT_START", rec_idx))))
                 nCell.CssClass = "off"
                 nCell.Wrap = False
                 nRow.Cells.Add(nCell)
 
                 nCell = New TableCell()
-                nCell.Controls.Add(New LiteralControl(PrecedenceSearch.QueryResult.Value("CN_RESULT_END", rec_idx)))
+                nCell.Controls.Add(New LiteralControl(Convert.ToString(PrecedenceSearch.QueryResult.Value("CN_RESULT_END", rec_idx))))
                 nCell.CssClass = "off"
                 nCell.Wrap = False
                 nRow.Cells.Add(nCell)
