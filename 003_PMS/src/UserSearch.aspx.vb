@@ -301,19 +301,19 @@ Public Class UserSearch
 
             ' "All" means users belonging to any group listed in TN_USER_PMS_ROLE.
             If cboRole.SelectedValue = "All" Then
-                sSQL = sSQL & " where object_id in (select distinct(a.object_id) as object_id"
+                sSQL = sSQL & " where (object_id in (select distinct(a.object_id) as object_id"
                 sSQL = sSQL & " from users a, user_group b, (select c.object_id from auth_groups c, "
                 sSQL = sSQL & " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                 sSQL = sSQL & " Where a.object_id = b.usr_object_id"
                 sSQL = sSQL & " and b.grp_object_id = f.object_id)"
             ElseIf cboAndOr.SelectedValue = "Or" And selDiv = "All" Then
-                sSQL = sSQL & " where object_id in (select distinct(a.object_id) as object_id"
+                sSQL = sSQL & " where (object_id in (select distinct(a.object_id) as object_id"
                 sSQL = sSQL & " from users a, user_group b, (select c.object_id from auth_groups c, "
                 sSQL = sSQL & " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                 sSQL = sSQL & " Where a.object_id = b.usr_object_id"
                 sSQL = sSQL & " and b.grp_object_id = f.object_id)"
             Else
-                sSQL = sSQL & " where object_id in (select distinct(a.object_id) as object_id"
+                sSQL = sSQL & " where (object_id in (select distinct(a.object_id) as object_id"
                 sSQL = sSQL & " from users a, user_group b, (select c.object_id from auth_groups c"
                 ' The role value is quote-doubled before it is placed in the literal.
                 sSQL = sSQL & " where c.group_name = '" & SqlText(cboRole.SelectedValue) & "' ) f"
@@ -321,16 +321,17 @@ Public Class UserSearch
                 sSQL = sSQL & " and b.grp_object_id = f.object_id)"
             End If
 
-            ' AND binds tighter than OR in SQL. With "Or" chosen, the and-clauses added below
-            ' attach only to the division test, not to the role subquery.
+            ' The role and division tests are closed in one parenthesis, so with "Or" chosen the
+            ' and-clauses added below still apply to both.
             Select Case selDiv
                 Case "All"
-                ' Matches only rows whose stored division is literally 'Others', without rtrim.
+                ' 'Others' is how the division list shows a blank division, stored as one space.
                 Case "Others"
-                    sSQL = sSQL & " " & sAndOr & " user_division = 'Others'"
+                    sSQL = sSQL & " " & sAndOr & " user_division = ' '"
                 Case Else
                     sSQL = sSQL & " " & sAndOr & " rtrim(user_division) = '" & SqlText(selDiv) & "'"
             End Select
+            sSQL = sSQL & ")"
 
             ' The three branches append the same ID, name and skill filters. A change to one must
             ' be repeated in the other two.

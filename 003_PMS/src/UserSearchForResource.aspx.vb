@@ -261,7 +261,7 @@ Public Class UserSearchForResource
             'Find data
             Dim smQry As ISmSimpleQuery
             smQry = SmSession.ObjectStore.NewSimpleQuery
-            sSql = "select object_id, login, cn_korean_name, first_name, last_name, user_title, user_division from " & sTable
+            sSql = "select object_id, login, cn_korean_name, first_name, last_name, user_title, user_division, CN_SKILL_CATEGORY1, CN_SKILL_CATEGORY2 from " & sTable
 
 
             Dim sDivision As String
@@ -279,20 +279,20 @@ Public Class UserSearchForResource
             ' TN_USER_PMS_ROLE match. Otherwise only members of the selected group match.
             Select Case cboRole.SelectedValue
                 Case "All"
-                    sSql += " where object_id in (select distinct(a.object_id) as object_id"
+                    sSql += " where (object_id in (select distinct(a.object_id) as object_id"
                     sSql += " from users a, user_group b, (select c.object_id from auth_groups c, "
                     sSql += " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                     sSql += " Where a.object_id = b.usr_object_id"
                     sSql += " and b.grp_object_id = f.object_id)"
                 Case Else
                     If cboAndOr.SelectedValue = "Or" And sDivision = "All" Then
-                        sSql += " where object_id in (select distinct(a.object_id) as object_id"
+                        sSql += " where (object_id in (select distinct(a.object_id) as object_id"
                         sSql += " from users a, user_group b, (select c.object_id from auth_groups c, "
                         sSql += " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                         sSql += " Where a.object_id = b.usr_object_id"
                         sSql += " and b.grp_object_id = f.object_id)"
                     Else
-                        sSql += " where object_id in (select distinct(a.object_id) as object_id"
+                        sSql += " where (object_id in (select distinct(a.object_id) as object_id"
                         sSql += " from users a, user_group b, (select c.object_id from auth_groups c"
                         ' Single quotes are doubled so a role name containing an apostrophe stays
                         ' inside one SQL string literal.
@@ -302,18 +302,20 @@ Public Class UserSearchForResource
                     End If
             End Select
 
-            ' The division clause is joined with And or Or from cboAndOr. The logon ID and name
-            ' clauses below always use And, whatever cboAndOr says.
+            ' The division clause is joined with And or Or from cboAndOr, inside one parenthesis
+            ' with the role test. The logon ID and name clauses below always use And, whatever
+            ' cboAndOr says, and so apply to both.
             Select Case sDivision
                 Case "All"
-                ' "Others" is compared with the stored text 'Others' in user_division.
+                ' "Others" is how the division list shows a blank division, stored as one space.
                 Case "Others"
-                    sSql += " " & SqlConjunction(cboAndOr.SelectedValue) & " user_division = 'Others'"
+                    sSql += " " & SqlConjunction(cboAndOr.SelectedValue) & " user_division = ' '"
                 Case Else
                     ' rtrim lets a stored value with trailing spaces still match the trimmed
                     ' selection.
                     sSql += " " & SqlConjunction(cboAndOr.SelectedValue) & " rtrim(user_division) = '" & sDivision.Replace("'", "''") & "'"
             End Select
+            sSql += ")"
 
 
 
@@ -388,6 +390,8 @@ Public Class UserSearchForResource
                     drUser(2) = smQry.QueryResult.ValueAsString("LAST_NAME", i) & " " & smQry.QueryResult.ValueAsString("FIRST_NAME", i)
                     drUser(3) = smQry.QueryResult.ValueAsString("USER_TITLE", i)
                     drUser(4) = smQry.QueryResult.ValueAsString("USER_DIVISION", i)
+                    drUser(5) = smQry.QueryResult.ValueAsString("CN_SKILL_CATEGORY1", i)
+                    drUser(6) = smQry.QueryResult.ValueAsString("CN_SKILL_CATEGORY2", i)
                     dtUser.Rows.Add(drUser)
                 Next i
             End If

@@ -1,6 +1,6 @@
 ' The user pickers as the site serves them: UserSearch (PM, PL and project users, with a skill filter) and
-' UserSearchForResource (the same without skills). Other tests' users share the groups, so the searches name this
-' run's logins, names or division.
+' UserSearchForResource (the same without a skill filter). Other tests' users share the groups, so the searches name
+' this run's logins, names or division.
 Imports System.Text.RegularExpressions
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports Xunit
@@ -61,8 +61,10 @@ Public Class UserSearchPagesTests
     <InlineData("UserSearch.aspx", "All", "And", True, "", "", "Java", "{eng} (Park{t}, Ann, SW, Java)")>
     <InlineData("UserSearch.aspx", "All", "And", False, "", "Kim{t}", "", "{pm} (Kim{t}, Ann, SW, CSharp)")>
     <InlineData("UserSearch.aspx", "Project Manager", "Or", False, "", "", "", "{pm} (Kim{t}, Ann, SW, CSharp) {pl} (Lee{t}, Ann, HW, PCB) {eng} (Park{t}, Ann, SW, Java)")>
-    <InlineData("UserSearchForResource.aspx", "All", "And", True, "", "", "", "{pm} (Kim{t} Ann, , ) {pl} (Lee{t} Ann, , ) {eng} (Park{t} Ann, , )")>
-    <InlineData("UserSearchForResource.aspx", "PMS Engineer", "And", False, "{eng}", "*", "", "{eng} (Park{t} Ann, , )")>
+    <InlineData("UserSearch.aspx", "Project Manager", "Or", True, "", "Lee{t}", "", "{pl} (Lee{t}, Ann, HW, PCB)")>
+    <InlineData("UserSearchForResource.aspx", "All", "And", True, "", "", "", "{pm} (Kim{t} Ann, SW, CSharp) {pl} (Lee{t} Ann, HW, PCB) {eng} (Park{t} Ann, SW, Java)")>
+    <InlineData("UserSearchForResource.aspx", "PMS Engineer", "And", False, "{eng}", "*", "", "{eng} (Park{t} Ann, SW, Java)")>
+    <InlineData("UserSearchForResource.aspx", "Project Manager", "Or", True, "", "Lee{t}", "", "{pl} (Lee{t} Ann, HW, PCB)")>
     Public Sub PickersFindProjectUsersByRoleDivisionLoginNameAndSkill(ByVal Page As String, ByVal Role As String, ByVal AndOr As String, ByVal InDivision As Boolean,
                                                                        ByVal Login As String, ByVal Name As String, ByVal Skill As String, ByVal Expected As String)
         Dim u As New UserSet
@@ -77,6 +79,21 @@ Public Class UserSearchPagesTests
         Assert.Matches("<option value=""" & u.Div & """>" & u.Div & "</option>[\s\S]*<option selected=""selected"" value=""All"">All</option>", First.Body)
         Assert.DoesNotContain("<script language='javascript'>alert(", Found.Body)
         Assert.Equal(Fill(Expected), UserSet.Rows(Found))
+    End Sub
+
+    <Theory>
+    <InlineData("UserSearch.aspx", "{eng} (Park{t}, Ann, SW, Java)")>
+    <InlineData("UserSearchForResource.aspx", "{eng} (Park{t} Ann, SW, Java)")>
+    Public Sub PickersFindTheUsersWithoutDivisionUnderOthers(ByVal Page As String, ByVal Expected As String)
+        Dim u As New UserSet
+        Sql("update users set user_division = ' ' where object_id = @p0", u.Eng.ObjectId)
+        Dim Client As New SiteClient
+        Dim First = Client.Get(Page, "", SessionSetup.LicenseCheckPassed())
+
+        Dim Found = Client.PostBack(Page, "", First, "cboDivision", "Others", "txtSearchName", u.Tag, "btnFind.x", "1", "btnFind.y", "1")
+
+        Assert.Contains("<option value=""Others"">Others</option>", First.Body)
+        Assert.Equal(Expected.Replace("{eng}", u.Login(u.Eng)).Replace("{t}", u.Tag), UserSet.Rows(Found))
     End Sub
 
     <Theory>
