@@ -131,7 +131,7 @@ Public Class TaskInfo
                             tnProject.Expanded = True
                         End If
                         If idx = iCnt - 1 Then
-                            tnProject.Checked = True
+                            tnItem.Checked = True
                         End If
                         ' Each node becomes the parent of the next row's node. Three rows give
                         ' project > A > B > C.

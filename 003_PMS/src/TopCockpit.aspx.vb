@@ -28,7 +28,7 @@ Public Class TopCockpit
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        intYear = Request.QueryString("Year")
+        Integer.TryParse(Request.QueryString("Year"), intYear)
         strDataURL = Server.UrlEncode("/WebEditor/PMS/MycockpitData.aspx")
 
     End Sub

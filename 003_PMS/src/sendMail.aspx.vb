@@ -181,6 +181,10 @@ Public Class SendMail
             insidemessage.Subject = Text2.Value
             insidemessage.BodyFormat = System.Web.Mail.MailFormat.Text
             insidemessage.Body = TEXTAREA1.Value
+            Select Case Select1.Value
+                Case "2" : insidemessage.Priority = System.Web.Mail.MailPriority.High
+                Case "0" : insidemessage.Priority = System.Web.Mail.MailPriority.Low
+            End Select
             Dim SMTPServerName As String = PMSModule.GetRealName(SmSession, "SMTP")
             If SMTPServerName.Length > 0 Then
                 System.Web.Mail.SmtpMail.SmtpServer = SMTPServerName
