@@ -14,7 +14,7 @@ Public Class DOCClass
     ''' <summary>
     ''' Maps each source object to its copy. Each entry holds the new class id, the new object id
     ''' and the source object id, keyed by the source object id. The collection is filled across
-    ''' calls and never cleared.
+    ''' calls and never cleared; a source object copied again keeps the entry of its first copy.
     ''' </summary>
     Public ObjectCollection As New Collection
 
@@ -200,10 +200,9 @@ Public Class DOCClass
 
             DocObject.InsertEx(mBehavior)
 
-            ' The key is the source object id, so each source object can be copied only once per
-            ' instance. A second Add with the same key raises an error and stops the run. This
-            ' happens when one document is reached twice, for example as a child of two parents.
-            ObjectCollection.Add(New STObject(DocObject.ClassId, DocObject.ObjectId, TempSrcDocObject.ObjectId), TempSrcDocObject.ObjectId)
+            ' The key is the source object id. A document reached twice, for example as a child of
+            ' two parents, is copied each time, and the entry of its first copy stays.
+            If Not ObjectCollection.Contains(TempSrcDocObject.ObjectId) Then ObjectCollection.Add(New STObject(DocObject.ClassId, DocObject.ObjectId, TempSrcDocObject.ObjectId), TempSrcDocObject.ObjectId)
 
             ' Attaches the copy to the target project through the same link class used to find the
             ' source documents.
@@ -276,7 +275,7 @@ Public Class DOCClass
 
                     DocTargetObject.InsertEx(mBehavior)
 
-                    ObjectCollection.Add(New STObject(DocTargetObject.ClassId, DocTargetObject.ObjectId, TempDocObject.ObjectId), TempDocObject.ObjectId)
+                    If Not ObjectCollection.Contains(TempDocObject.ObjectId) Then ObjectCollection.Add(New STObject(DocTargetObject.ClassId, DocTargetObject.ObjectId, TempDocObject.ObjectId), TempDocObject.ObjectId)
 
                     ' Links the copy under the parent's copy rather than under the source parent,
                     ' so the target tree mirrors the source tree.
@@ -407,7 +406,7 @@ Public Class DOCClass
 
                 DocTargetFolder.InsertEx(mBehaviorDocChild)
 
-                ObjectCollection.Add(New STObject(DocTargetFolder.ClassId, DocTargetFolder.ObjectId, TempDocFolderObject.ObjectId), TempDocFolderObject.ObjectId)
+                If Not ObjectCollection.Contains(TempDocFolderObject.ObjectId) Then ObjectCollection.Add(New STObject(DocTargetFolder.ClassId, DocTargetFolder.ObjectId, TempDocFolderObject.ObjectId), TempDocFolderObject.ObjectId)
 
                 ' Links the child copy under the copy of its parent.
                 DocTargetFolder.LinkToParentEx(0, DocumentObject, UpdateDocFolderRecord, mBehaviorDocChild)

@@ -208,6 +208,20 @@ Public Class CopyPagesTests
     End Sub
 
     <Fact>
+    Public Sub BuildDocDefaultStructureCopiesADocumentUnderEachOfItsTwoParents()
+        Dim Source As New SourceProject
+        Dim Memo = Add("Document", "TDM_DESCRIPTION", "Memo")
+        Link("Project Documents Relation", Source.Project, Memo)
+        Hang(Memo, Source.Notes)
+        Dim Target = Source.Target()
+
+        Dim Page = Source.Copy("BuildDocDefaultStructure.aspx", Target)
+
+        Assert.Contains("alert('It is completed.')", Page.Body)
+        Assert.Equal({"Memo 1", "Notes 0", "Notes 0", "Spec 1"}, From r As DataRow In Documents(Target).Rows Select d = r("tdm_description") & " " & r("children") Order By d)
+    End Sub
+
+    <Fact>
     Public Sub ProjectCopyThenBuildDocDefaultStructureInOneSessionLeaveBothCopiesTheirFiles()
         Dim Source As New SourceProject
         Dim Client As New SiteClient
