@@ -251,10 +251,9 @@ Public Class BuildDocDefaultStructure
             If SplitResult.Length > 1 Then
                 If Not (SplitResult(0) Is Nothing) Then
                     SqlQuery = "select object_id from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
-                    ' Index 1 here, unlike index 0 in the group handler, because project items put
-                    ' the code after the comma. This resolves only when the path and the name hold
-                    ' no comma.
-                    SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(1)), "'", "''") & "'"
+                    ' The last piece here, unlike index 0 in the group handler, because project
+                    ' items put the code after the last comma; the path and the name may hold commas.
+                    SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(UBound(SplitResult))), "'", "''") & "'"
                     TempRecList = SmSession.ObjectStore.NewSimpleQuery
                     TempRecList.RunQueryMode = 1
                     TempRecList.SelectStatement = SqlQuery

@@ -236,10 +236,10 @@ Public Class ProjectCopy
 
             If SourceProjArray.Length > 1 Then
                 If Not SourceProjArray(0) Is Nothing Then
-                    ' Project items are "path / name , code", so the code is element 1 here. It is
-                    ' element 0 in the group handler. Element 1 is the code only while the name
-                    ' holds no comma.
-                    Dim bstrCondition As String = "select object_id from " + SmSession.MetaInfo.SmClassByName("Projects").TableName + " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(SourceProjArray(1)).Replace("'", "''") & "'"
+                    ' Project items are "path / name , code", so the code is the last element here,
+                    ' whatever commas the path and the name hold. It is element 0 in the group
+                    ' handler.
+                    Dim bstrCondition As String = "select object_id from " + SmSession.MetaInfo.SmClassByName("Projects").TableName + " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(SourceProjArray(UBound(SourceProjArray))).Replace("'", "''") & "'"
                     Dim sqlQuery As ISmSimpleQuery
                     sqlQuery = SmSession.ObjectStore.NewSimpleQuery
                     sqlQuery.RunQueryMode = RunQueryModeEnum.Residents

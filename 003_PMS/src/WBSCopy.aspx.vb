@@ -267,10 +267,10 @@ Partial Class WBSCopy
 
                     Dim SqlStr As String
                     SqlStr = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
-                    ' The code is read from the text after the first comma, because GetAllProjects
-                    ' formats each item as "path / name , code". Changing that format means
-                    ' changing this index too.
-                    SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ValueArray(1)), "'", "''") & "'"
+                    ' The code is read from the text after the last comma, because GetAllProjects
+                    ' formats each item as "path / name , code" and the path and the name may hold
+                    ' commas. Changing that format means changing this index too.
+                    SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ValueArray(UBound(ValueArray))), "'", "''") & "'"
 
                     Dim MySimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
                     MySimpleQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_ALL

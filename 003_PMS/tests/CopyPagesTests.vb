@@ -266,4 +266,14 @@ Public Class CopyPagesTests
             Assert.Equal(Expected, From m As Match In Regex.Matches(Listed, "<option[^>]*>(.*?)</option>") Select System.Web.HttpUtility.HtmlDecode(m.Groups(1).Value))
         Next
     End Sub
+
+    <Fact>
+    Public Sub CopyPagesCopyFromAProjectWhoseNameHoldsAComma()
+        Dim Source As New SourceProject
+        Sql("update tn_projects set cn_project_nm = @p0 where object_id = @p1", "Pumps, Valves", Source.Project.ObjectId)
+
+        For Each Page In {"BuildDocDefaultStructure.aspx", "WBSCopy.aspx"}
+            Assert.Contains("alert('It is completed.')", Source.Copy(Page, Source.Target()).Body)
+        Next
+    End Sub
 End Class
