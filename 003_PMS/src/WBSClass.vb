@@ -164,7 +164,7 @@ Public Class WBSClass
             simpleQuery.Run()
 
             ' One more than the expanded row count. A count of 0 gives 1, and the check below then
-            ' stops after copying only the schedule root.
+            ' goes on to the next schedule row after copying only the schedule root.
             MaxNum = CInt(simpleQuery.QueryResult.ValueByIndex(0, 0)) + 1
 
             simpleQuery.QueryResult.Clear()
@@ -209,10 +209,10 @@ Public Class WBSClass
 
             new_drawing.AddToDesktopEx(TargetProject, CShort(addMode), smBehavior, smObj, otherSmObj)
 
-            ' This return leaves the whole function, so the pms_expand cleanup and any later
-            ' schedule rows are skipped.
+            ' A schedule without tasks leaves nothing in pms_expand to copy or clear, so the next
+            ' schedule row follows.
             If MaxNum = 1 Then
-                Return 0
+                Continue For
             End If
 
             resultCode = Sub_Schedule_Create(target_drawing, new_drawing, strWbsCode, lngOid)
@@ -245,6 +245,11 @@ Public Class WBSClass
                 resultCode = SmSession.DatabaseConnection.ExecSQL3(strSQL)
                 SmSession.DatabaseConnection.TransactionCommit()
                 Dim iIdx As Integer
+                ' The code lookups run on a query of their own: simpleQuery2 holds the schedule rows
+                ' that later turns of the schedule loop read.
+                Dim simpleQuery3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
+                simpleQuery3.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+                simpleQuery3.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSELECT_SIMPLE
                 For iIdx = 0 To simpleQuery.QueryResult.RecordCount - 1
 
                     strSQL = "select object_id from pms_expand a, tn_pms b"
@@ -259,23 +264,22 @@ Public Class WBSClass
                     strSQL = strSQL & " and c.son_object_id = d.object_id"
                     strSQL = strSQL + " and d.cn_wbs_code = '" + Replace(Convert.ToString(simpleQuery.QueryResult.Value("RELTASK_WBS_CODE", iIdx)), "'", "''") + "'"
 
-                    simpleQuery2.SelectStatement = strSQL
+                    simpleQuery3.SelectStatement = strSQL
 
-                    simpleQuery2.Run()
+                    simpleQuery3.Run()
                     ' Each WBS code must match exactly one expanded row. The rows are read as task
-                    ' first, then related task. Any other count ends the whole copy with 1,
-                    ' skipping later links, the pms_expand cleanup and later schedule rows.
-                    If simpleQuery2.QueryResult.RecordCount <> 2 Then Return 1
+                    ' first, then related task. Any other count skips this link alone.
+                    If simpleQuery3.QueryResult.RecordCount <> 2 Then Continue For
 
                     strSQL = "insert into pms_prectask ( CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) values ( "
 
-                    strSQL = strSQL & " " & CStr(simpleQuery2.QueryResult.Value("object_id", 0)) & ","
-                    strSQL = strSQL & " " & CStr(simpleQuery2.QueryResult.Value("OBJECT_ID", 1)) & ","
+                    strSQL = strSQL & " " & CStr(simpleQuery3.QueryResult.Value("object_id", 0)) & ","
+                    strSQL = strSQL & " " & CStr(simpleQuery3.QueryResult.Value("OBJECT_ID", 1)) & ","
                     strSQL = strSQL + " '" + Replace(Convert.ToString(simpleQuery.QueryResult.Value("CN_RELATION", iIdx)), "'", "''") + "')"
 
                     resultCode = SmSession.DatabaseConnection.ExecSQL3(strSQL)
                     SmSession.DatabaseConnection.TransactionCommit()
-                    simpleQuery2.QueryResult.Clear()
+                    simpleQuery3.QueryResult.Clear()
                 Next
             End If
 

@@ -192,6 +192,23 @@ Public Class CopyPagesTests
     End Sub
 
     <Fact>
+    Public Sub WbsCopyCopiesEachScheduleOfTheSourceThoughOneHasNoTasks()
+        Dim Source As New SourceProject
+        ' Copied by revision, highest first: c without tasks, b the WBS with its precedence, a without tasks.
+        Sql("update tn_pms set revision = 'b' where object_id = @p0", Source.Schedule.ObjectId)
+        For Each Revision In {"c", "a"}
+            Link("PMS Projects Relation", Source.Project, Add("Schedule", "CN_PMS_NAME", "Milestones", "REVISION", Revision, "CN_PROJECT_ID", Source.Project.ObjectId,
+                                                              "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #3/20/2090#, "CN_TERM", 20))
+        Next
+        Dim Target = Source.Target()
+
+        Dim Page = Source.Copy("WBSCopy.aspx", Target)
+
+        Assert.Contains("alert('It is completed.')", Page.Body)
+        Assert.Equal({"", "", "01 Design,02 Build,0201 Assemble"}, From s In Schedules(Target) Select w = String.Join(",", Wbs(CInt(s))) Order By w)
+    End Sub
+
+    <Fact>
     Public Sub BuildDocDefaultStructureCopiesTheDocumentTreeWithItsFilesThroughTheVault()
         Dim Source As New SourceProject
         Dim Target = Source.Target()
