@@ -435,8 +435,9 @@ Public Class WBSClass
                     smQueryOffDay.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
                     sSmsql = " select DESCRIPTION from off_day where ("
                     sSmsql += " off_day > ="
-                    sSmsql = sSmsql & "( convert(datetime, '" & befSTime & "', 120) ) "
-                    sSmsql = sSmsql & " and ( off_day < = convert(datetime, '" & befETime & "', 120) ))"
+                    ' Style 120 reads yyyy-mm-dd hh:mi:ss, whatever the culture's date text.
+                    sSmsql = sSmsql & "( convert(datetime, '" & befSTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) "
+                    sSmsql = sSmsql & " and ( off_day < = convert(datetime, '" & befETime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ))"
                     smQueryOffDay.SelectStatement = sSmsql
                     smQueryOffDay.Run()
                     smRecordList = smQueryOffDay.QueryResult
@@ -453,7 +454,7 @@ Public Class WBSClass
                         smQueryOffDay2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
                         sSmsql = " select DESCRIPTION from off_day where ("
                         sSmsql += " off_day ="
-                        sSmsql = sSmsql & "( convert(datetime, '" & newEndTime & "', 120) ) )"
+                        sSmsql = sSmsql & "( convert(datetime, '" & newEndTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) )"
                         smQueryOffDay2.SelectStatement = sSmsql
                         smQueryOffDay2.Run()
                         recCnt2 = smQueryOffDay2.QueryResult.RecordCount
