@@ -401,13 +401,15 @@ Partial Class GanttBar4
             sb.Append("<td width='70' nowrap rowspan='" & NORevision + 1 & "' style='BORDER-TOP:medium none;'>" & rfinish.ToString("d") & "</td>")
             Dim CountRevision As Integer
             sb.Append("</tr>")
-            For CountRevision = 1 To NORevision - MSmRevision.Count()
+            ' A row with fewer revisions than the schedule pads above them, the first row included,
+            ' and then draws all of its revisions.
+            For CountRevision = 1 To NORevision - MSmRevision.Count() - 1
                 sb.Append("<tr>")
                 sb.Append("<td vAlign='top' style='BORDER-TOP:medium none;BORDER-BOTTOM : medium none;'><IMG height='8' src='./images/spacer_white.gif' width='1' border='0'>")
                 sb.Append("</td>")
                 sb.Append("</tr>")
             Next
-            For CountRevision = MSmRevision.Count - 1 To 0 Step -1
+            For CountRevision = MSmRevision.Count - If(NORevision > MSmRevision.Count, 0, 1) To 0 Step -1
                 If CountRevision > 0 Then
                     sb.Append("<tr>")
                     sb.Append("<td vAlign='top' style='BORDER-TOP:medium none;BORDER-BOTTOM : medium none;'>")

@@ -79,14 +79,16 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
-    Public Sub GanttBar4SpansTheDatesOfEveryRevisionOfTheSchedule()
+    Public Sub GanttBar4SpansTheDatesOfEveryRevisionOfTheScheduleAndDrawsThePlanOfATaskWithFewerRevisions()
         Dim Plan As New TaskPlan
-        Add("Schedule", "CN_PMS_ID", Plan.Schedule.Data.ValueAsString("CN_PMS_ID"), "REVISION", "b", "CN_PMS_NAME", "Plan", "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #6/30/2090#)
+        Dim Revised = Add("Schedule", "CN_PMS_ID", Plan.Schedule.Data.ValueAsString("CN_PMS_ID"), "REVISION", "b", "CN_PMS_NAME", "Plan", "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #6/30/2090#)
+        Hang(Revised, Add("Task", "CN_PMS_ID", Unique("T"), "CN_WBS_CODE", "05", "CN_PMS_NAME", "Ship", "CN_PLAN_START", #6/1/2090#, "CN_PLAN_END", #6/30/2090#))
 
         Dim Page = New SiteClient().Get("GanttBar4.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800&nb=Plan", SessionSetup.LicenseCheckPassed())
 
         Assert.Equal("Plan>Project Schedule Report", Page.Text("lblPageNav"))
         Assert.Equal({"3", "4", "5", "6"}, Months(Page))
+        Assert.Contains("planned.gif", Row(Page, "05 Ship"))
     End Sub
 
     <Fact>
