@@ -334,7 +334,7 @@ Partial Public Class ResourceByPerson
                     row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZTodayMonth.Year) & "-" & CStr(EndDateMaxTempZTodayMonth.Month) & "-1"), EndDateMaxTempZTodayMonth)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTempZTodayMonth.Year, EndDateMaxTempZTodayMonth.Month)))
                     SumMMByMonthZ += CDbl(row)
                 Else
-                    row += 1
+                    row = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
                     SumMMByMonthZ += CDbl(row)
                 End If
             Next

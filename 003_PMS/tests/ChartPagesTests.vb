@@ -167,6 +167,11 @@ Public Class ChartPagesTests
         Return (From m As Match In Regex.Matches(Page.Body, "<td  width='\d+' nowrap >([^<]*)</td>|<td width='50' >([^<]*)</td>") Select m.Groups(1).Value & m.Groups(2).Value).ToArray()
     End Function
 
+    ''' <summary>The actual man-months of each month and their sum, as the report's totals row shows them.</summary>
+    Private Shared Function ResultByMonth(ByVal Page As PageResponse) As String()
+        Return (From m As Match In Regex.Matches(Page.Body, "<td  width='\d+'>([^<]*)</td>|<td width='50' nowrap >([^<]*)</td>") Select m.Groups(1).Value & m.Groups(2).Value).ToArray()
+    End Function
+
     <Fact>
     Public Sub ResourceByPersonSumsTheUsersTasksInTheWindowInManMonths()
         Dim Plan As New TaskPlan
@@ -184,7 +189,8 @@ Public Class ChartPagesTests
     Public Sub ResourceByPersonCountsWholeMonthsAtTheRateAndPartMonthsByTheirOwnDays()
         Dim Cy = Add("Users", "LOGIN", Unique("cy"), "FIRST_NAME", "Cy", "LAST_NAME", "Cho")
         Dim Project = Add("Project", "CN_PROJECT_NO", Unique("P"), "CN_PROJECT_NM", "Rates")
-        Dim LongTask = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "Long", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #1/31/2090#, "CN_PLAN_END", #3/1/2090#)
+        Dim LongTask = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "Long", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #1/31/2090#, "CN_PLAN_END", #3/1/2090#,
+                           "CN_RESULT_START", #1/31/2090#, "CN_RESULT_END", #3/1/2090#, "CN_PROGRESS", 100)
         Dim Edge = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "Edge", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #4/30/2090#, "CN_PLAN_END", #5/2/2090#)
         Sql("insert into pms_taskuser values (@p0, @p2, 50, 'Y'), (@p1, @p2, 100, 'Y')", LongTask.ObjectId, Edge.ObjectId, Cy.ObjectId)
 
@@ -192,5 +198,7 @@ Public Class ChartPagesTests
 
         ' Long at half time: a day of January, all of February (0.5), a day of March; Edge: a day of April, two of May.
         Assert.Equal({"0", "0.5", "0", "0", "0.1", "0.6"}, PlanByMonth(Page))
+        ' Long done: its actual months count the same way, at the rate times the progress.
+        Assert.Equal({"0", "0.5", "0", "0", "0", "0.5"}, ResultByMonth(Page))
     End Sub
 End Class
