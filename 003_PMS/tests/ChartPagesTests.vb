@@ -79,14 +79,16 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
-    Public Sub GanttBar4SpansTheDatesOfEveryRevisionOfTheSchedule()
+    Public Sub GanttBar4SpansTheDatesOfEveryRevisionOfTheScheduleAndDrawsThePlanOfATaskWithFewerRevisions()
         Dim Plan As New TaskPlan
-        Add("Schedule", "CN_PMS_ID", Plan.Schedule.Data.ValueAsString("CN_PMS_ID"), "REVISION", "b", "CN_PMS_NAME", "Plan", "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #6/30/2090#)
+        Dim Revised = Add("Schedule", "CN_PMS_ID", Plan.Schedule.Data.ValueAsString("CN_PMS_ID"), "REVISION", "b", "CN_PMS_NAME", "Plan", "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #6/30/2090#)
+        Hang(Revised, Add("Task", "CN_PMS_ID", Unique("T"), "CN_WBS_CODE", "05", "CN_PMS_NAME", "Ship", "CN_PLAN_START", #6/1/2090#, "CN_PLAN_END", #6/30/2090#))
 
         Dim Page = New SiteClient().Get("GanttBar4.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800&nb=Plan", SessionSetup.LicenseCheckPassed())
 
         Assert.Equal("Plan>Project Schedule Report", Page.Text("lblPageNav"))
         Assert.Equal({"3", "4", "5", "6"}, Months(Page))
+        Assert.Contains("planned.gif", Row(Page, "05 Ship"))
     End Sub
 
     <Fact>
@@ -165,6 +167,11 @@ Public Class ChartPagesTests
         Return (From m As Match In Regex.Matches(Page.Body, "<td  width='\d+' nowrap >([^<]*)</td>|<td width='50' >([^<]*)</td>") Select m.Groups(1).Value & m.Groups(2).Value).ToArray()
     End Function
 
+    ''' <summary>The actual man-months of each month and their sum, as the report's totals row shows them.</summary>
+    Private Shared Function ResultByMonth(ByVal Page As PageResponse) As String()
+        Return (From m As Match In Regex.Matches(Page.Body, "<td  width='\d+'>([^<]*)</td>|<td width='50' nowrap >([^<]*)</td>") Select m.Groups(1).Value & m.Groups(2).Value).ToArray()
+    End Function
+
     <Fact>
     Public Sub ResourceByPersonSumsTheUsersTasksInTheWindowInManMonths()
         Dim Plan As New TaskPlan
@@ -182,7 +189,8 @@ Public Class ChartPagesTests
     Public Sub ResourceByPersonCountsWholeMonthsAtTheRateAndPartMonthsByTheirOwnDays()
         Dim Cy = Add("Users", "LOGIN", Unique("cy"), "FIRST_NAME", "Cy", "LAST_NAME", "Cho")
         Dim Project = Add("Project", "CN_PROJECT_NO", Unique("P"), "CN_PROJECT_NM", "Rates")
-        Dim LongTask = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "Long", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #1/31/2090#, "CN_PLAN_END", #3/1/2090#)
+        Dim LongTask = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "Long", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #1/31/2090#, "CN_PLAN_END", #3/1/2090#,
+                           "CN_RESULT_START", #1/31/2090#, "CN_RESULT_END", #3/1/2090#, "CN_PROGRESS", 100)
         Dim Edge = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "Edge", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #4/30/2090#, "CN_PLAN_END", #5/2/2090#)
         Sql("insert into pms_taskuser values (@p0, @p2, 50, 'Y'), (@p1, @p2, 100, 'Y')", LongTask.ObjectId, Edge.ObjectId, Cy.ObjectId)
 
@@ -190,5 +198,7 @@ Public Class ChartPagesTests
 
         ' Long at half time: a day of January, all of February (0.5), a day of March; Edge: a day of April, two of May.
         Assert.Equal({"0", "0.5", "0", "0", "0.1", "0.6"}, PlanByMonth(Page))
+        ' Long done: its actual months count the same way, at the rate times the progress.
+        Assert.Equal({"0", "0.5", "0", "0", "0", "0.5"}, ResultByMonth(Page))
     End Sub
 End Class

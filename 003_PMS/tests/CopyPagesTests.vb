@@ -192,6 +192,23 @@ Public Class CopyPagesTests
     End Sub
 
     <Fact>
+    Public Sub WbsCopyCopiesEachScheduleOfTheSourceThoughOneHasNoTasks()
+        Dim Source As New SourceProject
+        ' Copied by revision, highest first: c without tasks, b the WBS with its precedence, a without tasks.
+        Sql("update tn_pms set revision = 'b' where object_id = @p0", Source.Schedule.ObjectId)
+        For Each Revision In {"c", "a"}
+            Link("PMS Projects Relation", Source.Project, Add("Schedule", "CN_PMS_NAME", "Milestones", "REVISION", Revision, "CN_PROJECT_ID", Source.Project.ObjectId,
+                                                              "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #3/20/2090#, "CN_TERM", 20))
+        Next
+        Dim Target = Source.Target()
+
+        Dim Page = Source.Copy("WBSCopy.aspx", Target)
+
+        Assert.Contains("alert('It is completed.')", Page.Body)
+        Assert.Equal({"", "", "01 Design,02 Build,0201 Assemble"}, From s In Schedules(Target) Select w = String.Join(",", Wbs(CInt(s))) Order By w)
+    End Sub
+
+    <Fact>
     Public Sub BuildDocDefaultStructureCopiesTheDocumentTreeWithItsFilesThroughTheVault()
         Dim Source As New SourceProject
         Dim Target = Source.Target()
@@ -205,6 +222,20 @@ Public Class CopyPagesTests
         Assert.Equal("specification", FileOf(Docs.Rows(0)))
         Assert.Equal("Checked In", Column("select tdm_name from state where object_id = @p0", Docs.Rows(0)("state")).Single())
         Assert.Empty(Schedules(Target))
+    End Sub
+
+    <Fact>
+    Public Sub BuildDocDefaultStructureCopiesADocumentUnderEachOfItsTwoParents()
+        Dim Source As New SourceProject
+        Dim Memo = Add("Document", "TDM_DESCRIPTION", "Memo")
+        Link("Project Documents Relation", Source.Project, Memo)
+        Hang(Memo, Source.Notes)
+        Dim Target = Source.Target()
+
+        Dim Page = Source.Copy("BuildDocDefaultStructure.aspx", Target)
+
+        Assert.Contains("alert('It is completed.')", Page.Body)
+        Assert.Equal({"Memo 1", "Notes 0", "Notes 0", "Spec 1"}, From r As DataRow In Documents(Target).Rows Select d = r("tdm_description") & " " & r("children") Order By d)
     End Sub
 
     <Fact>
@@ -250,6 +281,16 @@ Public Class CopyPagesTests
         For Each Page In {"BuildDocDefaultStructure.aspx", "ProjectCopy.aspx", "WBSCopy.aspx"}
             Dim Listed = Regex.Match(Source.Pick(New SiteClient, Page, Target).Body, "<select name=""cboSourceProject""[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
             Assert.Equal(Expected, From m As Match In Regex.Matches(Listed, "<option[^>]*>(.*?)</option>") Select System.Web.HttpUtility.HtmlDecode(m.Groups(1).Value))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub CopyPagesCopyFromAProjectWhoseNameHoldsAComma()
+        Dim Source As New SourceProject
+        Sql("update tn_projects set cn_project_nm = @p0 where object_id = @p1", "Pumps, Valves", Source.Project.ObjectId)
+
+        For Each Page In {"BuildDocDefaultStructure.aspx", "WBSCopy.aspx"}
+            Assert.Contains("alert('It is completed.')", Source.Copy(Page, Source.Target()).Body)
         Next
     End Sub
 End Class
