@@ -146,9 +146,11 @@ Public Class BuildDocDefaultStructure
 
         Catch ex As Exception
 
-            ' Errors appear as a page alert rather than an error page, so labels set before the
-            ' failure still show.
+            ' Errors appear as a page alert rather than an error page, so on a first request labels
+            ' set before the failure still show.
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

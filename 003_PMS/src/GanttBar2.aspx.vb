@@ -190,6 +190,8 @@ Public Class GanttBar2
             End If
         Catch ex As Exception
             SmShowAlert(Page, ex, false)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

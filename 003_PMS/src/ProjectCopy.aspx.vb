@@ -141,6 +141,8 @@ Public Class ProjectCopy
 
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

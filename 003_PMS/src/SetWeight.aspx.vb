@@ -220,6 +220,8 @@ Public Class SetWeight
             sq = Nothing
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

@@ -51,7 +51,7 @@ Public Class TaskLinkOutput
             Response.AddHeader("Expires", "-1")
             Response.AddHeader("Pragma", "no-cache")
             ' A non-numeric oid or cid makes the conversion throw; the Catch reports it as an
-            ' alert and the page still renders.
+            ' alert and a first request still renders the page.
             Dim nObjId As Long = CLng(Request.QueryString("oid"))
             Dim nClassId As Integer = CInt(Request.QueryString("cid"))
             Dim sNbPath As String = Request.QueryString("nb")
@@ -133,6 +133,8 @@ Public Class TaskLinkOutput
 
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
 
     End Sub

@@ -132,8 +132,10 @@ Partial Public Class TaskLinkSubProject
             End If
 
         Catch ex As Exception
-            ' Errors are shown as an alert rather than thrown, so the page still renders.
+            ' Errors are shown as an alert rather than thrown, so a first request still renders the page.
             MyPMSModule.SmShowAlert(Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

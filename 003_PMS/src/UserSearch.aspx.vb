@@ -275,8 +275,10 @@ Public Class UserSearch
             ' click handler, which fills the table and binds again.
             rptUser.DataBind()
         Catch ex As Exception
-            ' Errors are shown as an alert and the page still renders.
+            ' Errors are shown as an alert and a first request still renders the page.
             SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

@@ -242,8 +242,10 @@ Public Class UserSearchForResource
             rptUser.DataBind()
         Catch ex As Exception
             ' Every failure here, including the license check, a non-numeric AddMode or a failing
-            ' query, is shown as an alert, and the page still renders.
+            ' query, is shown as an alert, and a first request still renders the page.
             SmShowAlert(Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
 
         End Try
     End Sub

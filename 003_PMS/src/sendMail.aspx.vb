@@ -168,6 +168,8 @@ Public Class SendMail
         Catch ex As Exception
             'Display all errors to the user not to the developer of the plugin
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 

@@ -180,6 +180,37 @@ Public Class CopyPagesTests
     End Sub
 
     <Fact>
+    Public Sub WbsCopyCopiesNothingForAUserWithoutTheRightToAddToTheTarget()
+        Dim Source As New SourceProject
+        Dim Target = Source.Target()
+        Dim Client As New SiteClient
+        Dim Picked = Source.Pick(Client, "WBSCopy.aspx", Target)
+
+        ' Start, on the page as opened, once such a user signed in.
+        Dim Page = Client.PostBack(SignedInUser(), "WBSCopy.aspx", "cid=" & Target.ClassId & "&oid=" & Target.ObjectId, Picked, "btnStart.x", "1", "btnStart.y", "1")
+
+        Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Page.Body)
+        Assert.Empty(Schedules(Target))
+    End Sub
+
+    <Theory>
+    <InlineData("WBSCopy.aspx")>
+    <InlineData("ProjectCopy.aspx")>
+    Public Sub CopyPagesCopyNothingIntoATargetThatGotAScheduleSinceThePageOpened(ByVal CopyPage As String)
+        Dim Source As New SourceProject
+        Dim Target = Source.Target()
+        Dim Client As New SiteClient
+        Dim Picked = Source.Pick(Client, CopyPage, Target)
+        Dim Own = Add("Schedule", "CN_PMS_NAME", "Own plan", "CN_PROJECT_ID", Target.ObjectId)
+        Link("PMS Projects Relation", Target, Own)
+
+        Dim Page = Client.PostBack(CopyPage, "cid=" & Target.ClassId & "&oid=" & Target.ObjectId, Picked, "btnStart.x", "1", "btnStart.y", "1")
+
+        Assert.Contains("alert('There are schedule object(s) linked to the project.", Page.Body)
+        Assert.Equal({CStr(Own.ObjectId)}, Schedules(Target))
+    End Sub
+
+    <Fact>
     Public Sub WbsCopyFromAProjectWithoutScheduleSaysSoAndCopiesNoSchedule()
         Dim Source As New SourceProject
         Sql("delete from tn_pms_prj_rel where object_id1 = @p0", Source.Project.ObjectId)

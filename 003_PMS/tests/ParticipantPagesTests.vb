@@ -102,6 +102,20 @@ Public Class ParticipantPagesTests
     End Sub
 
     <Fact>
+    Public Sub AssignEngineerSavesNothingForAUserWithoutTheRightToUpdateTheTask()
+        Dim Cy = Add("Users", "LOGIN", Unique("cy"), "FIRST_NAME", "Cy")
+        Dim Before = Assignments(Source.Design)
+        Dim Client As New SiteClient
+        Dim Query = "cid=" & Source.Design.ClassId & "&oid=" & Source.Design.ObjectId
+
+        Dim Saved = Client.PostBack("AssignEngineer.aspx", Query, Client.Get("AssignEngineer.aspx", Query, SignedInUser()),
+                                    "hidObjectID", CStr(Cy.ObjectId), "hidRatio", "100", "hidCheckbox", CStr(Cy.ObjectId), "btnSave.x", "1", "btnSave.y", "1")
+
+        Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Saved.Body)
+        Assert.Equal(Before, Assignments(Source.Design))
+    End Sub
+
+    <Fact>
     Public Sub AssignEngineerSkipsARowWhoseShareIsNoNumber()
         Dim Client As New SiteClient
         Dim Query = "cid=" & Source.Design.ClassId & "&oid=" & Source.Design.ObjectId

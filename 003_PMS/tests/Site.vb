@@ -128,13 +128,18 @@ Public Class SiteClient
     ''' (name, value pairs) set or added: e.g. "btnSave.x", "1", "btnSave.y", "1" for a click on an image button.
     ''' </summary>
     Public Function PostBack(ByVal Page As String, ByVal Query As String, ByVal Previous As PageResponse, ByVal ParamArray NameValues() As String) As PageResponse
+        Return PostBack(CType(Nothing, ISessionSetup), Page, Query, Previous, NameValues)
+    End Function
+
+    ''' <summary>The same postback after the set-up, e.g. once another user signed in to the web session.</summary>
+    Public Function PostBack(ByVal Setup As ISessionSetup, ByVal Page As String, ByVal Query As String, ByVal Previous As PageResponse, ByVal ParamArray NameValues() As String) As PageResponse
         Dim Fields = Previous.FormFields()
         For i As Integer = 0 To NameValues.Length - 2 Step 2
             Dim Name = NameValues(i)
             Fields.RemoveAll(Function(f) f.Key = Name)
             Fields.Add(New KeyValuePair(Of String, String)(Name, NameValues(i + 1)))
         Next
-        Return Post(Page, Query, Fields)
+        Return Post(Page, Query, Fields, Setup)
     End Function
 
     Private Function Send(ByVal Page As String, ByVal Query As String, ByVal Form As String, ByVal Setup As ISessionSetup) As PageResponse

@@ -241,6 +241,34 @@ Public Class TaskPagesTests
     End Sub
 
     <Fact>
+    Public Sub PmsOutputsSubProjectLinksNothingForAUserWithoutTheRightToUpdateTheTask()
+        Dim Plan As New TaskPlan
+        Dim Other = Add("Schedule", "CN_PMS_NAME", "Supplier plan")
+        Dim Client As New SiteClient
+        Dim Query = TaskPlan.Ids(Plan.Build)
+
+        Dim Saved = Client.PostBack("Pms_Outputs_SubProject.aspx", Query, Client.Get("Pms_Outputs_SubProject.aspx", Query, SignedInUser()),
+                                    "DocCurList", "," & Other.ObjectId & "|" & Other.ClassId, "WeightList", ",60", "btnSave.x", "1", "btnSave.y", "1")
+
+        Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Saved.Body)
+        Assert.Empty(SubProjects(Plan.Build))
+    End Sub
+
+    <Fact>
+    Public Sub RetrieveOutputsLinksNothingForAUserWithoutTheRightToUpdateTheTask()
+        Dim Plan As New TaskPlan
+        Dim Drawing = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Drawing")
+        Dim Client As New SiteClient
+        Dim Query = TaskPlan.Ids(Plan.Spec)
+
+        Dim Saved = Client.PostBack("RetrieveOutputs.aspx", Query, Client.Get("RetrieveOutputs.aspx", Query, SignedInUser()),
+                                    "hidObjectIds", CStr(Drawing.ObjectId), "hidClassIds", CStr(Drawing.ClassId), "hidWeights", "100", "btnSave.x", "1", "btnSave.y", "1")
+
+        Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Saved.Body)
+        Assert.Empty(Column("select object_id2 from tn_pms_doc_rel where object_id1 = @p0", Plan.Spec.ObjectId))
+    End Sub
+
+    <Fact>
     Public Sub RetrieveOutputsLinksThePostedDocumentsWithTheirWeights()
         Dim Plan As New TaskPlan
         Dim Drawing = Add("Document", "TDM_ID", Unique("D"), "TDM_DESCRIPTION", "Drawing")

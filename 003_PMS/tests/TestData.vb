@@ -65,6 +65,20 @@ Friend Module TestData
         Return Session.ObjectStore.RetrieveObject(o.ClassId, o.ObjectId)
     End Function
 
+    ''' <summary>
+    ''' A new user (password pw) allowed only the operations named, through a group of its own (none: no right at all),
+    ''' signed in behind the passed licence check.
+    ''' </summary>
+    Friend Function SignedInUser(ByVal ParamArray Operations() As String) As SessionSetup
+        Dim User = Add("Users", "LOGIN", Unique("u"), "FIRST_NAME", "Gus")
+        Dim Group = Unique("g")
+        Sql("update users set user_password = md5('pw') where object_id = @p0", User.ObjectId)
+        Sql("insert into auth_groups (object_id, group_name) values (nextval('sm_object_id_seq'), @p0)", Group)
+        Sql("insert into user_group select @p0, object_id from auth_groups where group_name = @p1", User.ObjectId, Group)
+        Sql("insert into sm_operation_grant select o.operation_id, g.object_id from sm_operation o, auth_groups g where o.operation_name = any(@p0) and g.group_name = @p1", Operations, Group)
+        Return SessionSetup.LicenseCheckPassed().SignIn(User.Data.ValueAsString("LOGIN"), "pw")
+    End Function
+
     ''' <summary>An open connection to the stand-in's database (the connection string of SmTeam32.ini).</summary>
     Friend Function Connect() As NpgsqlConnection
         Dim Settings = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmTeam32.ini"))
