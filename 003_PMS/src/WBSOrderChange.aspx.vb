@@ -107,6 +107,8 @@ Public Class WBSOrderChange
 
 		Catch ex As Exception
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 
@@ -192,6 +194,10 @@ Public Class WBSOrderChange
                     End If
 
                     SingleObject = SmSession.ObjectStore.RetrieveObject(Ids(i), Ids2(i))
+                    ' A posted object is renumbered only for a user allowed to update it.
+                    If Not MyPMSModule.CheckAuthorization(SmSession, SingleObject, "Update") Then
+                        Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+                    End If
                     If SingleObject.Data.ValueAsString("CN_WBS_CODE") = "" Then
                         SingleObject.Data.ValueAsString("CN_WBS_CODE") = sCode
                     Else

@@ -39,6 +39,18 @@ Public Class WbsCalendarPagesTests
     End Sub
 
     <Fact>
+    Public Sub WbsOrderChangeRenumbersNothingForAUserWhoMayOnlyViewTheChildren()
+        Dim Nodes = ScheduleWith("01", "02")
+        Dim Client As New SiteClient
+
+        Dim Saved = Client.PostBack("WBSOrderChange.aspx", Query(Nodes(0)), Client.Get("WBSOrderChange.aspx", Query(Nodes(0)), SignedInUser("View")),
+                                    "ClassIds", Nodes(2).ClassId & "," & Nodes(1).ClassId, "ObjectIds", Nodes(2).ObjectId & "," & Nodes(1).ObjectId, "btnSave.x", "1", "btnSave.y", "1")
+
+        Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Saved.Body)
+        Assert.Equal({"01", "02"}, {Nodes(1), Nodes(2)}.Select(Function(n) Reread(n).Data.ValueAsString("CN_WBS_CODE")))
+    End Sub
+
+    <Fact>
     Public Sub SetWeightSavesTheChildrensChangedWeightsAndRecomputesTheParentsProgress()
         Dim Nodes = ScheduleWith("01", "02")
         Sql("update tn_pms set cn_progress = 100 where object_id = @p0", Nodes(1).ObjectId)
