@@ -225,6 +225,8 @@ Public Class WorkCalendar
             End If
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 
@@ -360,6 +362,8 @@ Public Class WorkCalendar
     ''' </summary>
     Private Sub btnSetDefault_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSetDefault.Click
         Try
+            ' Only administrators, to whom Page_Load shows this button, may use it.
+            If Not SmSession.UserMetaInfo.UserAdmin Then Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             Dim nIndex As Integer
             Dim iDaysInMonth As Integer = DateTime.DaysInMonth(curDate.Year, curDate.Month)
             For nIndex = 1 To iDaysInMonth
@@ -443,6 +447,8 @@ Public Class WorkCalendar
     ''' </summary>
     Private Sub btnInitCalendar_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnInitCalendar.Click
         Try
+            ' Only administrators, to whom Page_Load shows this button, may use it.
+            If Not SmSession.UserMetaInfo.UserAdmin Then Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             Dim sqlStmt As String
 
             If SmSession.Database.DatabaseType = 4 Then
@@ -479,6 +485,8 @@ Public Class WorkCalendar
     ''' </summary>
     Private Sub btnSet5Days_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSet5Days.Click
         Try
+            ' Only administrators, to whom Page_Load shows this button, may use it.
+            If Not SmSession.UserMetaInfo.UserAdmin Then Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             Dim nIndex As Integer
             Dim iDaysInMonth As Integer = DateTime.DaysInMonth(curDate.Year, curDate.Month)
 

@@ -140,16 +140,24 @@ Public Class WbsCalendarPagesTests
     End Sub
 
     <Fact>
-    Public Sub WorkCalendarOffersNoEditingToAUserWhoIsNoAdmin()
-        Dim Guest = Add("Users", "LOGIN", Unique("guest"))
-        Sql("update users set user_password = md5('pw') where object_id = @p0", Guest.ObjectId)
+    Public Sub WorkCalendarLetsAUserWhoIsNoAdminChangeNoDay()
+        Sql("delete from off_day where project_object_id = 0 and off_day >= @p0 and off_day < @p1", ThisMonth, ThisMonth.AddMonths(1))
+        Sql("insert into off_day values (0, @p0, 1, 'Trip')", ThisMonth.AddDays(9))
         Dim Client As New SiteClient
-        Dim Opened = Client.Get("WorkCalendar.aspx", "", SessionSetup.LicenseCheckPassed().SignIn(Guest.Data.ValueAsString("LOGIN"), "pw"))
+        Dim Opened = Client.Get("WorkCalendar.aspx", "", SignedInUser())
 
         Dim Chosen = Client.PostBack("WorkCalendar.aspx", "", Opened, "__EVENTTARGET", "PWCalendar", "__EVENTARGUMENT", Day(Today))
 
         Assert.DoesNotContain("btnSetDefault", Opened.Body)
         Assert.DoesNotContain("<select name=""lstOffDay""", Chosen.Body)
+        ' The preset and clear buttons of the page as an administrator opened it, clicked once such a user signed in.
+        Dim Admin As New SiteClient
+        Dim AsAdmin = Admin.Get("WorkCalendar.aspx", "", SessionSetup.LicenseCheckPassed())
+        Dim User = SignedInUser()
+        For Each Button In {"btnInitCalendar", "btnSetDefault", "btnSet5Days"}
+            Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Admin.PostBack(User, "WorkCalendar.aspx", "", AsAdmin, Button & ".x", "1", Button & ".y", "1").Body)
+        Next
+        Assert.Equal({"10 1 Trip"}, OffDays())
     End Sub
 
     <Fact>
