@@ -76,6 +76,10 @@ Public Class UserPortalInfo
             If SelectedUser Is Nothing Then
                 Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "COMMON.MSG1", "Can't retrieve object."))
             End If
+            ' Another user's tasks and card are shown only to a user allowed to view that user.
+            If UserId <> SmSession.UserMetaInfo.UserId AndAlso Not MyPMSModule.CheckAuthorization(SmSession, SelectedUser, "View") Then
+                Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+            End If
 
             itemKey = Request.QueryString("key")
             If itemKey = "" Then
@@ -124,6 +128,8 @@ Public Class UserPortalInfo
             End If
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Page, ex, False)
+            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
+            If IsPostBack Then Response.End()
         End Try
     End Sub
 
@@ -756,6 +762,10 @@ Public Class UserPortalInfo
             newRatio = Double.Parse(newRatio, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)
             ObjectId = CInt(ObjectId).ToString()
             ClassId = CShort(ClassId).ToString()
+            ' The posted task is written only for a user allowed to update it.
+            If Not MyPMSModule.CheckAuthorization(SmSession, SmSession.ObjectStore.RetrieveObject(ClassId, ObjectId), "Update") Then
+                Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+            End If
             AsDate = AsDate.Replace("'", "''")
             AeDate = AeDate.Replace("'", "''")
             Select Case SmSession.Database.DatabaseType

@@ -60,6 +60,10 @@ Public Class UserPortalList
             If strLicense <> "iTiSoK" Then
                 Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLLICENSE", "It is faild to get license.") & " : " & strLicense)
             End If
+            ' Another user's login and projects are shown only to a user allowed to view that user.
+            If SelectedUser.ObjectId <> SmSession.UserMetaInfo.UserId AndAlso Not MyPMSModule.CheckAuthorization(SmSession, SelectedUser, "View") Then
+                Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+            End If
 
             Dim node As New Microsoft.Web.UI.WebControls.TreeNode
             node.Text = CType(SelectedUser.Data, ISmRecord).Value("LOGIN")

@@ -98,6 +98,34 @@ Public Class PortalWorkflowExcelTests
     End Sub
 
     <Fact>
+    Public Sub UserPortalInfoSavesNoProgressOfATaskTheUserMayNotUpdate()
+        Dim Data = UserWithTasks()
+        Dim Client As New SiteClient
+
+        Dim Saved = Client.PostBack("UserPortalInfo.aspx", "", Client.Get("UserPortalInfo.aspx", "", SignedInUser()), "__EVENTTARGET", "lbnSubmit",
+                                    "ObjectId", CStr(Data(4).ObjectId), "ClassId", CStr(Data(4).ClassId), "newRatio", "100", "newAsDate", "2020-01-14", "newAeDate", "2020-01-20")
+
+        Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Saved.Body)
+        Assert.Equal(40, CInt(Reread(Data(4)).Data.Value("CN_PROGRESS")))
+    End Sub
+
+    <Fact>
+    Public Sub UserPortalShowsAnotherUsersTreeAndCardOnlyToAUserWithTheRightToViewThem()
+        Dim Data = UserWithTasks()
+        Dim Login = Data(0).Data.ValueAsString("LOGIN")
+
+        For Each Page In {"UserPortalList.aspx", "UserPortalInfo.aspx"}
+            Dim Refused = New SiteClient().Get(Page, "uid=" & Data(0).ObjectId & "&key=USER", SignedInUser())
+            Dim Shown = New SiteClient().Get(Page, "uid=" & Data(0).ObjectId & "&key=USER", SignedInUser("View"))
+            Assert.Contains("alert('You don`t have permission. Contact system administrator.')", Refused.Body)
+            Assert.DoesNotContain(Login, Refused.Body)
+            Assert.DoesNotContain("alert('", Shown.Body)
+            Assert.Contains(Login, Shown.Body)
+            Assert.DoesNotContain("alert('", New SiteClient().Get(Page, "key=USER", SignedInUser()).Body)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub UserPortalInfoListsTheLatestRevisionOfEachOpenTaskOfTheUserAndAllOnRequest()
         Dim Data = UserWithTasks()
         Dim Other = UserWithTasks()
