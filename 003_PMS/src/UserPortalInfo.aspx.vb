@@ -462,7 +462,7 @@ Public Class UserPortalInfo
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
                     '-------------------
-                ElseIf ratio = 100 Then
+                ElseIf ratio >= 100 Then
 
                     '--- Status icon ---
                     cell = New TableCell
