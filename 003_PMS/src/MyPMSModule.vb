@@ -217,12 +217,14 @@ Module MyPMSModule
 
     Public Sub SmShowAlert(ByVal cPage As Page, ByVal ex As Exception, ByVal bIsNewWindow As Boolean)
         Dim strMessage As String
-        ' Line breaks become the \n escape because the text is placed inside a JavaScript
-        ' string literal.
-        strMessage = Replace(ex.Message, vbCrLf, "\n")
-        ' Apostrophes become backticks because an apostrophe would close the single-quoted
-        ' alert string early.
+        ' The text is placed inside a JavaScript string literal: a CRLF line break becomes one
+        ' line feed, which the encoding below turns into the \n escape.
+        strMessage = Replace(ex.Message, vbCrLf, vbLf)
+        ' Apostrophes become backticks, as the alerts show them.
         strMessage = Replace(strMessage, "'", "`")
+        ' Backslashes, quotes, line breaks and angle brackets are escaped for the single-quoted
+        ' literal, so the message can neither end it early nor close the script block.
+        strMessage = System.Web.HttpUtility.JavaScriptStringEncode(strMessage)
         If bIsNewWindow Then
             cPage.Response.Write("<script language='javascript'>alert('" & strMessage & "');window.close();</script>")
         Else

@@ -84,7 +84,9 @@ Public Class UserSearchPagesTests
     <InlineData("UserSearchForResource.aspx")>
     Public Sub PickersAlertOnAnAddModeThatIsNoNumber(ByVal Page As String)
         Dim Answer = New SiteClient().Get(Page, "AddMode=PM", SessionSetup.LicenseCheckPassed())
+        Dim TwoLines = New SiteClient().Get(Page, "AddMode=" & Uri.EscapeDataString("PM" & vbLf & "C:\Temp"), SessionSetup.LicenseCheckPassed())
 
-        Assert.Contains("alert('Conversion from string ""PM"" to type `Integer` is not valid.')", Answer.Body)
+        Assert.Contains("alert('Conversion from string \""PM\"" to type `Integer` is not valid.')", Answer.Body)
+        Assert.Contains("alert('Conversion from string \""PM\nC:\\Temp\"" to type `Integer` is not valid.')", TwoLines.Body)
     End Sub
 End Class
