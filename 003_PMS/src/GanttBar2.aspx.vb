@@ -423,7 +423,7 @@ Public Class GanttBar2
 
         'If object has children then make it a collapsible branch trigger
         If coll.Count > 0 And WBSLevel <> 0 Then
-            sb.Append("<div class='trigger' onClick='showBranch(""B" & ProjectSchedule.data.ValueAsString("CN_WBS_CODE") & """);swapFolder(""folder" & ProjectSchedule.data.ValueAsString("CN_WBS_CODE") & """)'>")
+            sb.Append("<div class='trigger' onClick='showBranch(""B" & HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE"))) & """);swapFolder(""folder" & HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE"))) & """)'>")
         End If
 
 
@@ -433,10 +433,10 @@ Public Class GanttBar2
         sb.Append("<td width='100%' nowrap rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'>")
         'span leaf or  folderic
         If coll.Count <> 0 Then
-            sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & WBSLevel * 10 & "' border='0'>" & "<img src='./images/closed.gif' border='0' id='folder" & ProjectSchedule.data.ValueAsString("CN_WBS_CODE") & "'>"  & ProjectSchedule.data.ValueAsString("CN_WBS_CODE") & " " & ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME")))
+            sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & WBSLevel * 10 & "' border='0'>" & "<img src='./images/closed.gif' border='0' id='folder" & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & "'>"  & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & " " & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))))
         Else
             sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & WBSLevel * 10 & "' border='0'>" & "<img src='./images/doc.gif' border='0'>" & "<a href='/WebEditor/PMS/GanttBar2.aspx?cid=" & ClassID.ToString & "&oid=" & ObjectID.ToString & "&Width=" & ImageWidth.ToString & "&Height=" & ImageHeight.ToString _
-                    & "&nb=" & HttpUtility.HtmlEncode(HttpUtility.UrlEncode(nb)) & "&sdate=" & estar & "&edate=" & minenddate & "'>" & ProjectSchedule.data.ValueAsString("CN_WBS_CODE") & " " & ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME")))
+                    & "&nb=" & HttpUtility.HtmlEncode(HttpUtility.UrlEncode(nb)) & "&sdate=" & estar & "&edate=" & minenddate & "'>" & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & " " & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))))
         End If
         sb.Append("</td>")
 
@@ -458,9 +458,9 @@ Public Class GanttBar2
         Dim j As Integer
         For j = 0 To sq.QueryResult.RecordCount - 1
             If j > 0 Then
-                sb.Append(Chr(13) & sq.QueryResult.ValueAsString("LOGIN", j))
+                sb.Append(Chr(13) & HttpUtility.HtmlEncode(sq.QueryResult.ValueAsString("LOGIN", j)))
             Else
-                sb.Append(sq.QueryResult.ValueAsString("LOGIN", j))
+                sb.Append(HttpUtility.HtmlEncode(sq.QueryResult.ValueAsString("LOGIN", j)))
             End If
         Next
         sb.Append("</td>")
@@ -515,7 +515,7 @@ Public Class GanttBar2
 
         If coll.Count > 0 And WBSLevel <> 0 Then
             'span branch start
-            sb.Append("</div><span class='branch' id='B" & ProjectSchedule.data.ValueAsString("CN_WBS_CODE") & "'>")
+            sb.Append("</div><span class='branch' id='B" & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & "'>")
         End If
 
         For i As Integer = 0 To coll.Count - 1

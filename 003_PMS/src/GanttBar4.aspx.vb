@@ -338,7 +338,7 @@ Partial Class GanttBar4
             End If
             If Count <> qryChild.QueryResult.RecordCount - 1 Then
                 If qryChild.QueryResult.ValueAsInteger("depth", Count) < qryChild.QueryResult.ValueAsInteger("depth", Count + 1) And qryChild.QueryResult.ValueAsInteger("depth", Count) <> 0 Then
-                    sb.Append("<div class='trigger' onClick='showBranch(""B" & qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count) & """);swapFolder(""folder" & qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count) & """)'>")
+                    sb.Append("<div class='trigger' onClick='showBranch(""B" & HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count))) & """);swapFolder(""folder" & HttpUtility.HtmlEncode(HttpUtility.JavaScriptStringEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count))) & """)'>")
                 End If
             End If
 
@@ -350,7 +350,7 @@ Partial Class GanttBar4
             If Count <> qryChild.QueryResult.RecordCount - 1 Then
                 If qryChild.QueryResult.ValueAsInteger("depth", Count) < qryChild.QueryResult.ValueAsInteger("depth", Count + 1) Then
                     sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & CDbl(qryChild.QueryResult.ValueAsString("DEPTH", Count)) * 14 & "' border='0'>")
-                    sb.Append("<img src='./images/closed.gif' border='0' id='folder" & qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count) & "'>" & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count)) & " " & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), Count)))
+                    sb.Append("<img src='./images/closed.gif' border='0' id='folder" & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count)) & "'>" & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count)) & " " & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), Count)))
                 Else
                     sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & CDbl(qryChild.QueryResult.ValueAsString("DEPTH", Count)) * 14 & "' border='0'>")
                     sb.Append("<img src='./images/doc.gif' border='0'>" & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count)) & " " & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), Count)))
@@ -423,7 +423,7 @@ Partial Class GanttBar4
             sb.Append("</Table>")
             If Count <> qryChild.QueryResult.RecordCount - 1 Then
                 If qryChild.QueryResult.ValueAsInteger("depth", Count) < qryChild.QueryResult.ValueAsInteger("depth", Count + 1) Then
-                    sb.Append("</div><span class='branch' id='B" & qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count) & "'>")
+                    sb.Append("</div><span class='branch' id='B" & HttpUtility.HtmlEncode(qryChild.QueryResult.ValueAsString("CN_WBS_CODE", Count)) & "'>")
                 End If
             End If
 

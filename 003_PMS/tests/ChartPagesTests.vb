@@ -79,6 +79,23 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
+    Public Sub GanttBar2ShowsStoredCodesNamesAndLoginsAsTextAndKeepsTheBranchHandlersWhole()
+        Dim Plan As New TaskPlan
+        Sql("update tn_pms set cn_wbs_code = @p1, cn_pms_name = @p2 where object_id = @p0", Plan.Design.ObjectId, "01'A", "R&D <Pumps>")
+        Sql("update tn_pms set cn_pms_name = @p1 where object_id = @p0", Plan.Spec.ObjectId, "O'Brien ""A""")
+        Dim Login = Unique("ann&")
+        Sql("update users set login = @p1 where object_id = @p0", Plan.Ann.ObjectId, Login)
+
+        Dim Page = New SiteClient().Get("GanttBar2.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800&sdate=2090-03-01&edate=2090-05-31", SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains("<div class='trigger' onClick='showBranch(""B01\u0027A"");swapFolder(""folder01\u0027A"")'>", Page.Body)
+        Assert.Contains("id='folder01&#39;A'>01&#39;A R&amp;D &lt;Pumps&gt;", Page.Body)
+        Assert.Contains("<span class='branch' id='B01&#39;A'>", Page.Body)
+        Assert.Contains("'>0101 O&#39;Brien &quot;A&quot;", Page.Body)
+        Assert.Contains(">" & Login.Replace("&", "&amp;") & "</td>", Row(Page, "0101 O&#39;Brien"))
+    End Sub
+
+    <Fact>
     Public Sub GanttBar4SpansTheDatesOfEveryRevisionOfTheSchedule()
         Dim Plan As New TaskPlan
         Add("Schedule", "CN_PMS_ID", Plan.Schedule.Data.ValueAsString("CN_PMS_ID"), "REVISION", "b", "CN_PMS_NAME", "Plan", "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #6/30/2090#)
@@ -97,6 +114,18 @@ Public Class ChartPagesTests
 
         Assert.Equal({"01 Design", "0101 Spec", "0102 Review", "02 Manual", "03 Build", "04 Test"}, (From m As Match In Regex.Matches(Page.Body, "'>(\d+ \w+)") Select m.Groups(1).Value).ToArray())
         Assert.Matches(">3/21/2090</td>.*>4/30/2090</td>.*>3/21/2090</td>.*>5/5/2090</td>", Row(Page, "03 Build"))
+    End Sub
+
+    <Fact>
+    Public Sub GanttBar4ShowsStoredCodesAsTextAndKeepsTheBranchHandlersWhole()
+        Dim Plan As New TaskPlan
+        Sql("update tn_pms set cn_wbs_code = @p1, cn_pms_name = @p2 where object_id = @p0", Plan.Design.ObjectId, "01'A", "R&D <Pumps>")
+
+        Dim Page = New SiteClient().Get("GanttBar4.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800", SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains("<div class='trigger' onClick='showBranch(""B01\u0027A"");swapFolder(""folder01\u0027A"")'>", Page.Body)
+        Assert.Contains("id='folder01&#39;A'>01&#39;A R&amp;D &lt;Pumps&gt;", Page.Body)
+        Assert.Contains("<span class='branch' id='B01&#39;A'>", Page.Body)
     End Sub
 
     <Fact>
