@@ -81,7 +81,7 @@ Public Class WebForm1
             End If
 
             lblPageSubject.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLPERTCHART", "Project PERT Report")
-            lblPageNav.Text = NavLink & "&gt;" & lblPageSubject.Text
+            lblPageNav.Text = Server.HtmlEncode(NavLink) & "&gt;" & lblPageSubject.Text
 
             Dim MyRandom As Random
             MyRandom = New Random

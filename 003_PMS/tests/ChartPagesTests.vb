@@ -139,6 +139,15 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
+    Public Sub PertChartShowsTheNavigationAsText()
+        Dim Plan As New TaskPlan
+
+        Dim Page = New SiteClient().Get("PertChart.aspx", ScheduleQuery(Plan) & "&Width=1000&Height=600&nb=" & Uri.EscapeDataString("Home>R&D"), SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains(">Home&gt;R&amp;D&gt;Project PERT Report</span>", Page.Body)
+    End Sub
+
+    <Fact>
     Public Sub PertImageMarksTheCriticalPathAndLeavesTheTaskWithSlackPale()
         Dim Plan As New TaskPlan
 
