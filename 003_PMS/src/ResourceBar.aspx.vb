@@ -263,36 +263,36 @@ Public Class ResourceBar
                 If NameList Is Nothing Then
                     Ulist = Ulist & "<td Height='" & ColHdrHeight & "'></td>"
                 ElseIf NameList.Length > 13 Then
-                    Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                 Else
-                    Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("LAST_NAME", i) & "," & SqResUser.QueryResult.ValueAsString("FIRST_NAME", i) & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("LAST_NAME", i) & "," & SqResUser.QueryResult.ValueAsString("FIRST_NAME", i)) & "</DIV></td>"
                 End If
 
                 NameList = SqResUser.QueryResult.ValueAsString("LOGIN", i)
                 If NameList Is Nothing Then
                     Ulist = Ulist & "<td></td>"
                 ElseIf NameList.Length > 13 Then
-                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                 Else
-                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("LOGIN", i) & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("LOGIN", i)) & "</DIV></td>"
                 End If
 
                 NameList = SqResUser.QueryResult.ValueAsString("USER_DIVISION", i)
                 If NameList Is Nothing Then
                     Ulist = Ulist & "<td></td>"
                 ElseIf NameList.Length > 13 Then
-                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                 Else
-                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("USER_DIVISION", i) & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("USER_DIVISION", i)) & "</DIV></td>"
                 End If
 
                 NameList = SqResUser.QueryResult.ValueAsString("USER_TITLE", i)
                 If NameList Is Nothing Then
                     Ulist = Ulist & "<td></td>"
                 ElseIf NameList.Length > 13 Then
-                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                 Else
-                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("USER_TITLE", i) & "</DIV></td>"
+                    Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("USER_TITLE", i)) & "</DIV></td>"
                 End If
 
                 Ulist = Ulist & vbTab & "<td width='440' rowspan = '" & SqResUser.QueryResult.RecordCount + 2 & "' colspan='" & EMonth + 2 & "'>"
@@ -311,36 +311,36 @@ Public Class ResourceBar
                     If NameList Is Nothing Then
                         Ulist = Ulist & "<td></td>"
                     ElseIf NameList.Length > 13 Then
-                        Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                     Else
-                        Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td Height='" & ColHdrHeight & "'><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList) & "</DIV></td>"
                     End If
 
                     NameList = SqResUser.QueryResult.ValueAsString("LOGIN", i)
                     If NameList Is Nothing Then
                         Ulist = Ulist & "<td></td>"
                     ElseIf NameList.Length > 13 Then
-                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                     Else
-                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("LOGIN", i) & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("LOGIN", i)) & "</DIV></td>"
                     End If
 
                     NameList = SqResUser.QueryResult.ValueAsString("USER_DIVISION", i)
                     If NameList Is Nothing Then
                         Ulist = Ulist & "<td></td>"
                     ElseIf NameList.Length > 13 Then
-                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                     Else
-                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("USER_DIVISION", i) & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("USER_DIVISION", i)) & "</DIV></td>"
                     End If
 
                     NameList = SqResUser.QueryResult.ValueAsString("USER_TITLE", i)
                     If NameList Is Nothing Then
                         Ulist = Ulist & "<td></td>"
                     ElseIf NameList.Length > 13 Then
-                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & NameList.Remove(9, NameList.Length - 9).Insert(9, "..") & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(NameList.Remove(9, NameList.Length - 9).Insert(9, "..")) & "</DIV></td>"
                     Else
-                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & SqResUser.QueryResult.ValueAsString("USER_TITLE", i) & "</DIV></td>"
+                        Ulist = Ulist & vbTab & "<td ><DIV style='OVERFLOW: auto; WIDTH: 100%; HEIGHT: 100%' ms_positioning='FlowLayout'>" & Server.HtmlEncode(SqResUser.QueryResult.ValueAsString("USER_TITLE", i)) & "</DIV></td>"
                     End If
 
                     Ulist = Ulist & "</tr>"

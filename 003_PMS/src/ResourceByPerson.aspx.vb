@@ -363,8 +363,8 @@ Partial Public Class ResourceByPerson
                 End If
             Next
             sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;font-family:Arial;border-collapse:collapse;border:none;mso-border-alt:solid'><tr>")
-            sb.Append("<td width='40%' rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'>" & sql.QueryResult.ValueAsString(GetRealName(SmSession, "PRJ_NAME"), i) & "</td>")
-            sb.Append("<td width='60%' rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'>" & sql.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i) & "</td>")
+            sb.Append("<td width='40%' rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'>" & Server.HtmlEncode(sql.QueryResult.ValueAsString(GetRealName(SmSession, "PRJ_NAME"), i)) & "</td>")
+            sb.Append("<td width='60%' rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'>" & Server.HtmlEncode(sql.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)) & "</td>")
             sb.Append("<td width='" & CStr(ScreenWidth) & "' nowrap vAlign='bottom'  style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'>" &
                         "<IMG height='8' src='/images/spacer_white.gif' width='" & CStr(DateDiff("d", StartDate, StartDateMinTemp) * Ratio) & "' border='0'>")
             sb.Append("<IMG height='8' src='./images/planned.gif' width='" & CStr(DateDiff("d", StartDate, EndDateMaxTemp) * Ratio - DateDiff("d", StartDate, StartDateMinTemp) * Ratio) & "' border='0'>")

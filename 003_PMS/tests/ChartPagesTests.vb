@@ -173,6 +173,21 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
+    Public Sub ResourceBarShowsTheUsersStoredNamesLoginsDivisionsAndTitlesAsText()
+        Dim Plan As New TaskPlan
+        For Each User In {Plan.Ann, Plan.Bo}
+            Sql("update users set login = @p1, last_name = @p2, first_name = @p3, user_division = @p4, user_title = @p5 where object_id = @p0",
+                User.ObjectId, Unique("a&"), "O'Brien", "A&B", "R&D <Pumps>", "Sales & <Marketing>")
+        Next
+
+        Dim Page = New SiteClient().Get("ResourceBar.aspx", ScheduleQuery(Plan) & "&Width=1024&Height=768", SessionSetup.LicenseCheckPassed())
+
+        ' Each user's row, the first one's and the next one's: a text over 13 characters is cut to its first 9 and "..".
+        Assert.Equal(2, Regex.Matches(Page.Body, ">O&#39;Brien,A&amp;B</DIV></td>\s*<td ><DIV[^>]*>a&amp;\w{8}</DIV></td>\s*<td ><DIV[^>]*>R&amp;D &lt;Pumps&gt;</DIV></td>\s*" &
+                                                 "<td ><DIV[^>]*>Sales &amp; &lt;\.\.</DIV>").Count)
+    End Sub
+
+    <Fact>
     Public Sub ResourceImageFillsEachMonthByTheUsersShareOfItsDaysAndMarksOverload()
         Dim Plan As New TaskPlan
         Dim Client As New SiteClient
@@ -228,5 +243,17 @@ Public Class ChartPagesTests
 
         ' Long at half time: a day of January, all of February (0.5), a day of March; Edge: a day of April, two of May.
         Assert.Equal({"0", "0.5", "0", "0", "0.1", "0.6"}, PlanByMonth(Page))
+    End Sub
+
+    <Fact>
+    Public Sub ResourceByPersonShowsStoredProjectAndTaskNamesAsText()
+        Dim Cy = Add("Users", "LOGIN", Unique("cy"), "FIRST_NAME", "Cy", "LAST_NAME", "Cho")
+        Dim Project = Add("Project", "CN_PROJECT_NO", Unique("P"), "CN_PROJECT_NM", "R&D <Pumps>")
+        Dim Task = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "O'Brien ""A""", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #3/2/2090#, "CN_PLAN_END", #3/20/2090#)
+        Sql("insert into pms_taskuser values (@p0, @p1, 100, 'Y')", Task.ObjectId, Cy.ObjectId)
+
+        Dim Page = Report(Cy, "2090-01-01", "2090-06-30")
+
+        Assert.Matches(">R&amp;D &lt;Pumps&gt;</td><td[^>]*>O&#39;Brien &quot;A&quot;</td>", Page.Body)
     End Sub
 End Class
