@@ -279,7 +279,7 @@ Public Class SetParticipants
 
             Me.RegisterClientScriptBlock("SmScript", "<script language='javascript'>document.title = '" & _
                 MyNlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETPARTICIPANTS.PAGESUBJECT", "Project Participants Management") & _
-                " - Project : " & ProjectObject.Data.ValueAsString("CN_PROJECT_NM") & _
+                " - Project : " & HttpUtility.JavaScriptStringEncode(ProjectObject.Data.ValueAsString("CN_PROJECT_NM")) & _
                 "'</script>")
             sqPM.QueryResult.Clear()
             sqPM = Nothing

@@ -41,6 +41,15 @@ Public Class ParticipantPagesTests
     End Sub
 
     <Fact>
+    Public Sub SetParticipantsTitlesThePageWithTheStoredProjectName()
+        Dim Project = Add("Project", "CN_PROJECT_NO", Unique("P"), "CN_PROJECT_NM", "R&D <Pumps> O'Brien ""A""")
+
+        Dim Page = New SiteClient().Get("SetParticipants.aspx", "cid=" & Project.ClassId & "&oid=" & Project.ObjectId, SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains("document.title = 'Project Participants Management - Project : R&D \u003cPumps\u003e O\u0027Brien \""A\""'</script>", Page.Body)
+    End Sub
+
+    <Fact>
     Public Sub SetParticipantsSavesNothingWhenNoListChanged()
         Dim Client As New SiteClient
         Dim Query = "cid=" & Source.Project.ClassId & "&oid=" & Source.Project.ObjectId
