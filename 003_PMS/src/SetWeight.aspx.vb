@@ -182,7 +182,7 @@ Public Class SetWeight
             sq.Run()
 
             NumOfChild = sq.QueryResult.RecordCount 'CO_002
-            lblParentSchedule.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLPARENT", "Parent :") & " " & ScheduleObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME")) 'OP_3
+            lblParentSchedule.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLPARENT", "Parent :") & " " & Server.HtmlEncode(ScheduleObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))) 'OP_3
             lblTotal.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLTOTAL", "Number of Children :") & " " & NumOfChild 'OP_3
 
             schedules = New DataTable("schedules")

@@ -72,6 +72,16 @@ Public Class WbsCalendarPagesTests
         Assert.Equal(100.0, Reread(Lone(1)).Data.ValueAsDouble("CN_WEIGHT"))
     End Sub
 
+    <Fact>
+    Public Sub SetWeightShowsTheStoredNameOfTheParentAsText()
+        Dim Nodes = ScheduleWith("01", "02")
+        Sql("update tn_pms set cn_pms_name = @p1 where object_id = @p0", Nodes(0).ObjectId, "R&D <Pumps>")
+
+        Dim Page = New SiteClient().Get("SetWeight.aspx", Query(Nodes(0)), SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains("id=""lblParentSchedule"">Parent : R&amp;D &lt;Pumps&gt;</span>", Page.Body)
+    End Sub
+
     ''' <summary>The month the work calendar opens on (this one), whose days off of every project the tests set.</summary>
     Private Shared ReadOnly ThisMonth As Date = New Date(Today.Year, Today.Month, 1)
 
