@@ -69,40 +69,40 @@ Public Class Users
             Dim usersClassId As Integer = smSession.MetaInfo.SmClassByName("Users").ClassId
             Dim smUser As ISmObject = smSession.UserMetaInfo.GetUserObject(CShort(usersClassId), intUserObjectId)
 
-            Me.lblLoginValue.Text = CType(smUser.Data, ISmRecord).Value("LOGIN")
+            Me.lblLoginValue.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("LOGIN"))
             If Not IsDBNull((CType(smUser.Data, ISmRecord).Value("LAST_NAME") + ",") + CType(smUser.Data, ISmRecord).Value("FIRST_NAME")) Then
-                Me.lblNameValue.Text = (CType(smUser.Data, ISmRecord).Value("LAST_NAME") + ",") + CType(smUser.Data, ISmRecord).Value("FIRST_NAME")
+                Me.lblNameValue.Text = Server.HtmlEncode((CType(smUser.Data, ISmRecord).Value("LAST_NAME") + ",") + CType(smUser.Data, ISmRecord).Value("FIRST_NAME"))
             Else
                 Me.lblNameValue.Text = ""
             End If
             If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("USER_TITLE")) Then
-                Me.lblTitleValue.Text = CType(smUser.Data, ISmRecord).Value("USER_TITLE")
+                Me.lblTitleValue.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("USER_TITLE"))
             Else
                 Me.lblTitleValue.Text = ""
             End If
             If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("USER_DIVISION")) Then
-                Me.lblDivisionValue.Text = CType(smUser.Data, ISmRecord).Value("USER_DIVISION")
+                Me.lblDivisionValue.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("USER_DIVISION"))
             Else
                 Me.lblDivisionValue.Text = ""
             End If
             If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY1")) Then
-                Me.lblLevel1Skill.Text = CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY1")
+                Me.lblLevel1Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY1"))
             Else
                 Me.lblLevel1Skill.Text = ""
             End If
             If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY2")) Then
-                Me.lblLevel2Skill.Text = CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY2")
+                Me.lblLevel2Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY2"))
             Else
                 Me.lblLevel2Skill.Text = ""
             End If
             If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_ADDITIONAL_SKILL")) Then
-                Me.lblLevel3Skill.Text = CType(smUser.Data, ISmRecord).Value("CN_ADDITIONAL_SKILL")
+                Me.lblLevel3Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_ADDITIONAL_SKILL"))
             Else
                 Me.lblLevel3Skill.Text = ""
             End If
             If CType(smUser.Data, ISmRecord).Headers.HeaderExists("CN_SKILL_SUBCATEGORY1") = True Then
                 If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY1")) Then
-                    Me.lblSubLevel1Skill.Text = CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY1")
+                    Me.lblSubLevel1Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY1"))
                 Else
                     Me.lblSubLevel1Skill.Text = ""
                 End If
@@ -110,7 +110,7 @@ Public Class Users
 
             If CType(smUser.Data, ISmRecord).Headers.HeaderExists("CN_SKILL_SUBCATEGORY2") = True Then
                 If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY2")) Then
-                    Me.lblSubLevel2Skill.Text = CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY2")
+                    Me.lblSubLevel2Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY2"))
                 Else
                     Me.lblSubLevel2Skill.Text = ""
                 End If

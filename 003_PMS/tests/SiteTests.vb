@@ -22,6 +22,20 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub UsersShowsTheStoredFieldsOfTheCardAsText()
+        Dim Login = Unique("u&")
+        Dim User = Add("Users", "LOGIN", Login, "FIRST_NAME", """A""", "LAST_NAME", "O'Brien", "USER_TITLE", "R&D <Pumps>", "USER_DIVISION", "<Valves>",
+                       "CN_SKILL_CATEGORY1", "A&B", "CN_SKILL_CATEGORY2", "<CAD>", "CN_ADDITIONAL_SKILL", "<Welding>", "CN_SKILL_SUBCATEGORY1", "<Sheet>")
+
+        Dim Page = New SiteClient().Get("Users.aspx", "UserObjectId=" & User.ObjectId)
+
+        For Each Cell In {"lblLoginValue"">" & Login.Replace("&", "&amp;"), "lblNameValue"">O&#39;Brien,&quot;A&quot;", "lblTitleValue"">R&amp;D &lt;Pumps&gt;",
+                          "lblDivisionValue"">&lt;Valves&gt;", "lblLevel1Skill"">A&amp;B", "lblLevel2Skill"">&lt;CAD&gt;", "lblLevel3Skill"">&lt;Welding&gt;", "lblSubLevel1Skill"">&lt;Sheet&gt;"}
+            Assert.Contains("id=""" & Cell & "</span>", Page.Body)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub TasksAnswersWithTheLicenceAlertWhenNoLicenceIsInstalled()
         Dim Page = New SiteClient().Get("Tasks.aspx", "ProjectObjectId=1&uid=1")
 
