@@ -398,14 +398,14 @@ Public Class UserPortalInfo
                     End If
                     '--- WBS Code ---
                     cell = New TableCell
-                    cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString("CN_WBS_CODE", i)))
+                    cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString("CN_WBS_CODE", i))))
                     cell.CssClass = "off"
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
                     '-------------------
                     '--- Task name ---
                     cell = New TableCell
-                    cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
+                    cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))))
                     cell.CssClass = "off"
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
@@ -437,14 +437,14 @@ Public Class UserPortalInfo
                     End If
                     '--- WBS Code ---
                     cell = New TableCell
-                    cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString("CN_WBS_CODE", i)))
+                    cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString("CN_WBS_CODE", i))))
                     cell.CssClass = "off"
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
                     '-------------------
                     '--- Task name ---
                     cell = New TableCell
-                    cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
+                    cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))))
                     cell.CssClass = "off"
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
@@ -467,14 +467,14 @@ Public Class UserPortalInfo
                     '-------------------
                     '--- WBS Code ---
                     cell = New TableCell
-                    cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString("CN_WBS_CODE", i)))
+                    cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString("CN_WBS_CODE", i))))
                     cell.CssClass = "off"
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
                     '-------------------
                     '--- Task name ---
                     cell = New TableCell
-                    cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
+                    cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))))
                     cell.CssClass = "off"
                     cell.Wrap = False
                     RelUserRow.Cells.Add(cell)
@@ -558,7 +558,7 @@ Public Class UserPortalInfo
                 '-------------------
                 '--- Parent Schedule ---
                 cell = New TableCell
-                cell.Controls.Add(New LiteralControl(myQuery.QueryResult.ValueAsString("PAR_TASK_NAME", i)))
+                cell.Controls.Add(New LiteralControl(HttpUtility.HtmlEncode(myQuery.QueryResult.ValueAsString("PAR_TASK_NAME", i))))
                 cell.CssClass = "off"
                 cell.Wrap = False
                 RelUserRow.Cells.Add(cell)
@@ -615,7 +615,7 @@ Public Class UserPortalInfo
 
         UserInfoCell = New TableCell
         UserInfoCell.Width = Unit.Percentage(80)
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("LOGIN")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("LOGIN"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)
@@ -629,7 +629,7 @@ Public Class UserPortalInfo
         UserInfoRow.Cells.Add(TitleCell)
 
         UserInfoCell = New TableCell
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("FIRST_NAME")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("FIRST_NAME"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)
@@ -643,7 +643,7 @@ Public Class UserPortalInfo
         UserInfoRow.Cells.Add(TitleCell)
 
         UserInfoCell = New TableCell
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("USER_TITLE")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("USER_TITLE"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)
@@ -657,7 +657,7 @@ Public Class UserPortalInfo
         UserInfoRow.Cells.Add(TitleCell)
 
         UserInfoCell = New TableCell
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("USER_DIVISION")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("USER_DIVISION"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)
@@ -671,7 +671,7 @@ Public Class UserPortalInfo
         UserInfoRow.Cells.Add(TitleCell)
 
         UserInfoCell = New TableCell
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY1")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY1"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)
@@ -685,7 +685,7 @@ Public Class UserPortalInfo
         UserInfoRow.Cells.Add(TitleCell)
 
         UserInfoCell = New TableCell
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY2")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY2"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)
@@ -701,7 +701,7 @@ Public Class UserPortalInfo
         UserInfoCell = New TableCell
         If SelectedUser.Data.Headers.HeaderExists("CN_SKILL_SUBCATEGORY1") Then
             If Not IsDBNull(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY1")) Then _
-                UserInfoCell.Text = SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY1")
+                UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY1"))
         End If
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
@@ -718,7 +718,7 @@ Public Class UserPortalInfo
         UserInfoCell = New TableCell
         If SelectedUser.Data.Headers.HeaderExists("CN_SKILL_SUBCATEGORY2") Then
             If Not IsDBNull(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY2")) Then _
-                UserInfoCell.Text = SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY2")
+                UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY2"))
         End If
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
@@ -733,7 +733,7 @@ Public Class UserPortalInfo
         UserInfoRow.Cells.Add(TitleCell)
 
         UserInfoCell = New TableCell
-        UserInfoCell.Text = SelectedUser.Data.ValueAsString("CN_ADDITIONAL_SKILL")
+        UserInfoCell.Text = HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("CN_ADDITIONAL_SKILL"))
         UserInfoCell.CssClass = "td4"
         UserInfoRow.Cells.Add(UserInfoCell)
         tblList.Rows.Add(UserInfoRow)

@@ -122,6 +122,20 @@ Public Class PortalWorkflowExcelTests
     End Sub
 
     <Fact>
+    Public Sub UserPortalInfoShowsTheStoredCodesAndNamesOfTheTasksAsText()
+        Dim Data = UserWithTasks()
+        Sql("update tn_pms set cn_wbs_code = cn_wbs_code || @p3, cn_pms_name = cn_pms_name || @p4 where object_id in (@p0, @p1, @p2)",
+            Data(3).ObjectId, Data(4).ObjectId, Data(5).ObjectId, "'A", " & <Pumps>")
+        Sql("update tn_pms set cn_pms_name = @p1 where object_id = @p0", Data(2).ObjectId, "O'Brien ""A""")
+
+        Dim Page = New SiteClient().Get("UserPortalInfo.aspx", "uid=" & Data(0).ObjectId & "&key=S" & Data(1).ObjectId & "&vo=a")
+
+        Assert.Equal({"01&#39;A Not Started", "02&#39;A In Progress", "03&#39;A Completed"}, Rows(Page))
+        Assert.Equal(3, Regex.Matches(Page.Body, "<td class=""off""[^>]*>[\w-]+ &amp; &lt;Pumps&gt;</td>").Count)
+        Assert.Equal(3, Regex.Matches(Page.Body, "<td class=""off""[^>]*>O&#39;Brien &quot;A&quot;</td>").Count)
+    End Sub
+
+    <Fact>
     Public Sub UserPortalInfoMarksOpenTasksRedOnceTheyAreDue()
         Dim Data = UserWithTasks()
         Dim Client As New SiteClient
@@ -143,6 +157,20 @@ Public Class PortalWorkflowExcelTests
         Assert.Matches("Logon ID</td><td[^>]*>" & Data(0).Data.ValueAsString("LOGIN") & "</td>", Page.Body)
         Assert.Matches("Division</td><td[^>]*>Design</td>", Page.Body)
         Assert.Empty(Rows(Page))
+    End Sub
+
+    <Fact>
+    Public Sub UserPortalInfoShowsTheStoredFieldsOfTheUsersCardAsText()
+        Dim Login = Unique("u&")
+        Dim User = Add("Users", "LOGIN", Login, "FIRST_NAME", "O'Brien ""A""", "USER_TITLE", "R&D <Pumps>", "USER_DIVISION", "<Valves>", "CN_SKILL_CATEGORY1", "A&B",
+                       "CN_SKILL_CATEGORY2", "<CAD>", "CN_SKILL_SUBCATEGORY1", "<Sheet>", "CN_SKILL_SUBCATEGORY2", "<Bend>", "CN_ADDITIONAL_SKILL", "<Welding>")
+
+        Dim Page = New SiteClient().Get("UserPortalInfo.aspx", "uid=" & User.ObjectId & "&key=USER")
+
+        For Each Cell In {"Logon ID|" & Login.Replace("&", "&amp;"), "Name|O&#39;Brien &quot;A&quot;", "Title|R&amp;D &lt;Pumps&gt;", "Division|&lt;Valves&gt;", "SkillGroup|A&amp;B",
+                          "Skill|&lt;CAD&gt;", "Sub SkillGroup|&lt;Sheet&gt;", "Sub Skill|&lt;Bend&gt;", "Additional Skill|&lt;Welding&gt;"}
+            Assert.Matches(">" & Cell.Replace("|", "</td><td[^>]*>") & "</td>", Page.Body)
+        Next
     End Sub
 
     ''' <summary>A new object id of the stand-in's sequence (for rows of its workflow tables).</summary>
