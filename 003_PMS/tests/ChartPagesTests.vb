@@ -79,6 +79,23 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
+    Public Sub GanttBar2ShowsStoredCodesNamesAndLoginsAsTextAndKeepsTheBranchHandlersWhole()
+        Dim Plan As New TaskPlan
+        Sql("update tn_pms set cn_wbs_code = @p1, cn_pms_name = @p2 where object_id = @p0", Plan.Design.ObjectId, "01'A", "R&D <Pumps>")
+        Sql("update tn_pms set cn_pms_name = @p1 where object_id = @p0", Plan.Spec.ObjectId, "O'Brien ""A""")
+        Dim Login = Unique("ann&")
+        Sql("update users set login = @p1 where object_id = @p0", Plan.Ann.ObjectId, Login)
+
+        Dim Page = New SiteClient().Get("GanttBar2.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800&sdate=2090-03-01&edate=2090-05-31", SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains("<div class='trigger' onClick='showBranch(""B01\u0027A"");swapFolder(""folder01\u0027A"")'>", Page.Body)
+        Assert.Contains("id='folder01&#39;A'>01&#39;A R&amp;D &lt;Pumps&gt;", Page.Body)
+        Assert.Contains("<span class='branch' id='B01&#39;A'>", Page.Body)
+        Assert.Contains("'>0101 O&#39;Brien &quot;A&quot;", Page.Body)
+        Assert.Contains(">" & Login.Replace("&", "&amp;") & "</td>", Row(Page, "0101 O&#39;Brien"))
+    End Sub
+
+    <Fact>
     Public Sub GanttBar4SpansTheDatesOfEveryRevisionOfTheScheduleAndDrawsThePlanOfATaskWithFewerRevisions()
         Dim Plan As New TaskPlan
         Dim Revised = Add("Schedule", "CN_PMS_ID", Plan.Schedule.Data.ValueAsString("CN_PMS_ID"), "REVISION", "b", "CN_PMS_NAME", "Plan", "CN_PLAN_START", #3/1/2090#, "CN_PLAN_END", #6/30/2090#)
@@ -102,6 +119,18 @@ Public Class ChartPagesTests
     End Sub
 
     <Fact>
+    Public Sub GanttBar4ShowsStoredCodesAsTextAndKeepsTheBranchHandlersWhole()
+        Dim Plan As New TaskPlan
+        Sql("update tn_pms set cn_wbs_code = @p1, cn_pms_name = @p2 where object_id = @p0", Plan.Design.ObjectId, "01'A", "R&D <Pumps>")
+
+        Dim Page = New SiteClient().Get("GanttBar4.aspx", ScheduleQuery(Plan) & "&Width=1200&Height=800", SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains("<div class='trigger' onClick='showBranch(""B01\u0027A"");swapFolder(""folder01\u0027A"")'>", Page.Body)
+        Assert.Contains("id='folder01&#39;A'>01&#39;A R&amp;D &lt;Pumps&gt;", Page.Body)
+        Assert.Contains("<span class='branch' id='B01&#39;A'>", Page.Body)
+    End Sub
+
+    <Fact>
     Public Sub PertChartShowsTheNetworkImageOfTheSchedule()
         Dim Plan As New TaskPlan
 
@@ -109,6 +138,15 @@ Public Class ChartPagesTests
 
         Assert.Equal("Project PERT Report", Page.Text("lblPageSubject"))
         Assert.Contains("<img src='/WebEditor/PMS/Images.aspx?Type=PERT&" & ScheduleQuery(Plan) & "&Width=994&Height=473&du=", Page.Body)
+    End Sub
+
+    <Fact>
+    Public Sub PertChartShowsTheNavigationAsText()
+        Dim Plan As New TaskPlan
+
+        Dim Page = New SiteClient().Get("PertChart.aspx", ScheduleQuery(Plan) & "&Width=1000&Height=600&nb=" & Uri.EscapeDataString("Home>R&D"), SessionSetup.LicenseCheckPassed())
+
+        Assert.Contains(">Home&gt;R&amp;D&gt;Project PERT Report</span>", Page.Body)
     End Sub
 
     <Fact>
@@ -134,6 +172,21 @@ Public Class ChartPagesTests
         Assert.Equal({"3", "4", "5"}, Months(Page))
         Assert.Matches("Lee,Ann</DIV></td>\s*<td ><DIV[^>]*>" & Plan.Ann.Data.ValueAsString("LOGIN") & "</DIV></td>\s*<td ><DIV[^>]*>Design</DIV></td>\s*<td ><DIV[^>]*>Engineer</DIV>", Page.Body)
         Assert.Matches("Images.aspx\?Type=RSRC&" & ScheduleQuery(Plan) & "&Width=687&Height=60&RowHeight=20&ColumnWidth=209&UserNo=2&UserID0=(" & Plan.Ann.ObjectId & "|" & Plan.Bo.ObjectId & ")&UserID1=", Page.Body)
+    End Sub
+
+    <Fact>
+    Public Sub ResourceBarShowsTheUsersStoredNamesLoginsDivisionsAndTitlesAsText()
+        Dim Plan As New TaskPlan
+        For Each User In {Plan.Ann, Plan.Bo}
+            Sql("update users set login = @p1, last_name = @p2, first_name = @p3, user_division = @p4, user_title = @p5 where object_id = @p0",
+                User.ObjectId, Unique("a&"), "O'Brien", "A&B", "R&D <Pumps>", "Sales & <Marketing>")
+        Next
+
+        Dim Page = New SiteClient().Get("ResourceBar.aspx", ScheduleQuery(Plan) & "&Width=1024&Height=768", SessionSetup.LicenseCheckPassed())
+
+        ' Each user's row, the first one's and the next one's: a text over 13 characters is cut to its first 9 and "..".
+        Assert.Equal(2, Regex.Matches(Page.Body, ">O&#39;Brien,A&amp;B</DIV></td>\s*<td ><DIV[^>]*>a&amp;\w{8}</DIV></td>\s*<td ><DIV[^>]*>R&amp;D &lt;Pumps&gt;</DIV></td>\s*" &
+                                                 "<td ><DIV[^>]*>Sales &amp; &lt;\.\.</DIV>").Count)
     End Sub
 
     <Fact>
@@ -200,5 +253,17 @@ Public Class ChartPagesTests
         Assert.Equal({"0", "0.5", "0", "0", "0.1", "0.6"}, PlanByMonth(Page))
         ' Long done: its actual months count the same way, at the rate times the progress.
         Assert.Equal({"0", "0.5", "0", "0", "0", "0.5"}, ResultByMonth(Page))
+    End Sub
+
+    <Fact>
+    Public Sub ResourceByPersonShowsStoredProjectAndTaskNamesAsText()
+        Dim Cy = Add("Users", "LOGIN", Unique("cy"), "FIRST_NAME", "Cy", "LAST_NAME", "Cho")
+        Dim Project = Add("Project", "CN_PROJECT_NO", Unique("P"), "CN_PROJECT_NM", "R&D <Pumps>")
+        Dim Task = Add("Task", "CN_PMS_ID", Unique("T"), "CN_PMS_NAME", "O'Brien ""A""", "CN_PROJECT_ID", Project.ObjectId, "CN_PLAN_START", #3/2/2090#, "CN_PLAN_END", #3/20/2090#)
+        Sql("insert into pms_taskuser values (@p0, @p1, 100, 'Y')", Task.ObjectId, Cy.ObjectId)
+
+        Dim Page = Report(Cy, "2090-01-01", "2090-06-30")
+
+        Assert.Matches(">R&amp;D &lt;Pumps&gt;</td><td[^>]*>O&#39;Brien &quot;A&quot;</td>", Page.Body)
     End Sub
 End Class
