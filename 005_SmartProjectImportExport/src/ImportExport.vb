@@ -178,17 +178,20 @@ ExcelReady:
             Exit Sub
 ErrCatch:
             ' This is the normal path when no Excel is running: GetObject raised an error and left
-            ' ExcelRFE Nothing, so control returns to CreateExcel to start a new instance instead
-            ' of reporting a failure.
+            ' ExcelRFE Nothing, so control resumes at CreateExcel to start a new instance instead
+            ' of reporting a failure; Resume ends the handling, so a later error comes here again.
             If ExcelRFE Is Nothing Then
-                GoTo CreateExcel
+                Resume CreateExcel
             End If
             MessageBox.Show("Following Error has occured :" + Err.Description)
             If Not Engine Is Nothing Then
                 Engine.Terminate()
             End If
             If Not ExcelRFE Is Nothing Then
-                ExcelRFE.ActiveWorkbook.Close()
+                ' A workbook that failed to open leaves none active.
+                If Not ExcelRFE.ActiveWorkbook Is Nothing Then
+                    ExcelRFE.ActiveWorkbook.Close()
+                End If
                 ExcelRFE.DDETerminate(0)
             End If
             ' Closing the main form passed to Application.Run ends the program.
@@ -205,6 +208,7 @@ ErrCatch:
         MyDialogBox.Title = "Select a MSProject File"
 
         If MyDialogBox.ShowDialog() = DialogResult.OK Then
+            On Error GoTo ErrCatch
             ' Unlike the Excel path, this always starts a new Project instance.
             mp = New MSProject.Application
             mp.FileOpen(MyDialogBox.FileName)

@@ -1,5 +1,6 @@
-' The jobs of the Import/Export form through its worker classes, started as the form starts them, on files
-' the tests write; then the rules they rest on. Needs the stand-in's database (db/start).
+' The jobs of the Import/Export form through its worker classes, started as the form starts them, and
+' through the form itself, on files the tests write; then the rules they rest on. Needs the stand-in's
+' database (db/start).
 Imports System.IO
 Imports Microsoft.Office.Interop
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -37,6 +38,37 @@ Public Class ImportExportTests
         Assert.Equal({"2024-03-04|2024-03-18|38"}, Rows("select cn_plan_start, cn_plan_end, cn_progress from tn_schedule where object_id = @p0", Made(1).ObjectId))
         Assert.Equal({"0102|0101|FS", "02|0102|FS"}, Rows("select a.cn_wbs_code, b.cn_wbs_code, r.cn_relation from pms_prectask r join tn_pms a on a.object_id = r.cn_task_id join tn_pms b on b.object_id = r.cn_reltask_id where a.cn_project_id = @p0 order by 1", Made(0).ObjectId))
         Assert.Contains(User1, Rows("select u.login from tn_usr_prj_rel l join users u on u.object_id = l.object_id2 where l.object_id1 = @p0", Made(0).ObjectId))
+    End Sub
+
+    <Fact>
+    Public Sub ExcelImportRunsTwiceOnTheForm()
+        Dim File As String = SheetFile(Plan(Unique("u"), Unique("u")))
+        Dim Shown As New List(Of String), Lines As New List(Of String)
+        OnTheForm(Sub(Form)
+                      For Time As Integer = 1 To 2
+                          Form.ExcelImport.PerformClick()
+                          Lines.AddRange(Form.Console.Items.Cast(Of String)())
+                      Next
+                  End Sub, Shown, File, File)
+
+        Assert.Empty(Shown)
+        Assert.Equal({"01-Design", "0101-Requirements", "0102-Drafts", "02-Build", "01-Design", "0101-Requirements", "0102-Drafts", "02-Build"}, Lines)
+        Assert.Equal({"2"}, Rows("select count(*) from tn_project where cn_project_nm = @p0", Path.GetFileNameWithoutExtension(File)))
+    End Sub
+
+    <Fact>
+    Public Sub AnUnreadableFileIsReportedOnTheForm()
+        For Each Extension As String In {".xls", ".mpp"}
+            Dim File As String = Path.Combine(Path.GetTempPath(), Unique("Broken") & Extension)
+            IO.File.WriteAllText(File, "not a plan")
+            Dim Shown As New List(Of String)
+            Dim Form As ImportExport = OnTheForm(Sub(Opened) Call If(Extension = ".xls", Opened.ExcelImport, Opened.ProjectImport).PerformClick(), Shown, File)
+
+            Assert.Single(Shown)
+            Assert.StartsWith("Following Error has occured :", Shown(0))
+            Assert.NotEqual("Following Error has occured :", Shown(0))
+            Assert.True(Form.IsDisposed)
+        Next
     End Sub
 
     <Fact>

@@ -1,8 +1,11 @@
 ' What the tests share (db/start must run): a session logged in as the form logs in, the form's steps
-' around each worker (a new project and schedule before an import, the roll-up after it), the files the
-' tests write, and reads of the database by SQL with parameters.
+' around each worker (a new project and schedule before an import, the roll-up after it), the form itself
+' with its dialogs answered as a user answers them, the files the tests write, and reads of the database
+' by SQL with parameters.
 Imports System.IO
+Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
 Imports Microsoft.Office.Interop
 Imports Npgsql
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -45,6 +48,47 @@ Friend Module Schedules
         If Failure IsNot Nothing Then Throw New Exception("worker failed", Failure)
     End Sub
 
+    ''' <summary>
+    ''' Opens the form as the program does and answers its dialogs as a user would: the login with admin/admin, each
+    ''' file dialog with the next of Files, each message box with OK, its text added to Shown. Press presses the
+    ''' buttons; an error that escapes a press fails the test. Returns the form, disposed when it closed itself.
+    ''' </summary>
+    Friend Function OnTheForm(ByVal Press As Action(Of ImportExport), ByVal Shown As List(Of String), ByVal ParamArray Files() As String) As ImportExport
+        Dim Form As New ImportExport
+        Dim Picked As Integer = 0
+        Dim User As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler User.Tick, Sub()
+                                  For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                      Dim Inside As IEnumerable(Of Control) = AllControls(Open)
+                                      If TypeOf Open Is LoginForm Then
+                                          CType(Open, LoginForm).tbID.Text = "admin"
+                                          CType(Open, LoginForm).tbPassword.Text = "admin"
+                                          CType(Open, LoginForm).OK.PerformClick()
+                                      ElseIf Open.Text.StartsWith("Select a") Then
+                                          Inside.OfType(Of ComboBox)().First(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown AndAlso Box.GetType() Is GetType(ComboBox)).Text = Files(Picked)
+                                          Picked += 1
+                                          Inside.OfType(Of Button)().First(Function(Button) Button.Text = "Open").PerformClick()
+                                      ElseIf Open.GetType().Name = "MessageBoxForm" Then
+                                          Shown.Add(CStr(Open.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Open)))
+                                          Inside.OfType(Of Button)().First().PerformClick()
+                                      End If
+                                  Next
+                              End Sub
+        User.Start()
+        Try
+            Form.Show()
+            Press(Form)
+        Finally
+            User.Dispose()
+            If Not Form.IsDisposed Then Form.Close()
+        End Try
+        Return Form
+    End Function
+
+    Private Function AllControls(ByVal Parent As Control) As IEnumerable(Of Control)
+        Return Parent.Controls.Cast(Of Control)().SelectMany(Function(Child) {Child}.Concat(AllControls(Child)))
+    End Function
+
     ''' <summary>The project and its schedule that an import fills, made as the import buttons make them: {project, schedule}.</summary>
     Friend Function NewSchedule(ByVal Name As String, ByRef Sequence As ISmSequence) As ISmObject()
         Dim Behavior As ISmBehavior = Session.ObjectStore.DefaultBehavior.Clone
@@ -70,11 +114,10 @@ Friend Module Schedules
     End Function
 
     ''' <summary>
-    ''' Writes an .xls laid out as the Excel import reads it and imports it as ExcelImport_Click does. A row
-    ''' is "wbs|name|term|plan start|plan end|actual start|actual end|progress|logins|predecessors"; dates
-    ''' become date cells. Returns {project, schedule}; Log gets the worker's lines.
+    ''' Writes an .xls laid out as the Excel import reads it and returns its path. A row is "wbs|name|term|plan
+    ''' start|plan end|actual start|actual end|progress|logins|predecessors"; dates become date cells.
     ''' </summary>
-    Friend Function ExcelImport(ByVal Log As Collection, ByVal ParamArray Rows() As String) As ISmObject()
+    Friend Function SheetFile(ByVal ParamArray Rows() As String) As String
         Dim Book As New NPOI.HSSF.UserModel.HSSFWorkbook()
         Dim Sheet = Book.CreateSheet("Plan")
         Dim DateStyle = Book.CreateCellStyle()
@@ -102,7 +145,15 @@ Friend Module Schedules
         Using Output As New FileStream(File, FileMode.Create)
             Book.Write(Output)
         End Using
+        Return File
+    End Function
 
+    ''' <summary>
+    ''' Imports the rows (as SheetFile takes them) as ExcelImport_Click does. Returns {project, schedule}; Log
+    ''' gets the worker's lines.
+    ''' </summary>
+    Friend Function ExcelImport(ByVal Log As Collection, ByVal ParamArray Rows() As String) As ISmObject()
+        Dim File As String = SheetFile(Rows)
         Dim ExcelRFE As Excel.Application = CreateObject("excel.application")
         ExcelRFE.ScreenUpdating = False
         ExcelRFE.Workbooks.Open(File)
