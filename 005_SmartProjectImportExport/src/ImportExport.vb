@@ -96,10 +96,10 @@ ExcelReady:
             ExcelRFE.Workbooks.Open(MyDialogBox.FileName)
 
             ' A clone is changed so the session's DefaultBehavior keeps its own settings. Inserts
-            ' made with it run without confirmation dialogs, authorization checks or scripts.
+            ' made with it run without confirmation dialogs or scripts, within the user's rights.
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
-            Behavior.CheckAuthorization = False
+            Behavior.CheckAuthorization = True
             Behavior.InvokeScripts = False
 
             TargetProject = SmSession.ObjectStore.NewObject((SmSession.MetaInfo.SmClassByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_LEAF_CLASS"))).ClassId)
@@ -215,7 +215,7 @@ ErrCatch:
             MSPjt = mp.ActiveProject
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
-            Behavior.CheckAuthorization = False
+            Behavior.CheckAuthorization = True
             Behavior.InvokeScripts = False
 
             TargetProject = SmSession.ObjectStore.NewObject((SmSession.MetaInfo.SmClassByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_LEAF_CLASS"))).ClassId)

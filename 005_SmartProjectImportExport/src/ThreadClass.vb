@@ -119,10 +119,10 @@ Module ThreadClass
             '-- 20
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
-            ' The cloned behaviour turns off confirmations, authorization checks and scripts for
-            ' these writes only. The session's default behaviour is left as it was.
+            ' The cloned behaviour turns off confirmations and scripts for these writes only, which
+            ' stay within the user's rights. The session's default behaviour is left as it was.
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             LinkClass = Me.SmSession.MetaInfo.SmClassByName(GetClassName(Me.SmSession, Classes.PrjUserRel))
@@ -211,7 +211,7 @@ Module ThreadClass
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             '-- Level Utils
@@ -579,7 +579,7 @@ Module ThreadClass
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             '-- AddUsers
@@ -713,7 +713,7 @@ Module ThreadClass
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             '-- Level Utils

@@ -93,7 +93,7 @@ Friend Module Schedules
     Friend Function NewSchedule(ByVal Name As String, ByRef Sequence As ISmSequence) As ISmObject()
         Dim Behavior As ISmBehavior = Session.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
-        Behavior.CheckAuthorization = False
+        Behavior.CheckAuthorization = True
         Behavior.InvokeScripts = False
         Dim Project As ISmObject = Session.ObjectStore.NewObject(Session.MetaInfo.SmClassByName(CommonModule2.GetRealName(Session, "PRJ_LEAF_CLASS")).ClassId)
         Project.AddAllAttributes()
