@@ -544,6 +544,7 @@ ErrCatch:
 
         'if there are mpp desktop objects linked
         'lets export the data
+        On Error GoTo ErrCatch
         mp = New MSProject.ApplicationClass()
         mp.Visible = False
         MSPjt = mp.Projects.Add
@@ -569,6 +570,19 @@ ErrCatch:
         mp.Visible = True
         MSPjt.Application.SetSplitBar(5)
         MSPjt.Activate()
+        Exit Sub
+ErrCatch:
+        MessageBox.Show("Following Error has occured :" + Err.Description)
+        If Not Engine Is Nothing Then
+            Engine.Terminate()
+        End If
+        If Not mp Is Nothing Then
+            mp.DDETerminate()
+            mp.Application.FileCloseAll(PjSaveType.pjPromptSave)
+            mp.Quit(PjSaveType.pjPromptSave)
+            mp = Nothing
+        End If
+        Me.Close()
 
     End Sub
 
