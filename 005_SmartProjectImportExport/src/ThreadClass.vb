@@ -552,6 +552,17 @@ Module ThreadClass
         End Function
 
         ''' <summary>
+        ''' The first row from Row on that holds a task, or Count + 1 when none does: a blank row of
+        ''' the plan has no task (Tasks gives Nothing for it) and is passed over.
+        ''' </summary>
+        Private Function TaskRow(ByVal Row As Integer) As Integer
+            Do While Row <= Me.MSPjt.Tasks.Count AndAlso Me.MSPjt.Tasks(Row) Is Nothing
+                Row = Row + 1
+            Loop
+            Return Row
+        End Function
+
+        ''' <summary>
         ''' Every resource is matched or created as a user and linked to the target project before
         ''' any task is imported. This lets the task-user inserts below find each login in USERS.
         ''' </summary>
@@ -590,6 +601,8 @@ Module ThreadClass
             ' The Resources collection is 1-based, hence i + 1.
             For i = 0 To Me.MSPjt.Resources.Count - 1
                 UserObject2 = Nothing
+                ' A blank row of the resource sheet has no resource.
+                If Me.MSPjt.Resources.Item(i + 1) Is Nothing Then Continue For
 
                 simQ = Me.SmSession.ObjectStore.NewSimpleQuery
                 simQ.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
@@ -650,12 +663,14 @@ Module ThreadClass
             '-- End
 
             '-- 06
+            Me.__RowCount = TaskRow(Me.__RowCount)
             Call ProjectImportObject(Me.ParentObject, Me.__RowCount)
 
             '-- CREATE LINKS
             For i = 0 To Me.MSPjt.Tasks.Count - 1
                 ' By this point the recursive import has filled AddObjectsList for every task it
-                ' created. Tasks collections are 1-based.
+                ' created. Tasks collections are 1-based; a blank row has no task.
+                If Me.MSPjt.Tasks(i + 1) Is Nothing Then Continue For
                 For j = 0 To Me.MSPjt.Tasks(i + 1).TaskDependencies.Count - 1
                     ' A dependency appears in the TaskDependencies of both of its tasks. Writing
                     ' it only from the successor's side, where To is this task, stores each link
@@ -758,7 +773,7 @@ Module ThreadClass
                     ' On the last task there is no next row, so it is treated as a leaf and gets
                     ' the "Task" class when one exists.
                     Exit Do
-                ElseIf RowCount = Me.MSPjt.Tasks.Count Then
+                ElseIf TaskRow(RowCount + 1) > Me.MSPjt.Tasks.Count Then
                     'Top Level Class
                     topLevel = Levels(0)
 
@@ -781,7 +796,7 @@ Module ThreadClass
                 Else
 
                     '-- 08
-                    Name = Me.MSPjt.Tasks(RowCount + 1).WBS
+                    Name = Me.MSPjt.Tasks(TaskRow(RowCount + 1)).WBS
                     ' As in the Excel import, a deeper next WBS marks the current task as a
                     ' summary.
                     QueryStr = Split(Name, ".")
@@ -909,9 +924,9 @@ Module ThreadClass
                 '-- For Check
                 Me.Console.Add(Me.MSPjt.Tasks(RowCount).WBS & "-" & Me.MSPjt.Tasks(RowCount).Name)
 
-                ' The counter moves past the last task before the next WBS is read, so Tasks is
-                ' never indexed beyond Count.
-                RowCount = RowCount + 1
+                ' The counter moves past the last task (and any blank rows) before the next WBS is
+                ' read, so Tasks is never indexed beyond Count.
+                RowCount = TaskRow(RowCount + 1)
 
                 '-- I added For Check Last Row
                 If RowCount > Me.MSPjt.Tasks.Count Then
