@@ -111,7 +111,7 @@ ExcelReady:
             TargetProject.Data.Value(CommonModule2.GetRealName(SmSession, "PRJ_NAME")) = Strings.Left(MyStringSplit(MyStringSplit.Length - 1), MyStringSplit(MyStringSplit.Length - 1).Length - 4)
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_SEQUENCE"))
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Project Sequence" & Chr(13)
+                Err.Description = "Can't get Project Sequence"
                 GoTo ErrCatch
             End If
             Dim TempPrjID As String = CommonModule2.GetRealName(SmSession, "PRJ_ID")
@@ -130,7 +130,8 @@ ExcelReady:
             ' also handed to the import worker.
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(ScheduleSequenceName)
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Schedule Sequence" & Chr(13)
+                TargetProject.DeleteEx(Behavior)
+                Err.Description = "Can't get Schedule Sequence"
                 GoTo ErrCatch
             End If
             '*****************Making Shedule object based on TargetProjects Data
@@ -229,7 +230,7 @@ ErrCatch:
             Dim ProjectSequenceName As String = SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_SEQUENCE")
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(ProjectSequenceName)
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Project Sequence" & Chr(13)
+                Err.Description = "Can't get Project Sequence"
                 GoTo ErrCatch
             End If
             ' ProjectID holds the real attribute name for PRJ_ID, resolved once at load.
@@ -244,7 +245,8 @@ ErrCatch:
             ScheduleSequenceName = SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PMS_SEQUENCE")
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(ScheduleSequenceName)
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Schedule Sequence" & Chr(13)
+                TargetProject.DeleteEx(Behavior)
+                Err.Description = "Can't get Schedule Sequence"
                 GoTo ErrCatch
             End If
 
