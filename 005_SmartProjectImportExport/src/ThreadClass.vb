@@ -431,8 +431,8 @@ Module ThreadClass
                         ' The values go in by position: task id, user id, share, and 'N' for the
                         ' delegate flag, matching CN_TASK_ID, CN_RELUSER_ID, CN_PRATE and
                         ' CN_DELEGATE. The share splits 100 evenly, so 3 users give
-                        ' 33.3333333333333 each.
-                        TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & CType(100 / Users.Length, String) & " , 'N')")
+                        ' 33.3333333333333 each, written with a decimal point whatever the culture.
+                        TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & (100 / Users.Length).ToString(Globalization.CultureInfo.InvariantCulture) & " , 'N')")
 
                     Next L
 
@@ -911,8 +911,8 @@ Module ThreadClass
 
                     ' The SELECT joins USERS by login, so a resource without a matching user
                     ' inserts no row. The share still divides 100 by the task's full resource
-                    ' count.
-                    TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & CType(100 / Me.MSPjt.Tasks(RowCount).Resources.Count, String) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
+                    ' count, written with a decimal point whatever the culture.
+                    TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & (100 / Me.MSPjt.Tasks(RowCount).Resources.Count).ToString(Globalization.CultureInfo.InvariantCulture) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
 
                 Next
 
@@ -1229,8 +1229,11 @@ Module ThreadClass
 
                 TaskTaskLocal = Me.AddTaskTaskList.Item(I)
                 ' LinkPredecessors is called on the successor (CN_TASK_ID) with the predecessor
-                ' (CN_RELTASK_ID).
-                Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_TASK_ID)).LinkPredecessors(Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_RELTASK_ID)), ReturnLinkTypeCode(TaskTaskLocal.CN_RELATION))
+                ' (CN_RELTASK_ID); a predecessor outside the exported tree (or deleted) has no task
+                ' and its link is skipped.
+                If Me.AddObjectsList.Contains("A" & TaskTaskLocal.CN_RELTASK_ID) Then
+                    Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_TASK_ID)).LinkPredecessors(Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_RELTASK_ID)), ReturnLinkTypeCode(TaskTaskLocal.CN_RELATION))
+                End If
             Next I
 
         End Sub
