@@ -96,10 +96,10 @@ ExcelReady:
             ExcelRFE.Workbooks.Open(MyDialogBox.FileName)
 
             ' A clone is changed so the session's DefaultBehavior keeps its own settings. Inserts
-            ' made with it run without confirmation dialogs, authorization checks or scripts.
+            ' made with it run without confirmation dialogs or scripts, within the user's rights.
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
-            Behavior.CheckAuthorization = False
+            Behavior.CheckAuthorization = True
             Behavior.InvokeScripts = False
 
             TargetProject = SmSession.ObjectStore.NewObject((SmSession.MetaInfo.SmClassByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_LEAF_CLASS"))).ClassId)
@@ -111,7 +111,7 @@ ExcelReady:
             TargetProject.Data.Value(CommonModule2.GetRealName(SmSession, "PRJ_NAME")) = Strings.Left(MyStringSplit(MyStringSplit.Length - 1), MyStringSplit(MyStringSplit.Length - 1).Length - 4)
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_SEQUENCE"))
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Project Sequence" & Chr(13)
+                Err.Description = "Can't get Project Sequence"
                 GoTo ErrCatch
             End If
             Dim TempPrjID As String = CommonModule2.GetRealName(SmSession, "PRJ_ID")
@@ -130,7 +130,8 @@ ExcelReady:
             ' also handed to the import worker.
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(ScheduleSequenceName)
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Schedule Sequence" & Chr(13)
+                TargetProject.DeleteEx(Behavior)
+                Err.Description = "Can't get Schedule Sequence"
                 GoTo ErrCatch
             End If
             '*****************Making Shedule object based on TargetProjects Data
@@ -178,17 +179,20 @@ ExcelReady:
             Exit Sub
 ErrCatch:
             ' This is the normal path when no Excel is running: GetObject raised an error and left
-            ' ExcelRFE Nothing, so control returns to CreateExcel to start a new instance instead
-            ' of reporting a failure.
+            ' ExcelRFE Nothing, so control resumes at CreateExcel to start a new instance instead
+            ' of reporting a failure; Resume ends the handling, so a later error comes here again.
             If ExcelRFE Is Nothing Then
-                GoTo CreateExcel
+                Resume CreateExcel
             End If
             MessageBox.Show("Following Error has occured :" + Err.Description)
             If Not Engine Is Nothing Then
                 Engine.Terminate()
             End If
             If Not ExcelRFE Is Nothing Then
-                ExcelRFE.ActiveWorkbook.Close()
+                ' A workbook that failed to open leaves none active.
+                If Not ExcelRFE.ActiveWorkbook Is Nothing Then
+                    ExcelRFE.ActiveWorkbook.Close()
+                End If
                 ExcelRFE.DDETerminate(0)
             End If
             ' Closing the main form passed to Application.Run ends the program.
@@ -205,13 +209,14 @@ ErrCatch:
         MyDialogBox.Title = "Select a MSProject File"
 
         If MyDialogBox.ShowDialog() = DialogResult.OK Then
+            On Error GoTo ErrCatch
             ' Unlike the Excel path, this always starts a new Project instance.
             mp = New MSProject.Application
             mp.FileOpen(MyDialogBox.FileName)
             MSPjt = mp.ActiveProject
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
-            Behavior.CheckAuthorization = False
+            Behavior.CheckAuthorization = True
             Behavior.InvokeScripts = False
 
             TargetProject = SmSession.ObjectStore.NewObject((SmSession.MetaInfo.SmClassByName(SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_LEAF_CLASS"))).ClassId)
@@ -225,7 +230,7 @@ ErrCatch:
             Dim ProjectSequenceName As String = SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PRJ_SEQUENCE")
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(ProjectSequenceName)
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Project Sequence" & Chr(13)
+                Err.Description = "Can't get Project Sequence"
                 GoTo ErrCatch
             End If
             ' ProjectID holds the real attribute name for PRJ_ID, resolved once at load.
@@ -240,7 +245,8 @@ ErrCatch:
             ScheduleSequenceName = SmartProjectImportExport.CommonModule2.GetRealName(SmSession, "PMS_SEQUENCE")
             Sequence = SmSession.ObjectStore.Sequences.ItemByName(ScheduleSequenceName)
             If Sequence Is Nothing Then
-                Console.Text = Console.Text & "Can't get Schedule Sequence" & Chr(13)
+                TargetProject.DeleteEx(Behavior)
+                Err.Description = "Can't get Schedule Sequence"
                 GoTo ErrCatch
             End If
 
@@ -540,6 +546,7 @@ ErrCatch:
 
         'if there are mpp desktop objects linked
         'lets export the data
+        On Error GoTo ErrCatch
         mp = New MSProject.ApplicationClass()
         mp.Visible = False
         MSPjt = mp.Projects.Add
@@ -565,6 +572,19 @@ ErrCatch:
         mp.Visible = True
         MSPjt.Application.SetSplitBar(5)
         MSPjt.Activate()
+        Exit Sub
+ErrCatch:
+        MessageBox.Show("Following Error has occured :" + Err.Description)
+        If Not Engine Is Nothing Then
+            Engine.Terminate()
+        End If
+        If Not mp Is Nothing Then
+            mp.DDETerminate()
+            mp.Application.FileCloseAll(PjSaveType.pjPromptSave)
+            mp.Quit(PjSaveType.pjPromptSave)
+            mp = Nothing
+        End If
+        Me.Close()
 
     End Sub
 

@@ -119,10 +119,10 @@ Module ThreadClass
             '-- 20
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
-            ' The cloned behaviour turns off confirmations, authorization checks and scripts for
-            ' these writes only. The session's default behaviour is left as it was.
+            ' The cloned behaviour turns off confirmations and scripts for these writes only, which
+            ' stay within the user's rights. The session's default behaviour is left as it was.
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             LinkClass = Me.SmSession.MetaInfo.SmClassByName(GetClassName(Me.SmSession, Classes.PrjUserRel))
@@ -211,7 +211,7 @@ Module ThreadClass
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             '-- Level Utils
@@ -431,8 +431,8 @@ Module ThreadClass
                         ' The values go in by position: task id, user id, share, and 'N' for the
                         ' delegate flag, matching CN_TASK_ID, CN_RELUSER_ID, CN_PRATE and
                         ' CN_DELEGATE. The share splits 100 evenly, so 3 users give
-                        ' 33.3333333333333 each.
-                        TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & CType(100 / Users.Length, String) & " , 'N')")
+                        ' 33.3333333333333 each, written with a decimal point whatever the culture.
+                        TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & (100 / Users.Length).ToString(Globalization.CultureInfo.InvariantCulture) & " , 'N')")
 
                     Next L
 
@@ -552,6 +552,17 @@ Module ThreadClass
         End Function
 
         ''' <summary>
+        ''' The first row from Row on that holds a task, or Count + 1 when none does: a blank row of
+        ''' the plan has no task (Tasks gives Nothing for it) and is passed over.
+        ''' </summary>
+        Private Function TaskRow(ByVal Row As Integer) As Integer
+            Do While Row <= Me.MSPjt.Tasks.Count AndAlso Me.MSPjt.Tasks(Row) Is Nothing
+                Row = Row + 1
+            Loop
+            Return Row
+        End Function
+
+        ''' <summary>
         ''' Every resource is matched or created as a user and linked to the target project before
         ''' any task is imported. This lets the task-user inserts below find each login in USERS.
         ''' </summary>
@@ -579,7 +590,7 @@ Module ThreadClass
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             '-- AddUsers
@@ -590,6 +601,8 @@ Module ThreadClass
             ' The Resources collection is 1-based, hence i + 1.
             For i = 0 To Me.MSPjt.Resources.Count - 1
                 UserObject2 = Nothing
+                ' A blank row of the resource sheet has no resource.
+                If Me.MSPjt.Resources.Item(i + 1) Is Nothing Then Continue For
 
                 simQ = Me.SmSession.ObjectStore.NewSimpleQuery
                 simQ.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
@@ -650,12 +663,14 @@ Module ThreadClass
             '-- End
 
             '-- 06
+            Me.__RowCount = TaskRow(Me.__RowCount)
             Call ProjectImportObject(Me.ParentObject, Me.__RowCount)
 
             '-- CREATE LINKS
             For i = 0 To Me.MSPjt.Tasks.Count - 1
                 ' By this point the recursive import has filled AddObjectsList for every task it
-                ' created. Tasks collections are 1-based.
+                ' created. Tasks collections are 1-based; a blank row has no task.
+                If Me.MSPjt.Tasks(i + 1) Is Nothing Then Continue For
                 For j = 0 To Me.MSPjt.Tasks(i + 1).TaskDependencies.Count - 1
                     ' A dependency appears in the TaskDependencies of both of its tasks. Writing
                     ' it only from the successor's side, where To is this task, stores each link
@@ -713,7 +728,7 @@ Module ThreadClass
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
             SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
-            SmBehavior.CheckAuthorization = False
+            SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
             '-- Level Utils
@@ -758,7 +773,7 @@ Module ThreadClass
                     ' On the last task there is no next row, so it is treated as a leaf and gets
                     ' the "Task" class when one exists.
                     Exit Do
-                ElseIf RowCount = Me.MSPjt.Tasks.Count Then
+                ElseIf TaskRow(RowCount + 1) > Me.MSPjt.Tasks.Count Then
                     'Top Level Class
                     topLevel = Levels(0)
 
@@ -781,7 +796,7 @@ Module ThreadClass
                 Else
 
                     '-- 08
-                    Name = Me.MSPjt.Tasks(RowCount + 1).WBS
+                    Name = Me.MSPjt.Tasks(TaskRow(RowCount + 1)).WBS
                     ' As in the Excel import, a deeper next WBS marks the current task as a
                     ' summary.
                     QueryStr = Split(Name, ".")
@@ -896,8 +911,8 @@ Module ThreadClass
 
                     ' The SELECT joins USERS by login, so a resource without a matching user
                     ' inserts no row. The share still divides 100 by the task's full resource
-                    ' count.
-                    TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & CType(100 / Me.MSPjt.Tasks(RowCount).Resources.Count, String) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
+                    ' count, written with a decimal point whatever the culture.
+                    TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & (100 / Me.MSPjt.Tasks(RowCount).Resources.Count).ToString(Globalization.CultureInfo.InvariantCulture) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
 
                 Next
 
@@ -909,9 +924,9 @@ Module ThreadClass
                 '-- For Check
                 Me.Console.Add(Me.MSPjt.Tasks(RowCount).WBS & "-" & Me.MSPjt.Tasks(RowCount).Name)
 
-                ' The counter moves past the last task before the next WBS is read, so Tasks is
-                ' never indexed beyond Count.
-                RowCount = RowCount + 1
+                ' The counter moves past the last task (and any blank rows) before the next WBS is
+                ' read, so Tasks is never indexed beyond Count.
+                RowCount = TaskRow(RowCount + 1)
 
                 '-- I added For Check Last Row
                 If RowCount > Me.MSPjt.Tasks.Count Then
@@ -1214,8 +1229,11 @@ Module ThreadClass
 
                 TaskTaskLocal = Me.AddTaskTaskList.Item(I)
                 ' LinkPredecessors is called on the successor (CN_TASK_ID) with the predecessor
-                ' (CN_RELTASK_ID).
-                Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_TASK_ID)).LinkPredecessors(Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_RELTASK_ID)), ReturnLinkTypeCode(TaskTaskLocal.CN_RELATION))
+                ' (CN_RELTASK_ID); a predecessor outside the exported tree (or deleted) has no task
+                ' and its link is skipped.
+                If Me.AddObjectsList.Contains("A" & TaskTaskLocal.CN_RELTASK_ID) Then
+                    Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_TASK_ID)).LinkPredecessors(Me.MSPjt.Tasks.Item(Me.AddObjectsList("A" & TaskTaskLocal.CN_RELTASK_ID)), ReturnLinkTypeCode(TaskTaskLocal.CN_RELATION))
+                End If
             Next I
 
         End Sub
