@@ -56,6 +56,8 @@ Friend Module Schedules
     Friend Function OnTheForm(ByVal Press As Action(Of ImportExport), ByVal Shown As List(Of String), ByVal ParamArray Files() As String) As ImportExport
         Dim Form As New ImportExport
         Dim Picked As Integer = 0
+        ' Mono's file dialog opens in the folder that it showed last and refuses a typed path while that folder is gone.
+        Type.GetType("System.Windows.Forms.MWFConfig, " & GetType(Form).Assembly.FullName).GetMethod("SetValue").Invoke(Nothing, {"FileDialog", "LastFolder", Path.GetDirectoryName(Files(0))})
         Dim User As New Windows.Forms.Timer With {.Interval = 100}
         AddHandler User.Tick, Sub()
                                   For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
