@@ -434,10 +434,16 @@ Public Class WBSClass
                     smQueryOffDay = SmSession.ObjectStore.NewSimpleQuery
                     smQueryOffDay.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
                     sSmsql = " select DESCRIPTION from off_day where ("
-                    sSmsql += " off_day > ="
-                    ' Style 120 reads yyyy-mm-dd hh:mi:ss, whatever the culture's date text.
-                    sSmsql = sSmsql & "( convert(datetime, '" & befSTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) "
-                    sSmsql = sSmsql & " and ( off_day < = convert(datetime, '" & befETime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ))"
+                    ' The date text is yyyy-mm-dd hh:mi:ss, whatever the culture's: style 120 reads it on
+                    ' SQL Server, and the format given to to_date on Oracle.
+                    If SmSession.Database.DatabaseType = 4 Then
+                        sSmsql += " off_day > ="
+                        sSmsql = sSmsql & "( convert(datetime, '" & befSTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) "
+                        sSmsql = sSmsql & " and ( off_day < = convert(datetime, '" & befETime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ))"
+                    ElseIf SmSession.Database.DatabaseType = 2 Then
+                        sSmsql = sSmsql & " off_day >= to_date('" & befSTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 'YYYY-MM-DD HH24:MI:SS') "
+                        sSmsql = sSmsql & " and off_day <= to_date('" & befETime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 'YYYY-MM-DD HH24:MI:SS'))"
+                    End If
                     smQueryOffDay.SelectStatement = sSmsql
                     smQueryOffDay.Run()
                     smRecordList = smQueryOffDay.QueryResult
@@ -454,7 +460,11 @@ Public Class WBSClass
                         smQueryOffDay2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
                         sSmsql = " select DESCRIPTION from off_day where ("
                         sSmsql += " off_day ="
-                        sSmsql = sSmsql & "( convert(datetime, '" & newEndTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) )"
+                        If SmSession.Database.DatabaseType = 4 Then
+                            sSmsql = sSmsql & "( convert(datetime, '" & newEndTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) )"
+                        ElseIf SmSession.Database.DatabaseType = 2 Then
+                            sSmsql = sSmsql & " to_date('" & newEndTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 'YYYY-MM-DD HH24:MI:SS'))"
+                        End If
                         smQueryOffDay2.SelectStatement = sSmsql
                         smQueryOffDay2.Run()
                         recCnt2 = smQueryOffDay2.QueryResult.RecordCount

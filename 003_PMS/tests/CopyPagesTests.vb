@@ -79,9 +79,9 @@ Friend Class SourceProject
         Sql("update tn_pms_doc_rel set cn_weight = @p0 where object_id1 = @p1 and object_id2 = @p2", Weight, Task.ObjectId, Doc.ObjectId)
     End Sub
 
-    ''' <summary>A project of the group to copy into, starting when the source's schedule starts.</summary>
-    Public Function Target() As ISmObject
-        Dim t = Add("Project", "CN_PROJECT_NO", Unique("T"), "CN_PROJECT_NM", "Target", "CN_UNT_SYR", #3/1/2090#)
+    ''' <summary>A project of the group to copy into, starting when the source's schedule starts unless a start is given.</summary>
+    Public Function Target(Optional ByVal Start As Date = #3/1/2090#) As ISmObject
+        Dim t = Add("Project", "CN_PROJECT_NO", Unique("T"), "CN_PROJECT_NM", "Target", "CN_UNT_SYR", Start)
         Hang(Group, t)
         Return t
     End Function
@@ -177,6 +177,21 @@ Public Class CopyPagesTests
         Assert.Equal({"01 Design", "02 Build", "0201 Assemble"}, Wbs(Schedule))
         Assert.Equal({"2090-03-06 2090-03-10"}, Column("select to_char(cn_plan_start, 'YYYY-MM-DD') || ' ' || to_char(cn_plan_end, 'YYYY-MM-DD') from tn_pms where object_id = @p0", Node(Schedule, "0201")))
         Assert.Equal(0, Documents(Target).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub WbsCopyShiftsTheTasksToALaterTargetStartAndPushesTheirEndsPastTheOffDays()
+        Dim Source As New SourceProject
+        Sql("update tn_pms set cn_term = 5 where object_id = @p0", Source.Assemble.ObjectId)
+        Sql("insert into off_day values (0, @p0, 1, 'Off'), (0, @p1, 1, 'Off'), (0, @p2, 1, 'Off') on conflict do nothing", #3/17/2090#, #3/18/2090#, #3/22/2090#)
+        Dim Target = Source.Target(#3/11/2090#)
+
+        Dim Page = Source.Copy("WBSCopy.aspx", Target)
+
+        Assert.Contains("alert('It is completed.');window.close();", Page.Body)
+        ' Ten days later, five days from the 16th end on the 20th; the two off days in that range add two days, and the
+        ' 22nd, off too, one more.
+        Assert.Equal({"2090-03-16 2090-03-23"}, Column("select to_char(cn_plan_start, 'YYYY-MM-DD') || ' ' || to_char(cn_plan_end, 'YYYY-MM-DD') from tn_pms where object_id = @p0", Node(CInt(Schedules(Target).Single()), "0201")))
     End Sub
 
     <Fact>
