@@ -194,6 +194,10 @@ ErrCatch:
                     ExcelRFE.ActiveWorkbook.Close()
                 End If
                 ExcelRFE.DDETerminate(0)
+                ' As at the end of the import, Excel is quit when no window of another workbook is left.
+                If ExcelRFE.Windows.Count = 0 Then
+                    ExcelRFE.Quit()
+                End If
             End If
             ' Closing the main form passed to Application.Run ends the program.
             ' ImportExport_Closed then terminates Engine if a session exists.
