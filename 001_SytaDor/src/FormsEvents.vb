@@ -182,7 +182,7 @@ Public Class FormsEvents
             If NeedSyncAttr_Node Is Nothing Then
                 ' The raised error is caught by the local handler and shown as an alert. It does
                 ' not escape to InfoPath.
-                Err.Raise(-2147220990, "OnAfterChange_Single " & Erl, _
+                Err.Raise(vbObjectError + errIsNothing, "OnAfterChange_Single " & Erl, _
                 "No NEED_SYNC_ATTR")
             End If
             NeedSyncAttr_Node.text = AttrNeedSync ' ATTRIBUTES
@@ -308,7 +308,7 @@ Public Class FormsEvents
                     If NeedSyncAttr_Node Is Nothing Then
                         ' A form element without NEED_SYNC is reported through the alert below,
                         ' and no flag is written.
-                        Err.Raise(-2147220990, "RequTreeForm_OnAfterChange " & Erl, _
+                        Err.Raise(vbObjectError + errIsNothing, "RequTreeForm_OnAfterChange " & Erl, _
                         "No NEED_SYNC_ATTR")
                     End If
 
@@ -337,7 +337,7 @@ Public Class FormsEvents
                     End If
                     NeedSyncAttr_Node = e.Site.attributes.getNamedItem(NeedSyncAttr)
                     If NeedSyncAttr_Node Is Nothing Then
-                        Err.Raise(-2147220990, "0nNode_OnAfterChange " & Erl, _
+                        Err.Raise(vbObjectError + errIsNothing, "0nNode_OnAfterChange " & Erl, _
                         "No NEED_SYNC_ATTR")
                     End If
 
@@ -354,7 +354,7 @@ Public Class FormsEvents
                 Case Else
                     ' Only element and text changes are expected. Anything else is reported
                     ' through the alert.
-                    Err.Raise(-2147220991, "RequTreeForm_OnAfterChange " & Erl, _
+                    Err.Raise(vbObjectError + errUnexpectedCase, "RequTreeForm_OnAfterChange " & Erl, _
                        "Unexpected e.Source.nodeType")
             End Select
         Catch ex As Exception
