@@ -189,21 +189,21 @@ namespace SmartAlm
 			try
 			{
 				License license = null;
-				Error f = Error.AddressInvalid;
+				Error err = Error.AddressInvalid;
 				foreach (byte[] addr in addresses)
 				{
 					Mac mac = new Mac(addr);
 					try
 					{
-						f = GetLicense(product, mac.ToString(), out license);
-						if (f == Error.Success)
+						err = GetLicense(product, mac.ToString(), out license);
+						if (err == Error.Success)
 							break;
 					}
 					catch
 					{
 					}
 				}
-				if (license == null) return f;
+				if (license == null) return err;
 				address = license.ChooseAddress(addresses);
 				return Error.Success;
 			}
