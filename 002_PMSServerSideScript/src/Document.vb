@@ -11,14 +11,14 @@ Module Document
                         ByVal ThirdPar As SmRecList.SmRecordList) _
                         As SmartServerHook.ErrorCodeEnum
         Dim resCode As SmartServerHook.ErrorCodeEnum
-        Dim PMSProjectClass, ProjectClass As SmApplic.ISmClass
+        Dim DocRelClass, PMSClass As SmApplic.ISmClass
         Dim idx As Integer
-        Dim port_proj As SmApplic.ISmObject
-        Dim proj_sch As SmApplic.ISmObject
+        Dim doc_rel As SmApplic.ISmObject
+        Dim task_row As SmApplic.ISmObject
         Dim SmBehavior As SmApplic.ISmBehavior
 
-        PMSProjectClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_DOC_REL"))
-        ProjectClass = SmSession.MetaInfo.SmClassByName("PMS")
+        DocRelClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_DOC_REL"))
+        PMSClass = SmSession.MetaInfo.SmClassByName("PMS")
 
         ' The behaviour is cloned so the session default stays unchanged. Scripts are turned off
         ' so that saving tasks below does not fire hooks again.
@@ -31,36 +31,36 @@ Module Document
         Dim roles As SmApplic.ISmQueryRoles
         Dim CompositeObjects As SmApplic.ISmCompositeObjects
         Dim CompositeObject As SmApplic.ISmCompositeObject
-        Dim Project As SmApplic.ISmObject
+        Dim DocObj As SmApplic.ISmObject
         Dim tasks_calc_Obj As SmApplic.ISmObject
 
-        Project = SmSession.ObjectStore.RetrieveObject(FirstPar.ValueAsInteger("CLASS_ID"), FirstPar.ValueAsInteger("OBJECT_ID"))
-        SmQueryDefinition = Project.ObjectStore.NewQueryDefinition()
+        DocObj = SmSession.ObjectStore.RetrieveObject(FirstPar.ValueAsInteger("CLASS_ID"), FirstPar.ValueAsInteger("OBJECT_ID"))
+        SmQueryDefinition = DocObj.ObjectStore.NewQueryDefinition()
         Select1 = SmQueryDefinition.Select
         roles = SmQueryDefinition.Roles
-        roles.Add(ProjectClass.ClassId, "S")
-        roles.Add(PMSProjectClass.ClassId, "L")
+        roles.Add(PMSClass.ClassId, "S")
+        roles.Add(DocRelClass.ClassId, "L")
         Select1.Add("CN_PROGRESS", "S")
         Select1.Add("CN_RESULT_END", "S")
         Select1.Add("CN_WEIGHT", "L")
-        CompositeObjects = Project.RetrieveRelationsAndLinks(SmQueryDefinition)
+        CompositeObjects = DocObj.RetrieveRelationsAndLinks(SmQueryDefinition)
         For idx = 0 To CompositeObjects.Count - 1
             CompositeObject = CompositeObjects.Item(idx)
-            port_proj = CompositeObject.ItemByClassId(PMSProjectClass.ClassId)
-            proj_sch = CompositeObject.ItemByClassId(ProjectClass.ClassId)
+            doc_rel = CompositeObject.ItemByClassId(DocRelClass.ClassId)
+            task_row = CompositeObject.ItemByClassId(PMSClass.ClassId)
             ' Throwing stops the loop, but tasks handled in earlier passes have already been
             ' saved.
-            If (port_proj.Data.Value("CN_WEIGHT") = 0) Then
+            If (doc_rel.Data.Value("CN_WEIGHT") = 0) Then
                 Throw New Exception("Can't get Weight")
             End If
             ' The query row holds only the selected attributes, so the full task is loaded to read
             ' CN_RESULT_START and CN_TERM and to save it.
-            tasks_calc_Obj = SmSession.ObjectStore.RetrieveObject(proj_sch.ClassId, proj_sch.ObjectId)
+            tasks_calc_Obj = SmSession.ObjectStore.RetrieveObject(task_row.ClassId, task_row.ObjectId)
             ' Progress is capped at 100. For example, 80 + 30 gives 100, while 60 + 30 gives 90.
-            If (proj_sch.Data.Value("CN_PROGRESS") + port_proj.Data.Value("CN_WEIGHT") > 100) Then
+            If (task_row.Data.Value("CN_PROGRESS") + doc_rel.Data.Value("CN_WEIGHT") > 100) Then
                 tasks_calc_Obj.Data.Value("CN_PROGRESS") = 100
             Else
-                tasks_calc_Obj.Data.Value("CN_PROGRESS") = proj_sch.Data.Value("CN_PROGRESS") + port_proj.Data.Value("CN_WEIGHT")
+                tasks_calc_Obj.Data.Value("CN_PROGRESS") = task_row.Data.Value("CN_PROGRESS") + doc_rel.Data.Value("CN_WEIGHT")
             End If
             tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_END") = Now.ToOADate
             If IsDBNull(tasks_calc_Obj.Data.ValueAsDate("CN_RESULT_START")) Then
