@@ -72,7 +72,7 @@ Module Workflow
                                 ' The fraction comes from the first working node of the
                                 ' FlowProcess passed to this hook, not from the process found by
                                 ' the query above.
-                                Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = (CType(FlowProcess, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmFlowProcess)).GetWorkingNodes()(0)
+                                Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = FlowProcess.GetWorkingNodes()(0)
                                 If GetRealName(SmSession, "NodeName25") = my_node.Name Then
                                     partp = 0.25
                                 ElseIf GetRealName(SmSession, "NodeName50") = my_node.Name Then
@@ -182,14 +182,14 @@ Module Workflow
                                 ' contributes 15.
                                 For DOCROLCOUNT = 0 To smList_pc.Count - 1
                                     Dim obj As Object = FlowSession.FlowStore.RetrieveFlowProcess(smList_pc(DOCROLCOUNT).ClassId, smList_pc(DOCROLCOUNT).ObjectId)
-                                    Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = (CType(FlowProcess, ISmFlowProcess)).GetWorkingNodes()(0)
+                                    Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = FlowProcess.GetWorkingNodes()(0)
                                     If my_node.Name = "Start" Then
                                         partp_value = 0.25
                                     End If
                                 Next
-                                new_value = new_value + (CType(prsPc.Data, ISmRecord).Value("CN_WEIGHT") * partp_value)
+                                new_value = new_value + (prsPc.Data.Value("CN_WEIGHT") * partp_value)
                             Next
-                            CType(smPMS.Data, ISmRecord).ValueAsInteger("CN_PROGRESS") = new_value
+                            smPMS.Data.ValueAsInteger("CN_PROGRESS") = new_value
                             smPMS.UpdateEx(behavior)
                             ' Called only after UpdateEx has saved the new progress value.
                             Propagation2(SmSession, smPMS, smPMS.ClassId)
