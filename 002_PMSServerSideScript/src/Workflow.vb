@@ -95,24 +95,24 @@ Module Workflow
                                 new_value = new_value + ((prsPc.Data.ValueAsInteger("CN_WEIGHT")) * partp)
                             End If
                         Next
-                        Dim sm_doc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+                        Dim pms_item As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
                         ' The item is fetched again by class and id, and that fresh copy is the
                         ' one written and updated.
-                        sm_doc = SmSession.ObjectStore.RetrieveObject(smPMS.ClassId, smPMS.ObjectId)
+                        pms_item = SmSession.ObjectStore.RetrieveObject(smPMS.ClassId, smPMS.ObjectId)
                         If new_value > 100 Then
                             new_value = 100
                         End If
-                        sm_doc.Data.ValueAsInteger("CN_PROGRESS") = new_value
+                        pms_item.Data.ValueAsInteger("CN_PROGRESS") = new_value
                         ' Dates are OLE Automation values, and 0 means unset. Start moves back to
                         ' today if it is unset or later, and end moves forward if it is unset or
                         ' earlier, so the range always includes today.
-                        If sm_doc.Data.ValueAsDate("CN_RESULT_START") = 0 Or sm_doc.Data.ValueAsDate("CN_RESULT_START") > Today.ToOADate Then
-                            sm_doc.Data.ValueAsDate("CN_RESULT_START") = Today.ToOADate
+                        If pms_item.Data.ValueAsDate("CN_RESULT_START") = 0 Or pms_item.Data.ValueAsDate("CN_RESULT_START") > Today.ToOADate Then
+                            pms_item.Data.ValueAsDate("CN_RESULT_START") = Today.ToOADate
                         End If
-                        If sm_doc.Data.ValueAsDate("CN_RESULT_END") = 0 Or sm_doc.Data.ValueAsDate("CN_RESULT_END") < Today.ToOADate Then
-                            sm_doc.Data.ValueAsDate("CN_RESULT_END") = Today.ToOADate
+                        If pms_item.Data.ValueAsDate("CN_RESULT_END") = 0 Or pms_item.Data.ValueAsDate("CN_RESULT_END") < Today.ToOADate Then
+                            pms_item.Data.ValueAsDate("CN_RESULT_END") = Today.ToOADate
                         End If
-                        sm_doc.UpdateEx(behavior)
+                        pms_item.UpdateEx(behavior)
                     Next K
                 Next J
             Next I
