@@ -72,7 +72,7 @@ Module Workflow
                                 ' The fraction comes from the first working node of the
                                 ' FlowProcess passed to this hook, not from the process found by
                                 ' the query above.
-                                Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = (CType(FlowProcess, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmFlowProcess)).GetWorkingNodes()(0)
+                                Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = FlowProcess.GetWorkingNodes()(0)
                                 If GetRealName(SmSession, "NodeName25") = my_node.Name Then
                                     partp = 0.25
                                 ElseIf GetRealName(SmSession, "NodeName50") = my_node.Name Then
@@ -95,24 +95,24 @@ Module Workflow
                                 new_value = new_value + ((prsPc.Data.ValueAsInteger("CN_WEIGHT")) * partp)
                             End If
                         Next
-                        Dim sm_doc As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+                        Dim pms_item As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
                         ' The item is fetched again by class and id, and that fresh copy is the
                         ' one written and updated.
-                        sm_doc = SmSession.ObjectStore.RetrieveObject(smPMS.ClassId, smPMS.ObjectId)
+                        pms_item = SmSession.ObjectStore.RetrieveObject(smPMS.ClassId, smPMS.ObjectId)
                         If new_value > 100 Then
                             new_value = 100
                         End If
-                        sm_doc.Data.ValueAsInteger("CN_PROGRESS") = new_value
+                        pms_item.Data.ValueAsInteger("CN_PROGRESS") = new_value
                         ' Dates are OLE Automation values, and 0 means unset. Start moves back to
                         ' today if it is unset or later, and end moves forward if it is unset or
                         ' earlier, so the range always includes today.
-                        If sm_doc.Data.ValueAsDate("CN_RESULT_START") = 0 Or sm_doc.Data.ValueAsDate("CN_RESULT_START") > Today.ToOADate Then
-                            sm_doc.Data.ValueAsDate("CN_RESULT_START") = Today.ToOADate
+                        If pms_item.Data.ValueAsDate("CN_RESULT_START") = 0 Or pms_item.Data.ValueAsDate("CN_RESULT_START") > Today.ToOADate Then
+                            pms_item.Data.ValueAsDate("CN_RESULT_START") = Today.ToOADate
                         End If
-                        If sm_doc.Data.ValueAsDate("CN_RESULT_END") = 0 Or sm_doc.Data.ValueAsDate("CN_RESULT_END") < Today.ToOADate Then
-                            sm_doc.Data.ValueAsDate("CN_RESULT_END") = Today.ToOADate
+                        If pms_item.Data.ValueAsDate("CN_RESULT_END") = 0 Or pms_item.Data.ValueAsDate("CN_RESULT_END") < Today.ToOADate Then
+                            pms_item.Data.ValueAsDate("CN_RESULT_END") = Today.ToOADate
                         End If
-                        sm_doc.UpdateEx(behavior)
+                        pms_item.UpdateEx(behavior)
                     Next K
                 Next J
             Next I
@@ -182,14 +182,14 @@ Module Workflow
                                 ' contributes 15.
                                 For DOCROLCOUNT = 0 To smList_pc.Count - 1
                                     Dim obj As Object = FlowSession.FlowStore.RetrieveFlowProcess(smList_pc(DOCROLCOUNT).ClassId, smList_pc(DOCROLCOUNT).ObjectId)
-                                    Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = (CType(FlowProcess, ISmFlowProcess)).GetWorkingNodes()(0)
+                                    Dim my_node As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = FlowProcess.GetWorkingNodes()(0)
                                     If my_node.Name = "Start" Then
                                         partp_value = 0.25
                                     End If
                                 Next
-                                new_value = new_value + (CType(prsPc.Data, ISmRecord).Value("CN_WEIGHT") * partp_value)
+                                new_value = new_value + (prsPc.Data.Value("CN_WEIGHT") * partp_value)
                             Next
-                            CType(smPMS.Data, ISmRecord).ValueAsInteger("CN_PROGRESS") = new_value
+                            smPMS.Data.ValueAsInteger("CN_PROGRESS") = new_value
                             smPMS.UpdateEx(behavior)
                             ' Called only after UpdateEx has saved the new progress value.
                             Propagation2(SmSession, smPMS, smPMS.ClassId)
