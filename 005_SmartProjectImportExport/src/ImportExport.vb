@@ -426,15 +426,15 @@ ExcelReady:
 
 
 
-        Dim ImportedActionPlanObjectId, __ListBox As Integer
+        Dim NextRow, __ListBox As Integer
         ' Starts at 2, the first row below the header in row 1; after Join it is replaced by the
         ' worker's __RowCount.
-        ImportedActionPlanObjectId = 2
+        NextRow = 2
         Console.Items.Clear()
         Dim AddObjectsList As New Collection
         Dim __ThreadExcelExport As ThreadClass.ThreadExcelExport
         ' Only the first linked schedule is exported, even when several are found.
-        __ThreadExcelExport = New ThreadClass.ThreadExcelExport(ExcelRFE, SmSession, qDeskTopObjects(0), ExcelRFE, ImportedActionPlanObjectId, AddObjectsList)
+        __ThreadExcelExport = New ThreadClass.ThreadExcelExport(ExcelRFE, SmSession, qDeskTopObjects(0), ExcelRFE, NextRow, AddObjectsList)
         Dim __ThreadStart As New System.Threading.ThreadStart(AddressOf __ThreadExcelExport.ExcelExportObject)
         Dim __Thread As New System.Threading.Thread(__ThreadStart)
         __Thread.Start()
@@ -451,27 +451,27 @@ ExcelReady:
         Next
         ' The bounds below use __RowCount - 1 as the last data row. For example, a __RowCount of
         ' 12 gives ranges ending at row 11, such as A2:S11.
-        ImportedActionPlanObjectId = __ThreadExcelExport.__RowCount
-        ExcelRFE.Range("A2", "S" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeBottom).Weight = Excel.XlBorderWeight.xlMedium
-        ExcelRFE.Range("A2", "S" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlMedium
-        ExcelRFE.Range("A2", "S" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlMedium
-        ExcelRFE.Range("A2", "S" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeTop).Weight = Excel.XlBorderWeight.xlMedium
+        NextRow = __ThreadExcelExport.__RowCount
+        ExcelRFE.Range("A2", "S" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeBottom).Weight = Excel.XlBorderWeight.xlMedium
+        ExcelRFE.Range("A2", "S" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlMedium
+        ExcelRFE.Range("A2", "S" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlMedium
+        ExcelRFE.Range("A2", "S" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeTop).Weight = Excel.XlBorderWeight.xlMedium
 
-        ExcelRFE.Range("A1", "S" & CStr(ImportedActionPlanObjectId - 1)).Font.Size = 9
+        ExcelRFE.Range("A1", "S" & CStr(NextRow - 1)).Font.Size = 9
 
-        ExcelRFE.Range("A1", "S" & CStr(ImportedActionPlanObjectId - 1)).VerticalAlignment = Excel.Constants.xlCenter
+        ExcelRFE.Range("A1", "S" & CStr(NextRow - 1)).VerticalAlignment = Excel.Constants.xlCenter
 
         ' The thin left borders separate the columns inside the medium outline drawn above,
         ' starting from the header row.
-        ExcelRFE.Range("B1", "B" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("L1", "L" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("M1", "M" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("N1", "N" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("O1", "O" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("P1", "P" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("Q1", "Q" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("R1", "R" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
-        ExcelRFE.Range("S1", "S" & CStr(ImportedActionPlanObjectId - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("B1", "B" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("L1", "L" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("M1", "M" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("N1", "N" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("O1", "O" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("P1", "P" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("Q1", "Q" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("R1", "R" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
+        ExcelRFE.Range("S1", "S" & CStr(NextRow - 1)).Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
 
         Exit Sub
 ErrCatch:
