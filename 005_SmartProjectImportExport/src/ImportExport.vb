@@ -426,7 +426,7 @@ ExcelReady:
 
 
 
-        Dim NextRow, __ListBox As Integer
+        Dim NextRow, i As Integer
         ' Starts at 2, the first row below the header in row 1; after Join it is replaced by the
         ' worker's __RowCount.
         NextRow = 2
@@ -440,7 +440,7 @@ ExcelReady:
         __Thread.Start()
         ' About 1.5 seconds of repaints (15 x 100 ms) while the worker starts; after that the form
         ' does not repaint until Join returns.
-        For __ListBox = 1 To 15
+        For i = 1 To 15
             Refresh()
             System.Threading.Thread.Sleep(100&)
         Next
@@ -555,7 +555,7 @@ ErrCatch:
         mp.Visible = False
         MSPjt = mp.Projects.Add
 
-        Dim __ListBox As Integer
+        Dim i As Integer
         Console.Items.Clear()
         Dim AddObjectsList As New Collection
         Dim __ThreadProjectExport As ThreadClass.ThreadProjectExport
@@ -563,7 +563,7 @@ ErrCatch:
         Dim __ThreadStart As New System.Threading.ThreadStart(AddressOf __ThreadProjectExport.ProjectExportObject)
         Dim __Thread As New System.Threading.Thread(__ThreadStart)
         __Thread.Start()
-        For __ListBox = 1 To 15
+        For i = 1 To 15
             Refresh()
             System.Threading.Thread.Sleep(100&)
         Next
