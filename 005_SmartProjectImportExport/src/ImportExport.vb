@@ -358,12 +358,12 @@ ErrCatch:
         qResultRoles = qRefDef.Roles
 
         'build query
-        Dim IdProjectRel, IdProject As Integer
+        Dim IdProjectRel, IdPms As Integer
 
         IdProjectRel = SmSession.MetaInfo.SmClassByName(CommonModule2.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
-        IdProject = SmSession.MetaInfo.SmClassByName(CommonModule2.GetRealName(SmSession, "PMS_CLASS")).ClassId
+        IdPms = SmSession.MetaInfo.SmClassByName(CommonModule2.GetRealName(SmSession, "PMS_CLASS")).ClassId
 
-        qResultRoles.Add(IdProject, "S")
+        qResultRoles.Add(IdPms, "S")
         'Source is Project  
         qResultRoles.Add(IdProjectRel, "L")
         'Destination is Pms Rel
@@ -527,12 +527,12 @@ ErrCatch:
         qResultRoles = qRefDef.Roles
 
         'build query
-        Dim IdProjectRel, IdProject As Integer
+        Dim IdProjectRel, IdPms As Integer
 
         IdProjectRel = SmSession.MetaInfo.SmClassByName(CommonModule2.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
-        IdProject = SmSession.MetaInfo.SmClassByName(CommonModule2.GetRealName(SmSession, "PMS_CLASS")).ClassId
+        IdPms = SmSession.MetaInfo.SmClassByName(CommonModule2.GetRealName(SmSession, "PMS_CLASS")).ClassId
 
-        qResultRoles.Add(IdProject, "S")
+        qResultRoles.Add(IdPms, "S")
         'Source is Project  
         qResultRoles.Add(IdProjectRel, "L")
         'Destination is Pms Rel
