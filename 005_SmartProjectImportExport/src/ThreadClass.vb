@@ -72,7 +72,6 @@ Module ThreadClass
         ''' </summary>
         Public Sub ExcelImportObject()
 
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim SmBehavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
@@ -106,11 +105,10 @@ Module ThreadClass
                         ' Both ends are looked up by the WBS text of rows created in this run,
                         ' under the same "A" + WBS keys written when each object was inserted.
                         If Me.AddObjectsList.Contains("A" & PredTasks(J)) And Me.AddObjectsList.Contains("A" & QueryStr) Then
-                            TaskTask = Me.SmSession.DatabaseConnection
                             ' The sheet carries no relation type, so every dependency read from
                             ' Excel is stored as 'FS'. CN_TASK_ID is the row's own task and
                             ' CN_RELTASK_ID the predecessor.
-                            TaskTask.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & QueryStr), String) & ", " & CType(Me.AddObjectsList("A" & PredTasks(J)), String) & ",'FS')")
+                            Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & QueryStr), String) & ", " & CType(Me.AddObjectsList("A" & PredTasks(J)), String) & ",'FS')")
                         End If
                     Next J
                 End If
@@ -186,7 +184,6 @@ Module ThreadClass
             Dim NewPmsObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim Name As String
             Dim PMSWBScode As String
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
 
             Dim SelectCell As String
 
@@ -427,12 +424,11 @@ Module ThreadClass
                         ' it creates one.
                         Me.AddUsersList.Add(UserObjId)
 
-                        TaskTask = Me.SmSession.DatabaseConnection
                         ' The values go in by position: task id, user id, share, and 'N' for the
                         ' delegate flag, matching CN_TASK_ID, CN_RELUSER_ID, CN_PRATE and
                         ' CN_DELEGATE. The share splits 100 evenly, so 3 users give
                         ' 33.3333333333333 each, written with a decimal point whatever the culture.
-                        TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & (100 / Users.Length).ToString(Globalization.CultureInfo.InvariantCulture) & " , 'N')")
+                        Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & (100 / Users.Length).ToString(Globalization.CultureInfo.InvariantCulture) & " , 'N')")
 
                     Next L
 
@@ -568,7 +564,6 @@ Module ThreadClass
         ''' </summary>
         Public Sub ProjectImportObject()
 
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim SmBehavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
@@ -677,12 +672,11 @@ Module ThreadClass
                     ' once.
                     If Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).[To].ID = Me.MSPjt.Tasks(i + 1).ID Then
                         System.Diagnostics.Debug.Write(String.Format("{0},{1},{2}", AddObjectsList.Count, Me.MSPjt.Tasks(i + 1).WBS, Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).From.WBS))
-                        TaskTask = Me.SmSession.DatabaseConnection
                         ' The successor goes in CN_TASK_ID and the predecessor in CN_RELTASK_ID,
                         ' both resolved through the "A" + WBS keys filled in during the recursive
                         ' import. The relation keeps its MS Project link type as a two-letter
                         ' code.
-                        TaskTask.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).WBS), String) & ", " & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).From.WBS), String) & ",'" & ReturnLinkTypeString(Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).Type) & "')")
+                        Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).WBS), String) & ", " & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).From.WBS), String) & ",'" & ReturnLinkTypeString(Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).Type) & "')")
                     End If
 
                 Next j
@@ -705,7 +699,6 @@ Module ThreadClass
             Dim NewPmsObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim Name As String
             Dim PMSWBScode As String
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
             Dim MSPjtTask As Microsoft.Office.Interop.MSProject.Task
             Dim MSPjtResource As Microsoft.Office.Interop.MSProject.Resource
             Dim SelectCell As String
@@ -907,12 +900,11 @@ Module ThreadClass
                 For L = 0 To Me.MSPjt.Tasks.Item(RowCount).Resources.Count - 1
 
 
-                    TaskTask = Me.SmSession.DatabaseConnection
 
                     ' The SELECT joins USERS by login, so a resource without a matching user
                     ' inserts no row. The share still divides 100 by the task's full resource
                     ' count, written with a decimal point whatever the culture.
-                    TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & (100 / Me.MSPjt.Tasks(RowCount).Resources.Count).ToString(Globalization.CultureInfo.InvariantCulture) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
+                    Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & (100 / Me.MSPjt.Tasks(RowCount).Resources.Count).ToString(Globalization.CultureInfo.InvariantCulture) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
 
                 Next
 
