@@ -75,7 +75,7 @@ Module ThreadClass
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim SmBehavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
-            Dim QueryStr As String
+            Dim CellText As String
             Dim I, J As Integer
             Dim PredTasks() As String
             Dim Obj1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
@@ -97,18 +97,18 @@ Module ThreadClass
             ' past the last imported row. This loop therefore covers rows 2 up to the last
             ' imported row and reads column S, which holds comma-separated predecessor WBS codes.
             For I = 2 To Me.__RowCount - 1
-                QueryStr = Me.ExcelRFE.Range("S" & I).FormulaR1C1
-                If QueryStr.Length > 0 Then
-                    PredTasks = Split(QueryStr, ",")
-                    QueryStr = Me.ExcelRFE.Range("A" & I).FormulaR1C1
+                CellText = Me.ExcelRFE.Range("S" & I).FormulaR1C1
+                If CellText.Length > 0 Then
+                    PredTasks = Split(CellText, ",")
+                    CellText = Me.ExcelRFE.Range("A" & I).FormulaR1C1
                     For J = 0 To PredTasks.Length - 1
                         ' Both ends are looked up by the WBS text of rows created in this run,
                         ' under the same "A" + WBS keys written when each object was inserted.
-                        If Me.AddObjectsList.Contains("A" & PredTasks(J)) And Me.AddObjectsList.Contains("A" & QueryStr) Then
+                        If Me.AddObjectsList.Contains("A" & PredTasks(J)) And Me.AddObjectsList.Contains("A" & CellText) Then
                             ' The sheet carries no relation type, so every dependency read from
                             ' Excel is stored as 'FS'. CN_TASK_ID is the row's own task and
                             ' CN_RELTASK_ID the predecessor.
-                            Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & QueryStr), String) & ", " & CType(Me.AddObjectsList("A" & PredTasks(J)), String) & ",'FS')")
+                            Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & CellText), String) & ", " & CType(Me.AddObjectsList("A" & PredTasks(J)), String) & ",'FS')")
                         End If
                     Next J
                 End If
@@ -191,7 +191,7 @@ Module ThreadClass
 
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
             Dim PredTasks() As String
-            Dim QueryStr() As String
+            Dim NextLevel() As String
             Dim Obj1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim LinkTypeID As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmLookUpObject
 
@@ -259,7 +259,7 @@ Module ThreadClass
                 Else
 
                     '-- 08
-                    QueryStr = Split(Name, ".")
+                    NextLevel = Split(Name, ".")
 
                     '-- Level Utils
                     '-- Level Utils
@@ -269,7 +269,7 @@ Module ThreadClass
 
                         ' A deeper next row means the current row has children. It gets a child
                         ' class not named "Task", and the last such class in the list wins.
-                        If PrvLavel.Length < QueryStr.Length Then
+                        If PrvLavel.Length < NextLevel.Length Then
 
 
                             For i = 0 To _SmClasses.Count - 1
@@ -442,11 +442,11 @@ Module ThreadClass
                 SelectCell = Chr(65 + (k)) & (RowCount + 1)
                 Me.ExcelObject.Range(SelectCell).Select()
                 PMSWBScode = Me.ExcelObject.Range(SelectCell).FormulaR1C1
-                QueryStr = Split(PMSWBScode, ".")
+                NextLevel = Split(PMSWBScode, ".")
 
                 RowCount = RowCount + 1
 
-                If PrvLavel.Length < QueryStr.Length Then
+                If PrvLavel.Length < NextLevel.Length Then
 
                     ' RowCount is passed ByRef, so the child call returns with it pointing at the
                     ' first row after the whole subtree. The next row is then re-read to decide
@@ -456,16 +456,16 @@ Module ThreadClass
                     SelectCell = Chr(65 + (k)) & (RowCount)
                     Me.ExcelObject.Range(SelectCell).Select()
                     PMSWBScode = Me.ExcelObject.Range(SelectCell).FormulaR1C1
-                    QueryStr = Split(PMSWBScode, ".")
+                    NextLevel = Split(PMSWBScode, ".")
 
                     ' A shallower row after the subtree belongs to an ancestor, so this level ends
                     ' and the caller continues from the same RowCount. An equal depth continues
                     ' here as a sibling.
-                    If PrvLavel.Length > QueryStr.Length Then
+                    If PrvLavel.Length > NextLevel.Length Then
                         Exit Do
                     End If
 
-                ElseIf PrvLavel.Length > QueryStr.Length Then
+                ElseIf PrvLavel.Length > NextLevel.Length Then
 
                     ' The next row is shallower than this one, so this was the last child at this
                     ' level.
@@ -707,7 +707,7 @@ Module ThreadClass
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
             Dim PredTasks() As String
-            Dim QueryStr() As String
+            Dim NextLevel() As String
             Dim kk As Integer
             Dim CN_TASK_ID As ISmObject
             Dim UserClass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
@@ -792,7 +792,7 @@ Module ThreadClass
                     Name = Me.MSPjt.Tasks(TaskRow(RowCount + 1)).WBS
                     ' As in the Excel import, a deeper next WBS marks the current task as a
                     ' summary.
-                    QueryStr = Split(Name, ".")
+                    NextLevel = Split(Name, ".")
 
                     '-- Level Utils
                     '-- Level Utils
@@ -800,7 +800,7 @@ Module ThreadClass
 
                     If Not _SmClasses Is Nothing Then
 
-                        If PrvLavel.Length < QueryStr.Length Then
+                        If PrvLavel.Length < NextLevel.Length Then
 
                             For i = 0 To _SmClasses.Count - 1
                                 If _SmClasses(i).Name <> "Task" Then
@@ -924,9 +924,9 @@ Module ThreadClass
                 If RowCount > Me.MSPjt.Tasks.Count Then
                     Exit Do
                 End If
-                QueryStr = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
+                NextLevel = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
 
-                If PrvLavel.Length < QueryStr.Length Then
+                If PrvLavel.Length < NextLevel.Length Then
 
                     ' RowCount comes back ByRef past the subtree and may now exceed Count, which
                     ' is checked next.
@@ -935,13 +935,13 @@ Module ThreadClass
                     If RowCount > Me.MSPjt.Tasks.Count Then
                         Exit Do
                     End If
-                    QueryStr = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
+                    NextLevel = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
 
-                    If PrvLavel.Length > QueryStr.Length Then
+                    If PrvLavel.Length > NextLevel.Length Then
                         Exit Do
                     End If
 
-                ElseIf PrvLavel.Length > QueryStr.Length Then
+                ElseIf PrvLavel.Length > NextLevel.Length Then
 
                     Exit Do
 
