@@ -138,11 +138,11 @@ Module ThreadClass
                     SQLStr = "select object_id from " & LinkClass.TableName
                     SQLStr = SQLStr & " where class_id = " & LinkClass.ClassId
                     SQLStr = SQLStr & " and ( (class_id2 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(Me.TargetProject.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(UserObject.ObjectId, String) & ")"
+                    SQLStr = SQLStr & " and object_id1 = " & Me.TargetProject.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & UserObject.ObjectId & ")"
                     SQLStr = SQLStr & " or (class_id1 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(UserObject.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(Me.TargetProject.ObjectId, String) & "))"
+                    SQLStr = SQLStr & " and object_id1 = " & UserObject.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & Me.TargetProject.ObjectId & "))"
 
                     simQ.QueryResult.Clear()
                     simQ.SelectStatement = SQLStr
@@ -613,7 +613,7 @@ Module ThreadClass
                 If UserObject2 Is Nothing Then
                     ' A resource name with no matching login becomes a new user with that name as
                     ' its LOGIN and FIRST_NAME.
-                    UserObject2 = Me.SmSession.ObjectStore.NewObject(CType(UserClass.ClassId, Short))
+                    UserObject2 = Me.SmSession.ObjectStore.NewObject(UserClass.ClassId)
                     UserObject2.AddAllAttributes()
                     UserObject2.FillDefaults()
                     UserObject2.Data.Value("LOGIN") = Me.MSPjt.Resources(i + 1).Name
@@ -628,11 +628,11 @@ Module ThreadClass
                     SQLStr = "select object_id from " & Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "USR_PRJ_REL")).TableName
                     SQLStr = SQLStr & " where class_id = " & LinkClass.ClassId
                     SQLStr = SQLStr & " and ( (class_id2 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(Me.TargetProject.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(UserObject2.ObjectId, String) & ")"
+                    SQLStr = SQLStr & " and object_id1 = " & Me.TargetProject.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & UserObject2.ObjectId & ")"
                     SQLStr = SQLStr & " or (class_id1 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(UserObject2.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(Me.TargetProject.ObjectId, String) & "))"
+                    SQLStr = SQLStr & " and object_id1 = " & UserObject2.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & Me.TargetProject.ObjectId & "))"
 
                     simQ.QueryResult.Clear()
                     simQ.SelectStatement = SQLStr
@@ -1333,7 +1333,7 @@ Module ThreadClass
                 End If
 
                 '--------------------------------------------------------------------------------------
-                Me.AddObjectsList.Add(NewMSPjTask.ID, "A" & CType(PmsObject.ObjectId, String))
+                Me.AddObjectsList.Add(NewMSPjTask.ID, "A" & PmsObject.ObjectId)
                 '--------------------------------------------------------------------------------------
                 SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
                 SimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
