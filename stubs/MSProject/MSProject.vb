@@ -238,7 +238,7 @@ Namespace Microsoft.Office.Interop.MSProject
                         Dim Value As Object = If(Field = "ActualStart", Item.ActualStart, Item.ActualFinish)
                         If TypeOf Value Is Date Then Out.WriteElementString(Field, Ns, CDate(Value).ToString("yyyy-MM-dd\THH:mm:ss"))
                     Next
-                    For Each Link As TaskDependency In Links.Where(Function(Each1) Each1.To Is Item)
+                    For Each Link As TaskDependency In Links.Where(Function(Dependency) Dependency.To Is Item)
                         Out.WriteStartElement("PredecessorLink", Ns)
                         Out.WriteElementString("PredecessorUID", Ns, Link.From.ID.ToString())
                         Out.WriteElementString("Type", Ns, CInt(Link.Type).ToString())
@@ -437,7 +437,7 @@ Namespace Microsoft.Office.Interop.MSProject
 
         ''' <summary>The plan's resource of that name, made when there is none; a task's collection also assigns it.</summary>
         Public Function Add(Optional ByVal Name As Object = Nothing) As Resource
-            Dim Person As Resource = Plan.AllResources.FirstOrDefault(Function(Each1) Each1.Name = CStr(Name))
+            Dim Person As Resource = Plan.AllResources.FirstOrDefault(Function(Existing) Existing.Name = CStr(Name))
             If Person Is Nothing Then
                 Person = New Resource(Plan.AllResources.Count + 1, CStr(Name))
                 Plan.AllResources.Add(Person)
