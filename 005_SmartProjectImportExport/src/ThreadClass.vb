@@ -72,11 +72,10 @@ Module ThreadClass
         ''' </summary>
         Public Sub ExcelImportObject()
 
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim SmBehavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
-            Dim QueryStr As String
+            Dim CellText As String
             Dim I, J As Integer
             Dim PredTasks() As String
             Dim Obj1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
@@ -98,19 +97,18 @@ Module ThreadClass
             ' past the last imported row. This loop therefore covers rows 2 up to the last
             ' imported row and reads column S, which holds comma-separated predecessor WBS codes.
             For I = 2 To Me.__RowCount - 1
-                QueryStr = Me.ExcelRFE.Range("S" & I).FormulaR1C1
-                If QueryStr.Length > 0 Then
-                    PredTasks = Split(QueryStr, ",")
-                    QueryStr = Me.ExcelRFE.Range("A" & I).FormulaR1C1
+                CellText = Me.ExcelRFE.Range("S" & I).FormulaR1C1
+                If CellText.Length > 0 Then
+                    PredTasks = Split(CellText, ",")
+                    CellText = Me.ExcelRFE.Range("A" & I).FormulaR1C1
                     For J = 0 To PredTasks.Length - 1
                         ' Both ends are looked up by the WBS text of rows created in this run,
                         ' under the same "A" + WBS keys written when each object was inserted.
-                        If Me.AddObjectsList.Contains("A" & PredTasks(J)) And Me.AddObjectsList.Contains("A" & QueryStr) Then
-                            TaskTask = Me.SmSession.DatabaseConnection
+                        If Me.AddObjectsList.Contains("A" & PredTasks(J)) And Me.AddObjectsList.Contains("A" & CellText) Then
                             ' The sheet carries no relation type, so every dependency read from
                             ' Excel is stored as 'FS'. CN_TASK_ID is the row's own task and
                             ' CN_RELTASK_ID the predecessor.
-                            TaskTask.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & QueryStr), String) & ", " & CType(Me.AddObjectsList("A" & PredTasks(J)), String) & ",'FS')")
+                            Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & CellText), String) & ", " & CType(Me.AddObjectsList("A" & PredTasks(J)), String) & ",'FS')")
                         End If
                     Next J
                 End If
@@ -140,11 +138,11 @@ Module ThreadClass
                     SQLStr = "select object_id from " & LinkClass.TableName
                     SQLStr = SQLStr & " where class_id = " & LinkClass.ClassId
                     SQLStr = SQLStr & " and ( (class_id2 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(Me.TargetProject.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(UserObject.ObjectId, String) & ")"
+                    SQLStr = SQLStr & " and object_id1 = " & Me.TargetProject.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & UserObject.ObjectId & ")"
                     SQLStr = SQLStr & " or (class_id1 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(UserObject.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(Me.TargetProject.ObjectId, String) & "))"
+                    SQLStr = SQLStr & " and object_id1 = " & UserObject.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & Me.TargetProject.ObjectId & "))"
 
                     simQ.QueryResult.Clear()
                     simQ.SelectStatement = SQLStr
@@ -186,7 +184,6 @@ Module ThreadClass
             Dim NewPmsObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim Name As String
             Dim PMSWBScode As String
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
 
             Dim SelectCell As String
 
@@ -194,7 +191,7 @@ Module ThreadClass
 
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
             Dim PredTasks() As String
-            Dim QueryStr() As String
+            Dim NextLevel() As String
             Dim Obj1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim LinkTypeID As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmLookUpObject
 
@@ -262,7 +259,7 @@ Module ThreadClass
                 Else
 
                     '-- 08
-                    QueryStr = Split(Name, ".")
+                    NextLevel = Split(Name, ".")
 
                     '-- Level Utils
                     '-- Level Utils
@@ -272,7 +269,7 @@ Module ThreadClass
 
                         ' A deeper next row means the current row has children. It gets a child
                         ' class not named "Task", and the last such class in the list wins.
-                        If PrvLavel.Length < QueryStr.Length Then
+                        If PrvLavel.Length < NextLevel.Length Then
 
 
                             For i = 0 To _SmClasses.Count - 1
@@ -427,12 +424,11 @@ Module ThreadClass
                         ' it creates one.
                         Me.AddUsersList.Add(UserObjId)
 
-                        TaskTask = Me.SmSession.DatabaseConnection
                         ' The values go in by position: task id, user id, share, and 'N' for the
                         ' delegate flag, matching CN_TASK_ID, CN_RELUSER_ID, CN_PRATE and
                         ' CN_DELEGATE. The share splits 100 evenly, so 3 users give
                         ' 33.3333333333333 each, written with a decimal point whatever the culture.
-                        TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & (100 / Users.Length).ToString(Globalization.CultureInfo.InvariantCulture) & " , 'N')")
+                        Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_TASKUSER VALUES (" & NewPmsObject.ObjectId.ToString & ", " & UserObjId & " , " & (100 / Users.Length).ToString(Globalization.CultureInfo.InvariantCulture) & " , 'N')")
 
                     Next L
 
@@ -446,11 +442,11 @@ Module ThreadClass
                 SelectCell = Chr(65 + (k)) & (RowCount + 1)
                 Me.ExcelObject.Range(SelectCell).Select()
                 PMSWBScode = Me.ExcelObject.Range(SelectCell).FormulaR1C1
-                QueryStr = Split(PMSWBScode, ".")
+                NextLevel = Split(PMSWBScode, ".")
 
                 RowCount = RowCount + 1
 
-                If PrvLavel.Length < QueryStr.Length Then
+                If PrvLavel.Length < NextLevel.Length Then
 
                     ' RowCount is passed ByRef, so the child call returns with it pointing at the
                     ' first row after the whole subtree. The next row is then re-read to decide
@@ -460,16 +456,16 @@ Module ThreadClass
                     SelectCell = Chr(65 + (k)) & (RowCount)
                     Me.ExcelObject.Range(SelectCell).Select()
                     PMSWBScode = Me.ExcelObject.Range(SelectCell).FormulaR1C1
-                    QueryStr = Split(PMSWBScode, ".")
+                    NextLevel = Split(PMSWBScode, ".")
 
                     ' A shallower row after the subtree belongs to an ancestor, so this level ends
                     ' and the caller continues from the same RowCount. An equal depth continues
                     ' here as a sibling.
-                    If PrvLavel.Length > QueryStr.Length Then
+                    If PrvLavel.Length > NextLevel.Length Then
                         Exit Do
                     End If
 
-                ElseIf PrvLavel.Length > QueryStr.Length Then
+                ElseIf PrvLavel.Length > NextLevel.Length Then
 
                     ' The next row is shallower than this one, so this was the last child at this
                     ' level.
@@ -568,7 +564,6 @@ Module ThreadClass
         ''' </summary>
         Public Sub ProjectImportObject()
 
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim SmBehavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
@@ -618,7 +613,7 @@ Module ThreadClass
                 If UserObject2 Is Nothing Then
                     ' A resource name with no matching login becomes a new user with that name as
                     ' its LOGIN and FIRST_NAME.
-                    UserObject2 = Me.SmSession.ObjectStore.NewObject(CType(UserClass.ClassId, Short))
+                    UserObject2 = Me.SmSession.ObjectStore.NewObject(UserClass.ClassId)
                     UserObject2.AddAllAttributes()
                     UserObject2.FillDefaults()
                     UserObject2.Data.Value("LOGIN") = Me.MSPjt.Resources(i + 1).Name
@@ -633,11 +628,11 @@ Module ThreadClass
                     SQLStr = "select object_id from " & Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "USR_PRJ_REL")).TableName
                     SQLStr = SQLStr & " where class_id = " & LinkClass.ClassId
                     SQLStr = SQLStr & " and ( (class_id2 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(Me.TargetProject.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(UserObject2.ObjectId, String) & ")"
+                    SQLStr = SQLStr & " and object_id1 = " & Me.TargetProject.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & UserObject2.ObjectId & ")"
                     SQLStr = SQLStr & " or (class_id1 = " & UserClass.ClassId
-                    SQLStr = SQLStr & " and object_id1 = " & CType(UserObject2.ObjectId, String)
-                    SQLStr = SQLStr & " and object_id2 = " & CType(Me.TargetProject.ObjectId, String) & "))"
+                    SQLStr = SQLStr & " and object_id1 = " & UserObject2.ObjectId
+                    SQLStr = SQLStr & " and object_id2 = " & Me.TargetProject.ObjectId & "))"
 
                     simQ.QueryResult.Clear()
                     simQ.SelectStatement = SQLStr
@@ -677,12 +672,11 @@ Module ThreadClass
                     ' once.
                     If Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).[To].ID = Me.MSPjt.Tasks(i + 1).ID Then
                         System.Diagnostics.Debug.Write(String.Format("{0},{1},{2}", AddObjectsList.Count, Me.MSPjt.Tasks(i + 1).WBS, Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).From.WBS))
-                        TaskTask = Me.SmSession.DatabaseConnection
                         ' The successor goes in CN_TASK_ID and the predecessor in CN_RELTASK_ID,
                         ' both resolved through the "A" + WBS keys filled in during the recursive
                         ' import. The relation keeps its MS Project link type as a two-letter
                         ' code.
-                        TaskTask.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).WBS), String) & ", " & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).From.WBS), String) & ",'" & ReturnLinkTypeString(Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).Type) & "')")
+                        Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_PRECTASK (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) VALUES (" & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).WBS), String) & ", " & CType(Me.AddObjectsList("A" & Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).From.WBS), String) & ",'" & ReturnLinkTypeString(Me.MSPjt.Tasks(i + 1).TaskDependencies.Item(j + 1).Type) & "')")
                     End If
 
                 Next j
@@ -705,7 +699,6 @@ Module ThreadClass
             Dim NewPmsObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim Name As String
             Dim PMSWBScode As String
-            Dim TaskTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseConnection
             Dim MSPjtTask As Microsoft.Office.Interop.MSProject.Task
             Dim MSPjtResource As Microsoft.Office.Interop.MSProject.Resource
             Dim SelectCell As String
@@ -714,7 +707,7 @@ Module ThreadClass
             Dim Link1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim LinkAtrList As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmLinkAttributes
             Dim PredTasks() As String
-            Dim QueryStr() As String
+            Dim NextLevel() As String
             Dim kk As Integer
             Dim CN_TASK_ID As ISmObject
             Dim UserClass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
@@ -799,7 +792,7 @@ Module ThreadClass
                     Name = Me.MSPjt.Tasks(TaskRow(RowCount + 1)).WBS
                     ' As in the Excel import, a deeper next WBS marks the current task as a
                     ' summary.
-                    QueryStr = Split(Name, ".")
+                    NextLevel = Split(Name, ".")
 
                     '-- Level Utils
                     '-- Level Utils
@@ -807,7 +800,7 @@ Module ThreadClass
 
                     If Not _SmClasses Is Nothing Then
 
-                        If PrvLavel.Length < QueryStr.Length Then
+                        If PrvLavel.Length < NextLevel.Length Then
 
                             For i = 0 To _SmClasses.Count - 1
                                 If _SmClasses(i).Name <> "Task" Then
@@ -907,12 +900,11 @@ Module ThreadClass
                 For L = 0 To Me.MSPjt.Tasks.Item(RowCount).Resources.Count - 1
 
 
-                    TaskTask = Me.SmSession.DatabaseConnection
 
                     ' The SELECT joins USERS by login, so a resource without a matching user
                     ' inserts no row. The share still divides 100 by the task's full resource
                     ' count, written with a decimal point whatever the culture.
-                    TaskTask.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & (100 / Me.MSPjt.Tasks(RowCount).Resources.Count).ToString(Globalization.CultureInfo.InvariantCulture) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
+                    Me.SmSession.DatabaseConnection.ExecSQL("INSERT INTO PMS_TASKUSER SELECT " & NewPmsObject.ObjectId.ToString & " as CN_TASK_ID, B.OBJECT_ID AS CN_RELUSER_ID, " & (100 / Me.MSPjt.Tasks(RowCount).Resources.Count).ToString(Globalization.CultureInfo.InvariantCulture) & " AS CN_PRATE, 'N' AS CN_DELEGATE FROM USERS B WHERE B.LOGIN = '" & Replace(Me.MSPjt.Tasks(RowCount).Resources.Item(L + 1).Name, "'", "''") & "'")
 
                 Next
 
@@ -932,9 +924,9 @@ Module ThreadClass
                 If RowCount > Me.MSPjt.Tasks.Count Then
                     Exit Do
                 End If
-                QueryStr = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
+                NextLevel = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
 
-                If PrvLavel.Length < QueryStr.Length Then
+                If PrvLavel.Length < NextLevel.Length Then
 
                     ' RowCount comes back ByRef past the subtree and may now exceed Count, which
                     ' is checked next.
@@ -943,13 +935,13 @@ Module ThreadClass
                     If RowCount > Me.MSPjt.Tasks.Count Then
                         Exit Do
                     End If
-                    QueryStr = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
+                    NextLevel = Split(Me.MSPjt.Tasks(RowCount).WBS, ".")
 
-                    If PrvLavel.Length > QueryStr.Length Then
+                    If PrvLavel.Length > NextLevel.Length Then
                         Exit Do
                     End If
 
-                ElseIf PrvLavel.Length > QueryStr.Length Then
+                ElseIf PrvLavel.Length > NextLevel.Length Then
 
                     Exit Do
 
@@ -1341,7 +1333,7 @@ Module ThreadClass
                 End If
 
                 '--------------------------------------------------------------------------------------
-                Me.AddObjectsList.Add(NewMSPjTask.ID, "A" & CType(PmsObject.ObjectId, String))
+                Me.AddObjectsList.Add(NewMSPjTask.ID, "A" & PmsObject.ObjectId)
                 '--------------------------------------------------------------------------------------
                 SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
                 SimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
