@@ -102,7 +102,7 @@ Public Class UserSearchForResource
             ' A missing AddMode means the full search mode 6. A non-numeric value makes CInt
             ' throw, and that is reported by the catch below.
             If qsc.Get("AddMode") = "" Then
-                AddMode = 6
+                AddMode = WebUtility.eAddMode.ProjectUser
             Else
                 AddMode = CInt(qsc.Get("AddMode"))
             End If
@@ -139,11 +139,11 @@ Public Class UserSearchForResource
                 ' group whose name matches a TN_USER_PMS_ROLE description.
                 Select Case AddMode
 
-                    Case 1
+                    Case WebUtility.eAddMode.PM
                         cboRole.Items.Add("Project Manager(PM)")
-                    Case 2
+                    Case WebUtility.eAddMode.PL
                         cboRole.Items.Add("Project Leader(PL)")
-                    Case 6
+                    Case WebUtility.eAddMode.ProjectUser
                         cboRole.Items.Clear()
                         cboRole.Items.Add("All")
                         sSql = "select a.group_name from auth_groups a, TN_USER_PMS_ROLE b"
@@ -163,11 +163,11 @@ Public Class UserSearchForResource
                 ' In modes 1 and 2 the result is listed at once and the search controls are
                 ' disabled, so btnFind cannot post back in these modes.
                 Select Case AddMode
-                    Case 1, 2
+                    Case WebUtility.eAddMode.PM, WebUtility.eAddMode.PL
                         sSql = "select object_id, login, cn_korean_name, first_name, last_name, user_title, user_division,"
                         sSql += " CN_SKILL_CATEGORY1, CN_SKILL_CATEGORY2 from users"
                         sSql += " where object_id in ( select a.usr_object_id from user_group a, auth_groups b"
-                        If AddMode = 1 Then
+                        If AddMode = WebUtility.eAddMode.PM Then
                             sSql += " where b.group_name = 'Project Manager'"
                         Else
                             sSql += " where b.group_name = 'Project Leader'"
@@ -202,7 +202,7 @@ Public Class UserSearchForResource
                         btnFind.Enabled = False
                         cboRole.Enabled = False
 
-                    Case 6
+                    Case WebUtility.eAddMode.ProjectUser
                         cboDivision.Items.Clear()
                         txtSearchName.Text = ""
                         ' Only SQL Server and Oracle get a statement here. On SQL Server an empty

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Helpers of the web pages. eAddMode is the kind of user a user picker adds (UserSearch's AddMode query value);
-''' the values are those UserSearchForResource writes as literals for the same modes.
+''' Helpers of the web pages. eAddMode is the kind of user a user picker adds (the AddMode query value of
+''' UserSearch and UserSearchForResource).
 ''' </summary>
 Public Class WebUtility
     Public Enum eAddMode
