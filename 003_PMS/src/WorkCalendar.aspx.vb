@@ -136,15 +136,15 @@ Public Class WorkCalendar
                                 ' committed. Codes 1 to 4 each show their own alert, and the
                                 ' calendar keeps the old value.
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                                    Case 0
+                                    Case DatabaseOperationResultEnum.Success
                                         SmSession.DatabaseConnection.TransactionCommit()
-                                    Case 1
+                                    Case DatabaseOperationResultEnum.DuplicateRecord
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case 2
+                                    Case DatabaseOperationResultEnum.RecordNotFound
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case 3
+                                    Case DatabaseOperationResultEnum.InvalidReference
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case 4
+                                    Case DatabaseOperationResultEnum.Cancel
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
 
@@ -162,19 +162,19 @@ Public Class WorkCalendar
                                 sqlStmt = sqlStmt & "'" & Replace(Trim(offDesc), "'", "''") & "')"
 
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                                    Case 0
+                                    Case DatabaseOperationResultEnum.Success
                                         SmSession.DatabaseConnection.TransactionCommit()
 
                                         DayAttrib(iDay - 1).tOffDay = True
                                         DayAttrib(iDay - 1).tOff = offDay
                                         DayAttrib(iDay - 1).tDesc = Trim(offDesc)
-                                    Case 1
+                                    Case DatabaseOperationResultEnum.DuplicateRecord
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case 2
+                                    Case DatabaseOperationResultEnum.RecordNotFound
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case 3
+                                    Case DatabaseOperationResultEnum.InvalidReference
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case 4
+                                    Case DatabaseOperationResultEnum.Cancel
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             End If
@@ -192,19 +192,19 @@ Public Class WorkCalendar
                                 End If
 
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                                    Case 0
+                                    Case DatabaseOperationResultEnum.Success
                                         SmSession.DatabaseConnection.TransactionCommit()
 
                                         DayAttrib(iDay - 1).tOffDay = False
                                         DayAttrib(iDay - 1).tOff = 0
                                         DayAttrib(iDay - 1).tDesc = ""
-                                    Case 1
+                                    Case DatabaseOperationResultEnum.DuplicateRecord
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case 2
+                                    Case DatabaseOperationResultEnum.RecordNotFound
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case 3
+                                    Case DatabaseOperationResultEnum.InvalidReference
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case 4
+                                    Case DatabaseOperationResultEnum.Cancel
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             End If
@@ -386,7 +386,7 @@ Public Class WorkCalendar
                         ' Each insert is committed on its own. If one fails, the loop continues
                         ' and the rows already committed stay.
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -426,7 +426,7 @@ Public Class WorkCalendar
                         sqlStmt = sqlStmt & "'" & offDesc & "')"
 
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -457,20 +457,20 @@ Public Class WorkCalendar
                 sqlStmt = "delete from off_day where TO_CHAR (off_day,'YYYYMM') = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
             End If
             Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                Case 0
+                Case DatabaseOperationResultEnum.Success
                     SmSession.DatabaseConnection.TransactionCommit()
                     ' The calendar is reloaded only on success. On failure the old days stay on
                     ' screen.
                     MakeMonthCalendar(curDate)
-                Case 1
+                Case DatabaseOperationResultEnum.DuplicateRecord
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG7", "Error occurred while initiating. Failure : Duplicate Record") & "')</script>")
                 ' When the month has no rows, the code returns 2, and this shows a "no data"
                 ' message instead of a failure.
-                Case 2
+                Case DatabaseOperationResultEnum.RecordNotFound
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG8", "There is no data to initiate.") & "')</script>")
-                Case 3
+                Case DatabaseOperationResultEnum.InvalidReference
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG9", "Error occurred while initiating. Failure : Invalid Reference") & "')</script>")
-                Case 4
+                Case DatabaseOperationResultEnum.Cancel
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG10", "Error occurred while initiating. Failure : Canceled") & "')</script>")
             End Select
         Catch ex As Exception
@@ -506,7 +506,7 @@ Public Class WorkCalendar
                         sqlStmt = sqlStmt & "1, '" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
 
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -530,7 +530,7 @@ Public Class WorkCalendar
                         sqlStmt = sqlStmt & "'" & offDesc & "')"
 
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
