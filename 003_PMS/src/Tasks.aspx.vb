@@ -158,29 +158,29 @@ Public Class Tasks
 
             rptTasks.DataSource = dtTasks
 
-            Dim iTasksCount As Integer = CType(oSQ.QueryResult, ISmRecordList).RecordCount
+            Dim iTasksCount As Integer = oSQ.QueryResult.RecordCount
             If iTasksCount > 0 Then
                 Dim i As Integer
                 Dim dRow As DataRow
                 For i = 0 To iTasksCount - 1
                     dRow = dtTasks.NewRow
-                    dRow(0) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_TASK_CODE", i)
-                    If CType(oSQ.QueryResult, ISmRecordList).Value("SON_CLASS_ID", i) = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "TASK_CLASS")).ClassId Then
+                    dRow(0) = oSQ.QueryResult.ValueAsString("SON_TASK_CODE", i)
+                    If oSQ.QueryResult.Value("SON_CLASS_ID", i) = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "TASK_CLASS")).ClassId Then
                         dRow(1) = "images/treeimages/TASK_1616.gif"
                     Else
                         dRow(1) = "images/treeimages/EVENT_1616.gif"
                     End If
-                    dRow(2) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("PAR_TASK_NAME", i)
-                    dRow(3) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_TASK_NAME", i)
-                    dRow(4) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("PARTICIPANT_RATE", i)
-                    dRow(5) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_PLAN_START", i)
-                    dRow(6) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_PLAN_END", i)
-                    dRow(7) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_TERM", i)
-                    dRow(8) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_RESULT_START", i)
-                    dRow(9) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_RESULT_END", i)
-                    dRow(10) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_PROGRESS", i)
-                    dRow(11) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_TASK_ID", i)
-                    dRow(12) = CType(oSQ.QueryResult, ISmRecordList).ValueAsString("SON_CLASS_ID", i)
+                    dRow(2) = oSQ.QueryResult.ValueAsString("PAR_TASK_NAME", i)
+                    dRow(3) = oSQ.QueryResult.ValueAsString("SON_TASK_NAME", i)
+                    dRow(4) = oSQ.QueryResult.ValueAsString("PARTICIPANT_RATE", i)
+                    dRow(5) = oSQ.QueryResult.ValueAsString("SON_PLAN_START", i)
+                    dRow(6) = oSQ.QueryResult.ValueAsString("SON_PLAN_END", i)
+                    dRow(7) = oSQ.QueryResult.ValueAsString("SON_TERM", i)
+                    dRow(8) = oSQ.QueryResult.ValueAsString("SON_RESULT_START", i)
+                    dRow(9) = oSQ.QueryResult.ValueAsString("SON_RESULT_END", i)
+                    dRow(10) = oSQ.QueryResult.ValueAsString("SON_PROGRESS", i)
+                    dRow(11) = oSQ.QueryResult.ValueAsString("SON_TASK_ID", i)
+                    dRow(12) = oSQ.QueryResult.ValueAsString("SON_CLASS_ID", i)
                     dtTasks.Rows.Add(dRow)
                 Next
             End If

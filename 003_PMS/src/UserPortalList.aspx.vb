@@ -66,7 +66,7 @@ Public Class UserPortalList
             End If
 
             Dim node As New Microsoft.Web.UI.WebControls.TreeNode
-            node.Text = CType(SelectedUser.Data, ISmRecord).Value("LOGIN")
+            node.Text = SelectedUser.Data.Value("LOGIN")
             node.NodeData = "ALLTASKS"
             node.ImageUrl = "images/user.gif"
             tvNav.Nodes.Add(node)

@@ -69,48 +69,48 @@ Public Class Users
             Dim usersClassId As Integer = smSession.MetaInfo.SmClassByName("Users").ClassId
             Dim smUser As ISmObject = smSession.UserMetaInfo.GetUserObject(CShort(usersClassId), intUserObjectId)
 
-            Me.lblLoginValue.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("LOGIN"))
-            If Not IsDBNull((CType(smUser.Data, ISmRecord).Value("LAST_NAME") + ",") + CType(smUser.Data, ISmRecord).Value("FIRST_NAME")) Then
-                Me.lblNameValue.Text = Server.HtmlEncode((CType(smUser.Data, ISmRecord).Value("LAST_NAME") + ",") + CType(smUser.Data, ISmRecord).Value("FIRST_NAME"))
+            Me.lblLoginValue.Text = Server.HtmlEncode(smUser.Data.Value("LOGIN"))
+            If Not IsDBNull((smUser.Data.Value("LAST_NAME") + ",") + smUser.Data.Value("FIRST_NAME")) Then
+                Me.lblNameValue.Text = Server.HtmlEncode((smUser.Data.Value("LAST_NAME") + ",") + smUser.Data.Value("FIRST_NAME"))
             Else
                 Me.lblNameValue.Text = ""
             End If
-            If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("USER_TITLE")) Then
-                Me.lblTitleValue.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("USER_TITLE"))
+            If Not IsDBNull(smUser.Data.Value("USER_TITLE")) Then
+                Me.lblTitleValue.Text = Server.HtmlEncode(smUser.Data.Value("USER_TITLE"))
             Else
                 Me.lblTitleValue.Text = ""
             End If
-            If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("USER_DIVISION")) Then
-                Me.lblDivisionValue.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("USER_DIVISION"))
+            If Not IsDBNull(smUser.Data.Value("USER_DIVISION")) Then
+                Me.lblDivisionValue.Text = Server.HtmlEncode(smUser.Data.Value("USER_DIVISION"))
             Else
                 Me.lblDivisionValue.Text = ""
             End If
-            If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY1")) Then
-                Me.lblLevel1Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY1"))
+            If Not IsDBNull(smUser.Data.Value("CN_SKILL_CATEGORY1")) Then
+                Me.lblLevel1Skill.Text = Server.HtmlEncode(smUser.Data.Value("CN_SKILL_CATEGORY1"))
             Else
                 Me.lblLevel1Skill.Text = ""
             End If
-            If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY2")) Then
-                Me.lblLevel2Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_CATEGORY2"))
+            If Not IsDBNull(smUser.Data.Value("CN_SKILL_CATEGORY2")) Then
+                Me.lblLevel2Skill.Text = Server.HtmlEncode(smUser.Data.Value("CN_SKILL_CATEGORY2"))
             Else
                 Me.lblLevel2Skill.Text = ""
             End If
-            If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_ADDITIONAL_SKILL")) Then
-                Me.lblLevel3Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_ADDITIONAL_SKILL"))
+            If Not IsDBNull(smUser.Data.Value("CN_ADDITIONAL_SKILL")) Then
+                Me.lblLevel3Skill.Text = Server.HtmlEncode(smUser.Data.Value("CN_ADDITIONAL_SKILL"))
             Else
                 Me.lblLevel3Skill.Text = ""
             End If
-            If CType(smUser.Data, ISmRecord).Headers.HeaderExists("CN_SKILL_SUBCATEGORY1") = True Then
-                If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY1")) Then
-                    Me.lblSubLevel1Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY1"))
+            If smUser.Data.Headers.HeaderExists("CN_SKILL_SUBCATEGORY1") = True Then
+                If Not IsDBNull(smUser.Data.Value("CN_SKILL_SUBCATEGORY1")) Then
+                    Me.lblSubLevel1Skill.Text = Server.HtmlEncode(smUser.Data.Value("CN_SKILL_SUBCATEGORY1"))
                 Else
                     Me.lblSubLevel1Skill.Text = ""
                 End If
             End If
 
-            If CType(smUser.Data, ISmRecord).Headers.HeaderExists("CN_SKILL_SUBCATEGORY2") = True Then
-                If Not IsDBNull(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY2")) Then
-                    Me.lblSubLevel2Skill.Text = Server.HtmlEncode(CType(smUser.Data, ISmRecord).Value("CN_SKILL_SUBCATEGORY2"))
+            If smUser.Data.Headers.HeaderExists("CN_SKILL_SUBCATEGORY2") = True Then
+                If Not IsDBNull(smUser.Data.Value("CN_SKILL_SUBCATEGORY2")) Then
+                    Me.lblSubLevel2Skill.Text = Server.HtmlEncode(smUser.Data.Value("CN_SKILL_SUBCATEGORY2"))
                 Else
                     Me.lblSubLevel2Skill.Text = ""
                 End If

@@ -262,16 +262,16 @@ Public Class WorkCalendar
         ReDim DayAttrib(daysInMonth)
         ' If the month has no rows, every slot keeps its default values: tOffDay is False, tOff is
         ' 0 and tDesc is Nothing.
-        If CType(SimpleQuery.QueryResult, ISmRecordList).RecordCount > 0 Then
-            For j = 0 To CType(SimpleQuery.QueryResult, ISmRecordList).RecordCount - 1
+        If SimpleQuery.QueryResult.RecordCount > 0 Then
+            For j = 0 To SimpleQuery.QueryResult.RecordCount - 1
                 ' Rows come back ordered by date and are placed by day number. If two rows share a
                 ' day, the later one overwrites the earlier.
-                dt = CType(SimpleQuery.QueryResult, ISmRecordList).ValueAsString("OFF_DAY", j)
+                dt = SimpleQuery.QueryResult.ValueAsString("OFF_DAY", j)
                 i = dt.Day
                 DayAttrib(i - 1).tDate = dt
                 DayAttrib(i - 1).tOffDay = True
-                DayAttrib(i - 1).tOff = CType(SimpleQuery.QueryResult, ISmRecordList).ValueAsDouble("YES_NO", j)
-                DayAttrib(i - 1).tDesc = CType(SimpleQuery.QueryResult, ISmRecordList).ValueAsString("DESCRIPTION", j)
+                DayAttrib(i - 1).tOff = SimpleQuery.QueryResult.ValueAsDouble("YES_NO", j)
+                DayAttrib(i - 1).tDesc = SimpleQuery.QueryResult.ValueAsString("DESCRIPTION", j)
             Next
         End If
     End Sub
