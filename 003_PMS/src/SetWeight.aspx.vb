@@ -49,7 +49,7 @@ Public Class SetWeight
     ''' <summary>
     ''' Child count of the current request, set in Page_Load and used to size the save arrays.
     ''' </summary>
-    Protected NumOfChild As Integer 'CO_001
+    Protected NumOfChild As Integer
 
 #End Region
 
@@ -96,7 +96,7 @@ Public Class SetWeight
 
             'Check weather you can access this page through url
             If MyPMSModule.CheckAuthorization(SmSession, ScheduleObject, "Update") = False Then
-                Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator.")) 'CO_001
+                Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
 
             'Set labels
@@ -173,17 +173,17 @@ Public Class SetWeight
             sq.RunQueryMode = RunQueryModeEnum.SqlOnly
             sq.SelectMode = SelectModeEnum.AllVersion
             'Created sql statement query
-            Dim sql As String 'OP_3
-            sql = "select a.son_object_id, b.class_id, b.cn_wbs_code, b.cn_term, b.cn_weight, b." & PMSModule.GetRealName(SmSession, "PMS_NAME") & "" 'OP_3
-            sql = sql & " from pms_tree a, tn_pms b" 'OP_3
-            sql = sql & " where a.son_object_id = b.object_id and a.par_object_id = " & CStr(ScheduleObject.ObjectId) 'OP_3
-            sql = sql & " order by b.cn_wbs_code" 'OP_3
+            Dim sql As String
+            sql = "select a.son_object_id, b.class_id, b.cn_wbs_code, b.cn_term, b.cn_weight, b." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ""
+            sql = sql & " from pms_tree a, tn_pms b"
+            sql = sql & " where a.son_object_id = b.object_id and a.par_object_id = " & CStr(ScheduleObject.ObjectId)
+            sql = sql & " order by b.cn_wbs_code"
             sq.SelectStatement = sql
             sq.Run()
 
-            NumOfChild = sq.QueryResult.RecordCount 'CO_002
-            lblParentSchedule.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLPARENT", "Parent :") & " " & Server.HtmlEncode(ScheduleObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))) 'OP_3
-            lblTotal.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLTOTAL", "Number of Children :") & " " & NumOfChild 'OP_3
+            NumOfChild = sq.QueryResult.RecordCount
+            lblParentSchedule.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLPARENT", "Parent :") & " " & Server.HtmlEncode(ScheduleObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME")))
+            lblTotal.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGESETWEIGHT.LBLTOTAL", "Number of Children :") & " " & NumOfChild
 
             schedules = New DataTable("schedules")
             ' ObjectId is stored as Double and becomes part of the posted field name, e.g.
