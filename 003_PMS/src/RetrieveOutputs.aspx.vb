@@ -200,7 +200,7 @@ Public Class RetrieveOutputs
 
             Dim aryObjId, aryClassId, aryWeight As String()
             ' An empty id list leaves NumOfAdd at 0. Every document in the snapshot is then
-            ' unlinked by the loop at 270.
+            ' unlinked by the loop below.
             If Request.Form("hidObjectIds").Trim = "" Then
                 NumOfAdd = 0
             Else
@@ -229,7 +229,7 @@ Public Class RetrieveOutputs
             ' yet linked, 0 means it is linked with the same weight text, and 2 means it is linked
             ' but its weight text differs. For example, with 101 (weight "40") and 103 linked and
             ' a post of ids "101,102" with weights "60,30", 101 gets nCount 2, 102 gets nCount 1,
-            ' and the loop at 270 unlinks 103.
+            ' and the loop below unlinks 103.
             If NumOfAdd > 0 Then
                 For i = 0 To NumOfAdd - 1
                     RetObjId = CInt(aryObjId(i))
