@@ -102,16 +102,16 @@ Public Class SendMail
                     Next
                 Next
 
-                Dim TxtMsg As Object = Session(qs)
-                If Not TxtMsg Is Nothing Then
+                Dim WFEvent As Object = Session(qs)
+                If Not WFEvent Is Nothing Then
                     Dim fpStore As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowStore = CType(SmSession.Services("SmartFlow.SmFlowStore"), SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowStore)
-                    Dim fpWF1 As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess = fpStore.RetrieveFlowProcess(CType(TxtMsg.ProcessClassId, Short), CType(TxtMsg.ProcessObjectId, Integer))
+                    Dim fpWF1 As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmFlowProcess = fpStore.RetrieveFlowProcess(CType(WFEvent.ProcessClassId, Short), CType(WFEvent.ProcessObjectId, Integer))
 
-                    Dim Node_ As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = fpStore.OpenNode(TxtMsg.NodeObjectId)
+                    Dim Node_ As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNode = fpStore.OpenNode(WFEvent.NodeObjectId)
 
-                    Dim response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse = TxtMsg.ResponseObject
+                    Dim response As SmarTeam.Std.Interop.SmarTeam.SmartFlow.SmResponse = WFEvent.ResponseObject
 
-                    TEXTAREA2.Value = TxtMsg.Comment & TxtMsg.SendMail
+                    TEXTAREA2.Value = WFEvent.Comment & WFEvent.SendMail
 
 
                     TEXTAREA1.Value = SmarTeam.Std.Foundation.NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLWORKFLOWNO", "WorkFlow No") & " : "
