@@ -80,7 +80,7 @@ Public Class ResourceBar
             Dim UserColOffset As Integer
             Dim ChartHeight As Integer
             Dim SqResUser As ISmSimpleQuery
-            Dim NLSStr As String
+            Dim UserSql As String
             Dim LC As LC
             Dim License As String
 
@@ -232,25 +232,25 @@ Public Class ResourceBar
             Obj = Pobj.GetReferencedObject("CN_PROJECT_ID")
             Obj.Retrieve()
 
-            NLSStr = " SELECT B.OBJECT_ID, A.CN_KOREAN_NAME, A.FIRST_NAME, A.LAST_NAME, A.LOGIN, A.USER_DIVISION, A.USER_TITLE, A.CN_SKILL_CATEGORY1"
-            NLSStr = NLSStr & " FROM    USERS A,"
-            NLSStr = NLSStr & "     (select object_id1 as object_id "
-            NLSStr = NLSStr & "     from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
-            NLSStr = NLSStr & "     where class_id2 = " & CType(Obj.ClassId, Integer) & " and  object_id2 = " & Obj.ObjectId & " and class_id1 = " & UserClsId
-            NLSStr = NLSStr & "     Union  "
-            NLSStr = NLSStr & "     select object_id2 as object_id "
-            NLSStr = NLSStr & "     from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
-            NLSStr = NLSStr & "     where class_id1 = " & CType(Obj.ClassId, Integer) & " and object_id1 = " & Obj.ObjectId & " and class_id2 = " & UserClsId
+            UserSql = " SELECT B.OBJECT_ID, A.CN_KOREAN_NAME, A.FIRST_NAME, A.LAST_NAME, A.LOGIN, A.USER_DIVISION, A.USER_TITLE, A.CN_SKILL_CATEGORY1"
+            UserSql = UserSql & " FROM    USERS A,"
+            UserSql = UserSql & "     (select object_id1 as object_id "
+            UserSql = UserSql & "     from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
+            UserSql = UserSql & "     where class_id2 = " & Obj.ClassId & " and  object_id2 = " & Obj.ObjectId & " and class_id1 = " & UserClsId
+            UserSql = UserSql & "     Union  "
+            UserSql = UserSql & "     select object_id2 as object_id "
+            UserSql = UserSql & "     from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
+            UserSql = UserSql & "     where class_id1 = " & Obj.ClassId & " and object_id1 = " & Obj.ObjectId & " and class_id2 = " & UserClsId
 
             ClassName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).TableName
             ObjRes = SmSession.MetaInfo.SmClassByName("Projects").TableName
 
-            NLSStr = NLSStr & " ) B"
-            NLSStr = NLSStr & " WHERE A.OBJECT_ID = B.OBJECT_ID"
-            NLSStr = NLSStr & " ORDER BY A.CN_SKILL_CATEGORY1"
+            UserSql = UserSql & " ) B"
+            UserSql = UserSql & " WHERE A.OBJECT_ID = B.OBJECT_ID"
+            UserSql = UserSql & " ORDER BY A.CN_SKILL_CATEGORY1"
 
 
-            SqResUser.SelectStatement = NLSStr
+            SqResUser.SelectStatement = UserSql
 
             SqResUser.Run()
 
