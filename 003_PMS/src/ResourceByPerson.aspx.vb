@@ -294,20 +294,20 @@ Partial Public Class ResourceByPerson
                     If EndDateMaxTemp.Year * 12 + EndDateMaxTemp.Month = StartDateMinTemp.Year * 12 + StartDateMinTemp.Month Then
                         row = DateDiff(DateInterval.Day, StartDateMinTemp, EndDateMaxTemp) + 1
                         row = CDbl(row * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(StartDateMinTemp.Year, StartDateMinTemp.Month)))
-                        SumMMByMonth += CDbl(row)
+                        SumMMByMonth += row
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                     Else
                         row = CDbl((DateDiff(DateInterval.Day, StartDateMinTemp, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTemp.Year) & "-" & CStr(StartDateMinTemp.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTemp).Year, DateAdd(DateInterval.Month, j, StartDateMinTemp).Month)))
-                        SumMMByMonth += CDbl(row)
+                        SumMMByMonth += row
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                     End If
                 ElseIf j = EndDateMaxTemp.Year * 12 + EndDateMaxTemp.Month - StartDateMinTemp.Year * 12 - StartDateMinTemp.Month Then
                     row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTemp.Year) & "-" & CStr(EndDateMaxTemp.Month) & "-1"), EndDateMaxTemp)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTemp.Year, EndDateMaxTemp.Month)))
-                    SumMMByMonth += CDbl(row)
+                    SumMMByMonth += row
                     PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                 Else
                     row = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
-                    SumMMByMonth += CDbl(row)
+                    SumMMByMonth += row
                     PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
                 End If
             Next
@@ -327,17 +327,17 @@ Partial Public Class ResourceByPerson
                     If EndDateMaxTempZTodayMonth.Year * 12 + EndDateMaxTempZTodayMonth.Month = tempToday.Year * 12 + tempToday.Month Then
                         row = DateDiff(DateInterval.Day, tempToday, EndDateMaxTempZTodayMonth) + 1
                         row = CDbl(row * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(tempToday.Year, tempToday.Month)))
-                        SumMMByMonthZ += CDbl(row)
+                        SumMMByMonthZ += row
                     Else
                         row = CDbl((1 + DateDiff(DateInterval.Day, tempToday, DateAdd(DateInterval.Month, 1, CDate(CStr(tempToday.Year) & "-" & CStr(tempToday.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, tempToday).Year, DateAdd(DateInterval.Month, j, tempToday).Month)))
-                        SumMMByMonthZ += CDbl(row)
+                        SumMMByMonthZ += row
                     End If
                 ElseIf j = EndDateMaxTempZTodayMonth.Year * 12 + EndDateMaxTempZTodayMonth.Month - tempToday.Year * 12 - tempToday.Month Then
                     row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZTodayMonth.Year) & "-" & CStr(EndDateMaxTempZTodayMonth.Month) & "-1"), EndDateMaxTempZTodayMonth)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTempZTodayMonth.Year, EndDateMaxTempZTodayMonth.Month)))
-                    SumMMByMonthZ += CDbl(row)
+                    SumMMByMonthZ += row
                 Else
                     row = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
-                    SumMMByMonthZ += CDbl(row)
+                    SumMMByMonthZ += row
                 End If
             Next
 
@@ -347,20 +347,20 @@ Partial Public Class ResourceByPerson
                     If EndDateMaxTempZ.Year * 12 + EndDateMaxTempZ.Month = StartDateMinTempZ.Year * 12 + StartDateMinTempZ.Month Then
                         row = DateDiff(DateInterval.Day, StartDateMinTempZ, EndDateMaxTempZ) + 1
                         row = CDbl(row * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(EndDateMaxTempZ.Year, EndDateMaxTempZ.Month)))
-                        SumProgress += CDbl(row)
+                        SumProgress += row
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                     Else
-                        row = CDbl((DateDiff(DateInterval.Day, StartDateMinTempZ, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTempZ.Year) & "-" & CStr(StartDateMinTempZ.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, CDate(StartDateMinTempZ)).Year, DateAdd(DateInterval.Month, j, CDate(StartDateMinTempZ)).Month)))
-                        SumProgress += CDbl(row)
+                        row = CDbl((DateDiff(DateInterval.Day, StartDateMinTempZ, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTempZ.Year) & "-" & CStr(StartDateMinTempZ.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTempZ).Year, DateAdd(DateInterval.Month, j, StartDateMinTempZ).Month)))
+                        SumProgress += row
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                     End If
                 ElseIf j = EndDateMaxTempZ.Year * 12 + EndDateMaxTempZ.Month - StartDateMinTempZ.Year * 12 - StartDateMinTempZ.Month Then
                     row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZ.Year) & "-" & CStr(EndDateMaxTempZ.Month) & "-1"), EndDateMaxTempZ)) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(EndDateMaxTempZ.Year, EndDateMaxTempZ.Month)))
-                    SumProgress += CDbl(row)
+                    SumProgress += row
                     ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                 Else
                     row = CDbl(sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / 10000)
-                    SumProgress += CDbl(row)
+                    SumProgress += row
                     ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
                 End If
             Next
