@@ -350,9 +350,9 @@ Public Class SetParticipants
                         PrjUserRow = dtPM.NewRow
                         PrjUserRow(0) = sqPM.QueryResult.ValueAsString("OBJECT_ID", i)
                         PrjUserRow(1) = sqPM.QueryResult.ValueAsString("LOGIN", i)
-                        PrjUserRow(2) = CStr(sqPM.QueryResult.ValueAsString("LAST_NAME", i) & ", " & sqPM.QueryResult.ValueAsString("FIRST_NAME", i))
-                        PrjUserRow(3) = CStr(sqPM.QueryResult.ValueAsString("USER_TITLE", i))
-                        PrjUserRow(4) = CStr(sqPM.QueryResult.ValueAsString("USER_DIVISION", i))
+                        PrjUserRow(2) = sqPM.QueryResult.ValueAsString("LAST_NAME", i) & ", " & sqPM.QueryResult.ValueAsString("FIRST_NAME", i)
+                        PrjUserRow(3) = sqPM.QueryResult.ValueAsString("USER_TITLE", i)
+                        PrjUserRow(4) = sqPM.QueryResult.ValueAsString("USER_DIVISION", i)
                         PrjUserRow(5) = "Project Manager"
                         PrjUserRow(6) = sqPM.QueryResult.ValueAsString("CN_SKILL_CATEGORY1", i)
                         PrjUserRow(7) = sqPM.QueryResult.ValueAsString("CN_SKILL_CATEGORY2", i)
@@ -366,9 +366,9 @@ Public Class SetParticipants
                         PrjUserRow = dtPL.NewRow
                         PrjUserRow(0) = sqPM.QueryResult.ValueAsString("OBJECT_ID", i)
                         PrjUserRow(1) = sqPM.QueryResult.ValueAsString("LOGIN", i)
-                        PrjUserRow(2) = CStr(sqPM.QueryResult.ValueAsString("LAST_NAME", i) & ", " & sqPM.QueryResult.ValueAsString("FIRST_NAME", i))
-                        PrjUserRow(3) = CStr(sqPM.QueryResult.ValueAsString("USER_TITLE", i))
-                        PrjUserRow(4) = CStr(sqPM.QueryResult.ValueAsString("USER_DIVISION", i))
+                        PrjUserRow(2) = sqPM.QueryResult.ValueAsString("LAST_NAME", i) & ", " & sqPM.QueryResult.ValueAsString("FIRST_NAME", i)
+                        PrjUserRow(3) = sqPM.QueryResult.ValueAsString("USER_TITLE", i)
+                        PrjUserRow(4) = sqPM.QueryResult.ValueAsString("USER_DIVISION", i)
                         PrjUserRow(5) = "Project Leader"
                         PrjUserRow(6) = sqPM.QueryResult.ValueAsString("CN_SKILL_CATEGORY1", i)
                         PrjUserRow(7) = sqPM.QueryResult.ValueAsString("CN_SKILL_CATEGORY2", i)
@@ -383,9 +383,9 @@ Public Class SetParticipants
                         PrjUserRow = dtPart.NewRow
                         PrjUserRow(0) = sqPM.QueryResult.ValueAsString("OBJECT_ID", i)
                         PrjUserRow(1) = sqPM.QueryResult.ValueAsString("LOGIN", i)
-                        PrjUserRow(2) = CStr(sqPM.QueryResult.ValueAsString("LAST_NAME", i) & ", " & sqPM.QueryResult.ValueAsString("FIRST_NAME", i))
-                        PrjUserRow(3) = CStr(sqPM.QueryResult.ValueAsString("USER_TITLE", i))
-                        PrjUserRow(4) = CStr(sqPM.QueryResult.ValueAsString("USER_DIVISION", i))
+                        PrjUserRow(2) = sqPM.QueryResult.ValueAsString("LAST_NAME", i) & ", " & sqPM.QueryResult.ValueAsString("FIRST_NAME", i)
+                        PrjUserRow(3) = sqPM.QueryResult.ValueAsString("USER_TITLE", i)
+                        PrjUserRow(4) = sqPM.QueryResult.ValueAsString("USER_DIVISION", i)
                         PrjUserRow(5) = "PMS Engineer"
                         PrjUserRow(6) = sqPM.QueryResult.ValueAsString("CN_SKILL_CATEGORY1", i)
                         PrjUserRow(7) = sqPM.QueryResult.ValueAsString("CN_SKILL_CATEGORY2", i)
@@ -393,7 +393,7 @@ Public Class SetParticipants
                         SelectedUser = SmSession.UserMetaInfo.GetUserObject(CType(UsersClassId, Short), CInt(sqPM.QueryResult.ValueAsString("OBJECT_ID", i)))
                         PrjUserRow(9) = GetTaskNum()
                         dtPart.Rows.Add(PrjUserRow)
-                        RemovingUserList += CStr("," & iObId)
+                        RemovingUserList += "," & iObId
                     End If
                 End If
             Next
