@@ -126,9 +126,9 @@ Public Class WorkCalendar
                                 sqlStmt = "update off_day set "
                                 sqlStmt = sqlStmt & "yes_no = " & offDay & ","
                                 sqlStmt = sqlStmt & " description = '" & Replace(Trim(offDesc), "'", "''") & "'"
-                                If SmSession.Database.DatabaseType = 4 Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                                     sqlStmt = sqlStmt & " where convert(varchar(8), off_day.off_day, 112) = '" & offDate & "'"
-                                ElseIf SmSession.Database.DatabaseType = 2 Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                                     sqlStmt = sqlStmt & " where off_day.off_day = to_date('" & offDate & "','YYYYMMDD')"
                                 End If
 
@@ -136,15 +136,15 @@ Public Class WorkCalendar
                                 ' committed. Codes 1 to 4 each show their own alert, and the
                                 ' calendar keeps the old value.
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                                    Case 0
+                                    Case DatabaseOperationResultEnum.Success
                                         SmSession.DatabaseConnection.TransactionCommit()
-                                    Case 1
+                                    Case DatabaseOperationResultEnum.DuplicateRecord
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case 2
+                                    Case DatabaseOperationResultEnum.RecordNotFound
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case 3
+                                    Case DatabaseOperationResultEnum.InvalidReference
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case 4
+                                    Case DatabaseOperationResultEnum.Cancel
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
 
@@ -153,28 +153,28 @@ Public Class WorkCalendar
                                 ' Every row written by this page uses project_object_id 0.
                                 sqlStmt = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                                 sqlStmt = sqlStmt & "0 , "
-                                If SmSession.Database.DatabaseType = 4 Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                                     sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                                ElseIf SmSession.Database.DatabaseType = 2 Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                                     sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                                 End If
                                 sqlStmt = sqlStmt & offDay & ", "
                                 sqlStmt = sqlStmt & "'" & Replace(Trim(offDesc), "'", "''") & "')"
 
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                                    Case 0
+                                    Case DatabaseOperationResultEnum.Success
                                         SmSession.DatabaseConnection.TransactionCommit()
 
                                         DayAttrib(iDay - 1).tOffDay = True
                                         DayAttrib(iDay - 1).tOff = offDay
                                         DayAttrib(iDay - 1).tDesc = Trim(offDesc)
-                                    Case 1
+                                    Case DatabaseOperationResultEnum.DuplicateRecord
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case 2
+                                    Case DatabaseOperationResultEnum.RecordNotFound
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case 3
+                                    Case DatabaseOperationResultEnum.InvalidReference
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case 4
+                                    Case DatabaseOperationResultEnum.Cancel
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             End If
@@ -185,26 +185,26 @@ Public Class WorkCalendar
                                 Dim sqlStmt As String
 
                                 sqlStmt = "delete from off_day "
-                                If SmSession.Database.DatabaseType = 4 Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                                     sqlStmt = sqlStmt & " where convert(varchar(8), off_day.off_day, 112) = '" & offDate & "'"
-                                ElseIf SmSession.Database.DatabaseType = 2 Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                                     sqlStmt = sqlStmt & " where TO_CHAR (off_day,'YYYYMMDD')  = '" & offDate & "'"
                                 End If
 
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                                    Case 0
+                                    Case DatabaseOperationResultEnum.Success
                                         SmSession.DatabaseConnection.TransactionCommit()
 
                                         DayAttrib(iDay - 1).tOffDay = False
                                         DayAttrib(iDay - 1).tOff = 0
                                         DayAttrib(iDay - 1).tDesc = ""
-                                    Case 1
+                                    Case DatabaseOperationResultEnum.DuplicateRecord
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case 2
+                                    Case DatabaseOperationResultEnum.RecordNotFound
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case 3
+                                    Case DatabaseOperationResultEnum.InvalidReference
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case 4
+                                    Case DatabaseOperationResultEnum.Cancel
                                         RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             End If
@@ -243,10 +243,10 @@ Public Class WorkCalendar
         Dim lDay As String = curDate.Month & "/" & DateTime.DaysInMonth(curDate.Year, curDate.Month) & "/" & curDate.Year
 
         Dim SqlStmt As String = "select off_day, yes_no, description from off_day"
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
             SqlStmt = SqlStmt & " where off_day >= convert(datetime, '" & fDay & "', 120)"
             SqlStmt = SqlStmt & " and off_day <= convert(datetime, '" & lDay & "', 120)"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
             SqlStmt = SqlStmt & " where off_day >= to_date('" & fDay & "', 'MM/DD/YYYY')"
             SqlStmt = SqlStmt & " and off_day <= to_date('" & lDay & "', 'MM/DD/YYYY')"
         End If
@@ -262,16 +262,16 @@ Public Class WorkCalendar
         ReDim DayAttrib(daysInMonth)
         ' If the month has no rows, every slot keeps its default values: tOffDay is False, tOff is
         ' 0 and tDesc is Nothing.
-        If CType(SimpleQuery.QueryResult, ISmRecordList).RecordCount > 0 Then
-            For j = 0 To CType(SimpleQuery.QueryResult, ISmRecordList).RecordCount - 1
+        If SimpleQuery.QueryResult.RecordCount > 0 Then
+            For j = 0 To SimpleQuery.QueryResult.RecordCount - 1
                 ' Rows come back ordered by date and are placed by day number. If two rows share a
                 ' day, the later one overwrites the earlier.
-                dt = CType(SimpleQuery.QueryResult, ISmRecordList).ValueAsString("OFF_DAY", j)
+                dt = SimpleQuery.QueryResult.ValueAsString("OFF_DAY", j)
                 i = dt.Day
                 DayAttrib(i - 1).tDate = dt
                 DayAttrib(i - 1).tOffDay = True
-                DayAttrib(i - 1).tOff = CType(SimpleQuery.QueryResult, ISmRecordList).ValueAsDouble("YES_NO", j)
-                DayAttrib(i - 1).tDesc = CType(SimpleQuery.QueryResult, ISmRecordList).ValueAsString("DESCRIPTION", j)
+                DayAttrib(i - 1).tOff = SimpleQuery.QueryResult.ValueAsDouble("YES_NO", j)
+                DayAttrib(i - 1).tDesc = SimpleQuery.QueryResult.ValueAsString("DESCRIPTION", j)
             Next
         End If
     End Sub
@@ -376,9 +376,9 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = 4 Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = 2 Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         sqlStmt = sqlStmt & "1, '" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
@@ -386,7 +386,7 @@ Public Class WorkCalendar
                         ' Each insert is committed on its own. If one fails, the loop continues
                         ' and the rows already committed stay.
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -413,9 +413,9 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = 4 Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = 2 Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         If halfOffDay = 1 Then
@@ -426,7 +426,7 @@ Public Class WorkCalendar
                         sqlStmt = sqlStmt & "'" & offDesc & "')"
 
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -451,26 +451,26 @@ Public Class WorkCalendar
             If Not SmSession.UserMetaInfo.UserAdmin Then Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             Dim sqlStmt As String
 
-            If SmSession.Database.DatabaseType = 4 Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                 sqlStmt = "delete from off_day where left(convert(varchar, off_day, 112),6) = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
-            ElseIf SmSession.Database.DatabaseType = 2 Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                 sqlStmt = "delete from off_day where TO_CHAR (off_day,'YYYYMM') = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
             End If
             Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                Case 0
+                Case DatabaseOperationResultEnum.Success
                     SmSession.DatabaseConnection.TransactionCommit()
                     ' The calendar is reloaded only on success. On failure the old days stay on
                     ' screen.
                     MakeMonthCalendar(curDate)
-                Case 1
+                Case DatabaseOperationResultEnum.DuplicateRecord
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG7", "Error occurred while initiating. Failure : Duplicate Record") & "')</script>")
                 ' When the month has no rows, the code returns 2, and this shows a "no data"
                 ' message instead of a failure.
-                Case 2
+                Case DatabaseOperationResultEnum.RecordNotFound
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG8", "There is no data to initiate.") & "')</script>")
-                Case 3
+                Case DatabaseOperationResultEnum.InvalidReference
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG9", "Error occurred while initiating. Failure : Invalid Reference") & "')</script>")
-                Case 4
+                Case DatabaseOperationResultEnum.Cancel
                     RegisterClientScriptBlock("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.ALERTMSG10", "Error occurred while initiating. Failure : Canceled") & "')</script>")
             End Select
         Catch ex As Exception
@@ -498,15 +498,15 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = 4 Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = 2 Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         sqlStmt = sqlStmt & "1, '" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
 
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -521,16 +521,16 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = 4 Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = 2 Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         sqlStmt = sqlStmt & halfOffDay & ", "
                         sqlStmt = sqlStmt & "'" & offDesc & "')"
 
                         rtnVal = SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
-                        If rtnVal = 0 Then
+                        If rtnVal = DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
