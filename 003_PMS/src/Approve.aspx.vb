@@ -186,7 +186,7 @@ Public Class Approve
 
     Private Sub ImageButton1_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
         Try
-            Dim aa_cmp5 As String
+            Dim smtpServer As String
             Dim strMailMessage As System.Web.Mail.MailMessage = New System.Web.Mail.MailMessage
             strMailMessage.From = "sender@mailer.example"
             strMailMessage.To = Text1.Value
@@ -194,9 +194,9 @@ Public Class Approve
             strMailMessage.BodyFormat = System.Web.Mail.MailFormat.Text
             strMailMessage.Body = TEXTAREA1.Value
 
-            aa_cmp5 = GetRealName(SmSession, "SMTP")
-            If (aa_cmp5.Length > 0) Then
-                System.Web.Mail.SmtpMail.SmtpServer = aa_cmp5
+            smtpServer = GetRealName(SmSession, "SMTP")
+            If (smtpServer.Length > 0) Then
+                System.Web.Mail.SmtpMail.SmtpServer = smtpServer
                 System.Web.Mail.SmtpMail.Send(strMailMessage)
             End If
 
