@@ -207,7 +207,7 @@ Public Class AssignEngineer
         Dim UserTableName As String
 
         '   FOR DATABASE
-        Dim tClassId As Integer
+        Dim NumOfParticipant As Integer
         Dim objReleaseQuery As SMApplic.ISmSimpleQuery
         Dim aSelectStr As String
 
@@ -251,7 +251,7 @@ Public Class AssignEngineer
         objReleaseQuery.Run()
         ' This holds the row count, not a class id. Zero leaves the table with its columns but no
         ' rows, and the repeater renders empty.
-        tClassId = objReleaseQuery.QueryResult.RecordCount
+        NumOfParticipant = objReleaseQuery.QueryResult.RecordCount
 
         ' Create new DataTable object
         dtParticipants = New DataTable("tblParticipants")
@@ -266,8 +266,8 @@ Public Class AssignEngineer
 
         Dim drNew As DataRow
 
-        If tClassId > 0 Then
-            For i = 0 To tClassId - 1
+        If NumOfParticipant > 0 Then
+            For i = 0 To NumOfParticipant - 1
                 drNew = dtParticipants.NewRow
                 ' Drops the leading 'L' added in the select.
                 drNew("Login") = objReleaseQuery.QueryResult.ValueAsString("LOGIN", i).Substring(1)
