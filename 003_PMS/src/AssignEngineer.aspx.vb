@@ -451,12 +451,12 @@ Public Class AssignEngineer
                                 '  need to check delegate value.
                                 type = 0
                                 ' PRate ( Participation Rate )
-                                If Me.dtOperators.Rows(k).Item("PRate") <> CType(arrRatio(i), String) Then
+                                If Me.dtOperators.Rows(k).Item("PRate") <> arrRatio(i) Then
                                     type = 2
                                 End If
 
                                 '  Delegate value
-                                If Me.dtOperators.Rows(k).Item("Delegate") <> CType(sDelegate, String) Then
+                                If Me.dtOperators.Rows(k).Item("Delegate") <> sDelegate Then
                                     type = 2
                                 End If
                                 Exit For
