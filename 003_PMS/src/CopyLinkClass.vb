@@ -11,12 +11,12 @@ Public Class CopyLinkClass
         Dim d As ISmClasses
         Dim b As ISmBehavior
         Dim TaskDocLink As STObject
-        Dim TaskObj, connection As ISmObject
+        Dim DocObj, connection As ISmObject
         Dim q As ISmSimpleQuery
         Dim TaskInspStr As String
         Dim TaskID As Integer
         Dim TaskInsp As STObject
-        Dim DocObj As ISmObject
+        Dim TaskObj As ISmObject
         Const Comma_ As String = ","
         Const Param3_ As String = "))"
         Dim str(5) As String
@@ -51,12 +51,12 @@ Public Class CopyLinkClass
                     End If
                 Next
 
-                TaskObj = SmSession.ObjectStore.RetrieveObject(Doc.ObjectCollection.Item(1).ClassID, Doc.ObjectCollection.Item(1).ObjectID)
-                DocObj = SmSession.ObjectStore.RetrieveObject(WBS.ObjectCollection.Item(1).ClassID, WBS.ObjectCollection.Item(1).ObjectID)
+                DocObj = SmSession.ObjectStore.RetrieveObject(Doc.ObjectCollection.Item(1).ClassID, Doc.ObjectCollection.Item(1).ObjectID)
+                TaskObj = SmSession.ObjectStore.RetrieveObject(WBS.ObjectCollection.Item(1).ClassID, WBS.ObjectCollection.Item(1).ObjectID)
 
                 ' The link class is found from the first item of each collection only, and only
                 ' d(0) is used afterwards.
-                d = SmSession.ObjectStore.GetPossibleLinkClassesBetweenObjects(TaskObj, DocObj, LinkQueryDirectionEnum.lqdBothWays)
+                d = SmSession.ObjectStore.GetPossibleLinkClassesBetweenObjects(DocObj, TaskObj, LinkQueryDirectionEnum.lqdBothWays)
 
                 If d.Count > 0 Then
 
@@ -85,14 +85,14 @@ Public Class CopyLinkClass
 
                         If Not TaskInsp Is Nothing And Not TaskDocLink Is Nothing Then
 
-                            TaskObj = SmSession.ObjectStore.RetrieveObject(TaskDocLink.ClassID, TaskDocLink.ObjectID)
-                            DocObj = SmSession.ObjectStore.RetrieveObject(TaskInsp.ClassID, TaskInsp.ObjectID)
+                            DocObj = SmSession.ObjectStore.RetrieveObject(TaskDocLink.ClassID, TaskDocLink.ObjectID)
+                            TaskObj = SmSession.ObjectStore.RetrieveObject(TaskInsp.ClassID, TaskInsp.ObjectID)
 
-                            If Not DocObj Is Nothing And Not TaskObj Is Nothing Then
+                            If Not TaskObj Is Nothing And Not DocObj Is Nothing Then
 
                                 ' The link is created first and the weight is set on it
                                 ' afterwards. UpdateEx saves it with the same quiet behavior.
-                                connection = TaskObj.LinkOneLevelEx(d(0).ClassId, DocObj, Nothing, b)
+                                connection = DocObj.LinkOneLevelEx(d(0).ClassId, TaskObj, Nothing, b)
                                 connection.Data.Value("CN_WEIGHT") = q.QueryResult.ValueAsString("CN_WEIGHT", i)
                                 connection.UpdateEx(b)
                             End If
@@ -122,13 +122,13 @@ Public Class CopyLinkClass
 
                         If Not TaskInsp Is Nothing And Not TaskDocLink Is Nothing Then
 
-                            TaskObj = SmSession.ObjectStore.RetrieveObject(TaskDocLink.ClassID, TaskDocLink.ObjectID)
-                            DocObj = SmSession.ObjectStore.RetrieveObject(TaskInsp.ClassID, TaskInsp.ObjectID)
+                            DocObj = SmSession.ObjectStore.RetrieveObject(TaskDocLink.ClassID, TaskDocLink.ObjectID)
+                            TaskObj = SmSession.ObjectStore.RetrieveObject(TaskInsp.ClassID, TaskInsp.ObjectID)
 
 
-                            If Not DocObj Is Nothing And Not TaskObj Is Nothing Then
+                            If Not TaskObj Is Nothing And Not DocObj Is Nothing Then
 
-                                connection = TaskObj.LinkOneLevelEx(d(0).ClassId, DocObj, Nothing, b)
+                                connection = DocObj.LinkOneLevelEx(d(0).ClassId, TaskObj, Nothing, b)
                                 connection.Data.Value("CN_WEIGHT") = q.QueryResult.ValueAsString("CN_WEIGHT", i)
                                 connection.UpdateEx(b)
                             End If
