@@ -14,7 +14,7 @@ Public Class CopyLinkClass
         Dim DocObj, connection As ISmObject
         Dim q As ISmSimpleQuery
         Dim TaskInspStr As String
-        Dim TaskID As Integer
+        Dim TaskClassID As Integer
         Dim TaskInsp As STObject
         Dim TaskObj As ISmObject
         Const Comma_ As String = ","
@@ -33,7 +33,7 @@ Public Class CopyLinkClass
 
             ' Class id of the task class, looked up by its real name. The queries use it to keep
             ' only rows whose task side is of this class.
-            TaskID = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "TASK_CLASS")).ClassId
+            TaskClassID = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "TASK_CLASS")).ClassId
 
             If WBS.ObjectCollection.Count > 0 Then
 
@@ -71,7 +71,7 @@ Public Class CopyLinkClass
                     With q
                         str(0) = .SelectStatement
                         str(1) = "(CLASS_ID2 = "
-                        str(2) = TaskID
+                        str(2) = TaskClassID
                         str(3) = " AND OBJECT_ID2 IN ("
                         str(4) = TaskInspStr
                         str(5) = Param3_
@@ -108,7 +108,7 @@ Public Class CopyLinkClass
                     With q
                         str(0) = .SelectStatement
                         str(1) = "(CLASS_ID1 = "
-                        str(2) = TaskID
+                        str(2) = TaskClassID
                         str(3) = " AND OBJECT_ID1 IN ("
                         str(4) = TaskInspStr
                         str(5) = Param3_
