@@ -18,7 +18,7 @@ Public Class CopyLinkClass
         Dim TaskInsp As STObject
         Dim TaskObj As ISmObject
         Const Comma_ As String = ","
-        Const Param3_ As String = "))"
+        Const CloseBrackets_ As String = "))"
         Dim str(5) As String
 
         ' Nothing is copied unless both collections hold at least one object.
@@ -74,7 +74,7 @@ Public Class CopyLinkClass
                         str(2) = TaskClassID
                         str(3) = " AND OBJECT_ID2 IN ("
                         str(4) = TaskInspStr
-                        str(5) = Param3_
+                        str(5) = CloseBrackets_
                         .SelectStatement = String.Concat(str)
                     End With
                     q.Run()
@@ -111,7 +111,7 @@ Public Class CopyLinkClass
                         str(2) = TaskClassID
                         str(3) = " AND OBJECT_ID1 IN ("
                         str(4) = TaskInspStr
-                        str(5) = Param3_
+                        str(5) = CloseBrackets_
                         .SelectStatement = String.Concat(str)
                     End With
                     q.Run()
