@@ -309,8 +309,8 @@ Public Class GanttBar2
 
         Dim PratialStartDate As Date = Date.MaxValue
         Dim PratialEndDate As Date = Date.MinValue
-        Dim estar As String
-        Dim minenddate As string
+        Dim sPartialText As String
+        Dim ePartialText As string
         Dim sPlanText As String
         Dim ePlanText As String
         Dim sResultText As String
@@ -400,11 +400,11 @@ Public Class GanttBar2
         End If
 
         If PratialStartDate = Date.MaxValue Or PratialEndDate = Date.MinValue Then
-            estar = ""
-            minenddate = ""
+            sPartialText = ""
+            ePartialText = ""
         Else  
-            estar = PratialStartDate.ToString("d")
-            minenddate = PratialEndDate.ToString("d")
+            sPartialText = PratialStartDate.ToString("d")
+            ePartialText = PratialEndDate.ToString("d")
         End If
 
         'Query children of this WBS item
@@ -438,7 +438,7 @@ Public Class GanttBar2
             sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & WBSLevel * 10 & "' border='0'>" & "<img src='./images/closed.gif' border='0' id='folder" & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & "'>"  & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & " " & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))))
         Else
             sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & WBSLevel * 10 & "' border='0'>" & "<img src='./images/doc.gif' border='0'>" & "<a href='/WebEditor/PMS/GanttBar2.aspx?cid=" & ClassID.ToString & "&oid=" & ObjectID.ToString & "&Width=" & ImageWidth.ToString & "&Height=" & ImageHeight.ToString _
-                    & "&nb=" & HttpUtility.HtmlEncode(HttpUtility.UrlEncode(nb)) & "&sdate=" & estar & "&edate=" & minenddate & "'>" & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & " " & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))))
+                    & "&nb=" & HttpUtility.HtmlEncode(HttpUtility.UrlEncode(nb)) & "&sdate=" & sPartialText & "&edate=" & ePartialText & "'>" & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString("CN_WBS_CODE")) & " " & HttpUtility.HtmlEncode(ProjectSchedule.data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))))
         End If
         sb.Append("</td>")
 
