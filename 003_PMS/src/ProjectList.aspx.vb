@@ -81,12 +81,12 @@ Public Class ProjectList
             rs1 = SmSession.ObjectStore.NewSimpleQuery
 
 
-            Dim tabProject, tabPrjLeaf, tabPms, tabPrjUsrRel, TabUsrPrjRel As Object
+            Dim tabProject, tabPrjLeaf, tabPms, tabPmsPrjRel, TabUsrPrjRel As Object
             Dim reltype As ISmLookUpObjects
             tabProject = SmSession.MetaInfo.SmClassByName("Projects").TableName
             tabPrjLeaf = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).TableName
             tabPms = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_CLASS")).TableName
-            tabPrjUsrRel = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName
+            tabPmsPrjRel = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName
             TabUsrPrjRel = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
             reltype = SmSession.ObjectStore.GetLookUpList(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId)
 
@@ -155,7 +155,7 @@ Public Class ProjectList
                     tvProject.Nodes.Add(ParentNode)
 
                     sqlstr = "select b.OBJECT_ID, b.CLASS_ID, b." + PMSModule.GetRealName(SmSession, "PMS_NAME") + ", b.REVISION"
-                    sqlstr = sqlstr + " from " + tabPrjUsrRel + " a, " + tabPms + " b"
+                    sqlstr = sqlstr + " from " + tabPmsPrjRel + " a, " + tabPms + " b"
                     sqlstr = sqlstr + " where ((a.object_id2 = " & rs.QueryResult.ValueAsString("OBJECT_ID", i)
                     sqlstr = sqlstr + " and a.class_id1 = " & SmSession.MetaInfo.SmClassByName("Schedule").ClassId
                     sqlstr = sqlstr + " and a.object_id1 = b.object_id and a.class_id1 = b.class_id )"
