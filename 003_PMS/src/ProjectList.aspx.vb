@@ -94,8 +94,8 @@ Public Class ProjectList
                 sqlstr = "SELECT p.OBJECT_ID, p.CLASS_ID, p." + PMSModule.GetRealName(SmSession, "PRJ_NAME")
                 sqlstr = sqlstr + " FROM " + tabProject + " p, " + TabUsrPrjRel + " ul"
                 sqlstr = sqlstr + " WHERE ul.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PM)).id
-                sqlstr = sqlstr + " AND ((p.OBJECT_ID = ul.OBJECT_ID1 AND ul.OBJECT_ID2 = " + CStr(UsersId) + " AND ul.CLASS_ID2 = " & CShort(UsersClassId) & ")"
-                sqlstr = sqlstr + " OR (p.OBJECT_ID = ul.OBJECT_ID2 AND ul.OBJECT_ID1 = " + CStr(UsersId) + " AND ul.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                sqlstr = sqlstr + " AND ((p.OBJECT_ID = ul.OBJECT_ID1 AND ul.OBJECT_ID2 = " + CStr(UsersId) + " AND ul.CLASS_ID2 = " & UsersClassId & ")"
+                sqlstr = sqlstr + " OR (p.OBJECT_ID = ul.OBJECT_ID2 AND ul.OBJECT_ID1 = " + CStr(UsersId) + " AND ul.CLASS_ID1 = " & UsersClassId & "))"
             Else
                 sqlstr = "SELECT p.OBJECT_ID, p.CLASS_ID, p." + PMSModule.GetRealName(SmSession, "PRJ_NAME")
                 sqlstr = sqlstr + " FROM " + tabProject + " p, " + tabPrjLeaf + " pu"
@@ -115,13 +115,13 @@ Public Class ProjectList
                 If pmname <> "" Then
                     sqlstr = sqlstr + " AND PMUser.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PM)).id
                     sqlstr = sqlstr + " AND ((p.OBJECT_ID = PMUser.OBJECT_ID1 AND PMUser.OBJECT_ID2 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID2 = " & UsersClassId & ")"
-                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID1 = " & UsersClassId & "))"
                     sqlstr = sqlstr + " AND PMUSERS.LOGIN LIKE '%" + pmname.Replace("'", "''") + "%'"
                 End If
                 If plname <> "" Then
                     sqlstr = sqlstr + " AND PLUser.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PL)).id
                     sqlstr = sqlstr + " AND ((p.OBJECT_ID = PLUser.OBJECT_ID1 AND PLUser.OBJECT_ID2 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID2 = " & UsersClassId & ")"
-                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID1 = " & UsersClassId & "))"
 
                     sqlstr = sqlstr + " AND PLUSERS.LOGIN LIKE '%" + plname.Replace("'", "''") + "%'"
                 End If
