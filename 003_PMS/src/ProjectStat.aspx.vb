@@ -86,8 +86,8 @@ Public Class ProjectStat
                 Next
             End If
 
-            Dim projectClassId As Short
-            projectClassId = SmSession.MetaInfo.SmClassByName("Users").ClassId()
+            Dim usersClassId As Short
+            usersClassId = SmSession.MetaInfo.SmClassByName("Users").ClassId()
             Dim intProjectPM As Integer
             If Request.QueryString("uid") = "" Then
                 intProjectPM = SmSession.UserMetaInfo.UserId()
