@@ -80,14 +80,14 @@ Public Class ProjectBasicInfo
             End If
 
             If coid = "" Then Exit Sub
-            Dim Query, prjObjClassName As Object
+            Dim tabProject, tabPrjLeaf As Object
             ' coid is "cid,oid", e.g. "12,3456" gives cid 12 and oid 3456. Without a comma the
             ' second index throws, and a non-number or a cid above the Short range fails the
             ' conversion; either way the error ends in the alert.
             cid = coid.Split(",")(0)
             oid = coid.Split(",")(1)
-            Query = SmSession.MetaInfo.SmClassByName("Projects").TableName
-            prjObjClassName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).TableName
+            tabProject = SmSession.MetaInfo.SmClassByName("Projects").TableName
+            tabPrjLeaf = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).TableName
             Dim SimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
             ' Both branches build the same query and differ only in outer-join syntax, so a column
             ' change must be made in both.
@@ -100,7 +100,7 @@ Public Class ProjectBasicInfo
                 SQL = SQL + "pu." + PMSModule.GetRealName(SmSession, "PRJ_END") + " prj_end "
                 ' The outer join keeps the project row when the leaf-class table has no matching
                 ' row; the start and end dates then come back empty.
-                SQL = SQL + ("FROM " & Query & " p LEFT OUTER JOIN " & prjObjClassName & " pu ON p.OBJECT_ID = pu.OBJECT_ID ")
+                SQL = SQL + ("FROM " & tabProject & " p LEFT OUTER JOIN " & tabPrjLeaf & " pu ON p.OBJECT_ID = pu.OBJECT_ID ")
                 ' cid and oid are already numeric, so only digits reach this text.
                 SQL = SQL + "WHERE p.CLASS_ID = " + CStr(cid) + " AND p.OBJECT_ID = " + CStr(oid)
             ElseIf SmSession.Database.DatabaseType = 2 Then
@@ -110,7 +110,7 @@ Public Class ProjectBasicInfo
                 SQL = SQL + "p.OBJECT_ID, p.CLASS_ID, p.CN_COMMENT, "
                 SQL = SQL + "pu." + PMSModule.GetRealName(SmSession, "PRJ_START") + " prj_start, "
                 SQL = SQL + "pu." + PMSModule.GetRealName(SmSession, "PRJ_END") + " prj_end "
-                SQL = SQL + ("FROM " & Query & " p, " & prjObjClassName & " pu ")
+                SQL = SQL + ("FROM " & tabProject & " p, " & tabPrjLeaf & " pu ")
                 SQL = SQL + "WHERE p.CLASS_ID = " + CStr(cid) + " AND p.OBJECT_ID = " + CStr(oid) + " AND p.OBJECT_ID = pu.OBJECT_ID(+)"
             End If
             SimpleQuery.SelectStatement = SQL
