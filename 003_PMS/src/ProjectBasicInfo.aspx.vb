@@ -118,12 +118,12 @@ Public Class ProjectBasicInfo
             SimpleQuery.Run()
             ' Only the first row is used. With no match, the fields stay empty.
             If SimpleQuery.QueryResult.RecordCount > 0 Then
-                txtProjectID.Value = CStr(SimpleQuery.QueryResult.ValueAsString("prj_id", 0))
-                txtProjectNo.Value = CStr(SimpleQuery.QueryResult.ValueAsString("prj_code", 0))
-                txtProjectName.Value = CStr(SimpleQuery.QueryResult.ValueAsString("prj_name", 0))
-                txtStartDate.Value = CStr(SimpleQuery.QueryResult.ValueAsString("prj_start", 0))
-                txtEndDate.Value = CStr(SimpleQuery.QueryResult.ValueAsString("prj_end", 0))
-                txtRemark.Value = CStr(SimpleQuery.QueryResult.ValueAsString("CN_COMMENT", 0))
+                txtProjectID.Value = SimpleQuery.QueryResult.ValueAsString("prj_id", 0)
+                txtProjectNo.Value = SimpleQuery.QueryResult.ValueAsString("prj_code", 0)
+                txtProjectName.Value = SimpleQuery.QueryResult.ValueAsString("prj_name", 0)
+                txtStartDate.Value = SimpleQuery.QueryResult.ValueAsString("prj_start", 0)
+                txtEndDate.Value = SimpleQuery.QueryResult.ValueAsString("prj_end", 0)
+                txtRemark.Value = SimpleQuery.QueryResult.ValueAsString("CN_COMMENT", 0)
             End If
             SimpleQuery.QueryResult.Clear()
             SimpleQuery = Nothing
