@@ -107,10 +107,10 @@ Public Class DocTree
                 DocNode.Id = CStr(DocObject.ObjectId) & "," & CStr(DocObject.classId)
                 ' Nodedata holds ID, revision, state and name in that order, joined by the same
                 ' separator. MakeTree must keep the same order and separator.
-                DocNode.Nodedata = CStr(DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"))) & "¤ý" & CStr(DocObject.Data.ValueAsString("REVISION")) & "¤ý" & nStateClass.Item(CType(DocObject.Data, ISmRecord).ValueAsInteger("STATE")).DisplayName & "¤ý" & DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
-                DocNode.Text = CStr(DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"))) + " " + DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
+                DocNode.Nodedata = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) & "¤ý" & DocObject.Data.ValueAsString("REVISION") & "¤ý" & nStateClass.Item(CType(DocObject.Data, ISmRecord).ValueAsInteger("STATE")).DisplayName & "¤ý" & DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
+                DocNode.Text = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) + " " + DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
                 ' Folders get separate open and closed images. Other documents get a single image.
-                If CStr(DocObject.Data.ValueAsString("CLASS_ID")) = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
+                If DocObject.Data.ValueAsString("CLASS_ID") = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
                     DocNode.ExpandedImageUrl = "images/treeimages/folder_open_16.gif"
                     DocNode.ImageUrl = "images/treeimages/folder_close_16.gif"
                 Else
@@ -158,8 +158,8 @@ Public Class DocTree
         For i As Integer = 0 To SimpleQuery.QueryResult.RecordCount - 1
             Dim ChildNode As New TreeNode()
             ChildNode.Text = SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"), i) + " " + SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"), i)
-            ChildNode.Id = CStr(SimpleQuery.QueryResult.ValueAsString("OBJECT_ID", i)) & "," & CStr(SimpleQuery.QueryResult.ValueAsString("CLASS_ID", i))
-            ChildNode.Nodedata = CStr(SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"), i)) & "¤ý" & CStr(SimpleQuery.QueryResult.ValueAsString("REVISION", i)) & "¤ý" & CStr(SimpleQuery.QueryResult.ValueAsString("STATE", i)) & "¤ý" & CStr(SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"), i))
+            ChildNode.Id = SimpleQuery.QueryResult.ValueAsString("OBJECT_ID", i) & "," & SimpleQuery.QueryResult.ValueAsString("CLASS_ID", i)
+            ChildNode.Nodedata = SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"), i) & "¤ý" & SimpleQuery.QueryResult.ValueAsString("REVISION", i) & "¤ý" & SimpleQuery.QueryResult.ValueAsString("STATE", i) & "¤ý" & SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"), i)
             If SimpleQuery.QueryResult.ValueAsInteger("CLASS_ID", i) = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
                 ChildNode.ImageUrl = "images/treeimages/folder_close_16.gif"
                 ChildNode.ExpandedImageUrl = "images/treeimages/folder_open_16.gif"
