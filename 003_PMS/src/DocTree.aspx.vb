@@ -127,9 +127,9 @@ Public Class DocTree
     ''' that have no children in the link table.
     ''' </summary>
     Protected Sub MakeTree(ByRef DocNode As Microsoft.Web.UI.WebControls.TreeNode)
-        Dim cid As String = DocNode.Id
-        Dim oid() As String = cid.Split(","c)
-        Dim nOid As Integer = CInt(oid(0))
+        Dim nodeId As String = DocNode.Id
+        Dim idParts() As String = nodeId.Split(","c)
+        Dim nOid As Integer = CInt(idParts(0))
         Dim rootTable As String = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_CLASS")).TableName
         Dim linkTable As String = SmSession.MetaInfo.SmClassByName("Documents Tree").TableName
         Dim stateTable As String = SmSession.MetaInfo.SmClassByName("State").TableName
