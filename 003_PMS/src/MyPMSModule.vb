@@ -62,8 +62,8 @@ Module MyPMSModule
                     ' For FS, the successor must start at least one day after the predecessor
                     ' ends. If the predecessor ends on day 10, a successor starting before day
                     ' 11 is moved to day 11.
-                    If CDate(DateAdd(DateInterval.Day, 1, Date.FromOADate(ParentEndDate))) > Date.FromOADate(ChildSmObject.Data.ValueAsDate("CN_PLAN_START")) Then
-                        ChildSmObject.Data.ValueAsDate("CN_PLAN_START") = CDate(DateAdd(DateInterval.Day, 1, Date.FromOADate(ParentEndDate))).ToOADate()
+                    If DateAdd(DateInterval.Day, 1, Date.FromOADate(ParentEndDate)) > Date.FromOADate(ChildSmObject.Data.ValueAsDate("CN_PLAN_START")) Then
+                        ChildSmObject.Data.ValueAsDate("CN_PLAN_START") = DateAdd(DateInterval.Day, 1, Date.FromOADate(ParentEndDate)).ToOADate()
                         ' The end date is recalculated from the new start and the term, so the
                         ' task keeps its length.
                         ChildSmObject.Data.ValueAsDate("CN_PLAN_END") = PMSModule.GetEndDateAsDouble(SmSession, ProjectID, Date.FromOADate(ChildSmObject.Data.ValueAsDate("CN_PLAN_START")), ChildSmObject.Data.Value("CN_TERM"))
@@ -186,7 +186,7 @@ Module MyPMSModule
                 dParentEndDate = Date.FromOADate(SimpleQuery.QueryResult.ValueAsDate("CN_PLAN_END", nRecord))
                 dParentEndDate = New Date(dParentEndDate.Year, dParentEndDate.Month, dParentEndDate.Day)
 
-                ItemRelation = CStr(SimpleQuery.QueryResult.ValueAsString("CN_RELATION", nRecord))
+                ItemRelation = SimpleQuery.QueryResult.ValueAsString("CN_RELATION", nRecord)
 
                 Select Case ItemRelation
                     Case "FS"
