@@ -114,8 +114,8 @@ Public Class SubProject
 
     Private Sub ShowSubProjects()
         Dim strSelect As String = ""
-        Dim strTblDependent = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName("PMS Dependent Of").TableName
-        Dim strTblDocument = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
+        Dim strTblDependent = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").TableName
+        Dim strTblDocument = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
         Dim Qry As SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
         Dim drow As DataRow
         Dim TotalCount As Integer
@@ -227,9 +227,9 @@ Public Class SubProject
             'Linking documents
             TotUpdated = 0
 
-            classe = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName("PMS Dependent Of").TableName
-            vcid = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName("PMS Dependent Of").ClassId
-            Obj2ClassId = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId
+            classe = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").TableName
+            vcid = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").ClassId
+            Obj2ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId
 
             qrydeps = SmSession.ObjectStore.NewSimpleQuery
             qrydeps.RunQueryMode = CType(1, SmApplic.RunQueryModeEnum)
