@@ -195,7 +195,7 @@ Public Class SubProject
             Dim Weight As Short
             Dim CurWeight As Short
             Dim currentweightList() As String
-            Dim classe, vcid As Object
+            Dim strTblDependent, vcid As Object
             Dim qrydeps As SmApplic.ISmSimpleQuery
             Dim qHist As String
 
@@ -227,7 +227,7 @@ Public Class SubProject
             'Linking documents
             TotUpdated = 0
 
-            classe = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").TableName
+            strTblDependent = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").TableName
             vcid = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").ClassId
             Obj2ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId
 
@@ -240,7 +240,7 @@ Public Class SubProject
                     tmps = DocToLink(i).Split("|")
                     DocId = CInt(tmps(0))
                     Obj1ClassId = tmps(1)
-                    qHist = "SELECT CN_WEIGHT FROM " & classe
+                    qHist = "SELECT CN_WEIGHT FROM " & strTblDependent
                     qHist = qHist & " WHERE CLASS_ID = " & vcid
                     qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                     qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -265,7 +265,7 @@ Public Class SubProject
                         TotUpdated += 1
                         TotLinked += 1
 
-                        qHist = "UPDATE " & classe & " SET CN_WEIGHT = " & Weight
+                        qHist = "UPDATE " & strTblDependent & " SET CN_WEIGHT = " & Weight
                         qHist = qHist & " WHERE CLASS_ID = " & vcid
                         qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                         qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -280,7 +280,7 @@ Public Class SubProject
 
                         If CurWeight <> Weight Then
 
-                            qHist = "UPDATE " & classe & " SET CN_WEIGHT = " & Weight
+                            qHist = "UPDATE " & strTblDependent & " SET CN_WEIGHT = " & Weight
                             qHist = qHist & " WHERE CLASS_ID = " & vcid
                             qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                             qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -304,7 +304,7 @@ Public Class SubProject
                     DocId = CInt(tmps(0))
                     Obj1ClassId = tmps(1)
 
-                    qHist = "SELECT OBJECT_ID FROM " & classe
+                    qHist = "SELECT OBJECT_ID FROM " & strTblDependent
                     qHist = qHist & " WHERE CLASS_ID = " & vcid
                     qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                     qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
