@@ -270,8 +270,8 @@ Public Class SubProject
                         qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                         qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
 
-                        CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).ExecSQL3(qHist)
-                        CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).TransactionCommit()
+                        SmSession.DatabaseConnection.ExecSQL3(qHist)
+                        SmSession.DatabaseConnection.TransactionCommit()
 
                         TotChanged += 1
 
@@ -285,8 +285,8 @@ Public Class SubProject
                             qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                             qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
 
-                            CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).ExecSQL3(qHist)
-                            CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).TransactionCommit()
+                            SmSession.DatabaseConnection.ExecSQL3(qHist)
+                            SmSession.DatabaseConnection.TransactionCommit()
 
                             TotChanged += 1
 
