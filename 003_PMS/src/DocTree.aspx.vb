@@ -137,7 +137,7 @@ Public Class DocTree
         Dim sql As String
         ' Both branches select the same aliased columns. The second branch writes the state outer
         ' join in the (+) form.
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             ' The OBJECT_ID, CLASS_ID and STATE aliases are read by name below. STATE carries the
             ' state's TDM_NAME.
             sql = "select a.object_id OBJECT_ID, a.class_id CLASS_ID, a." + PMSModule.GetRealName(SmSession, "DOC_ID") + ", a.REVISION, c.TDM_NAME AS STATE, a." + PMSModule.GetRealName(SmSession, "DOC_NAME") + " from "
@@ -145,7 +145,7 @@ Public Class DocTree
             ' The outer join keeps documents that have no matching state row.
             sql += " LEFT OUTER JOIN " & stateTable & " c ON a.STATE = c.OBJECT_ID "
             sql += " Where b.par_object_id = " & CStr(nOid)
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             sql = "select a.object_id OBJECT_ID, a.class_id CLASS_ID, a." + PMSModule.GetRealName(SmSession, "DOC_ID") + ", a.REVISION, c.TDM_NAME AS STATE, a." + PMSModule.GetRealName(SmSession, "DOC_NAME") + " from "
             sql += rootTable & " a, " & linkTable & " b, " & stateTable & " c "
             sql += " Where a.object_id = b.son_object_id And b.par_object_id = " & CStr(nOid)

@@ -230,13 +230,13 @@ Partial Class GanttBar4
         Dim qryChild As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
         Dim nResult As Integer
 
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             sqlchild = "exec get_expand_pms "
 
             sqlchild = sqlchild & ProjectSchedule.ObjectId & ","
             sqlchild = sqlchild & SmSession.UserMetaInfo.UserId & ","
             sqlchild = sqlchild & "'" & Replace(SmSession.SessionName, "'", "''") & "'"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             sqlchild = "call get_expand_pms ("
 
             sqlchild = sqlchild & ProjectSchedule.ObjectId & ","
@@ -249,7 +249,7 @@ Partial Class GanttBar4
 
         sqlchild = ""
 
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             sqlchild = sqlchild & " select pms.depth, "
             sqlchild = sqlchild & " pms.cn_wbs_code, "
             sqlchild = sqlchild & " pms.class_id, "
@@ -279,7 +279,7 @@ Partial Class GanttBar4
             sqlchild = sqlchild & " and b.object_id = a.son_object_id) pms left outer join "
             sqlchild = sqlchild & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).TableName & " task on pms.object_id = task.object_id"
             sqlchild = sqlchild & " order by pms.cn_wbs_code"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             sqlchild = sqlchild & " select pms.depth,"
             sqlchild = sqlchild & " pms.cn_wbs_code,"
             sqlchild = sqlchild & " pms.class_id,"

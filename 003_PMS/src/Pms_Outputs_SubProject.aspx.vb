@@ -120,12 +120,12 @@ Public Class SubProject
         Dim drow As DataRow
         Dim TotalCount As Integer
 
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
             strSelect = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "PMS_ID") & ", dp.CN_WEIGHT, d.CN_TERM, d.CN_COST, d." & GetRealName(SmSession, "PMS_NAME") & ", d.CN_PROGRESS "
             strSelect &= " FROM " & strTblDocument & " d , "
             strSelect &= strTblDependent & " dp "
             strSelect &= " WHERE "
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtOracle Then
             strSelect = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "PMS_ID") & ", dp.CN_WEIGHT, d.CN_TERM, d.CN_COST, d." & GetRealName(SmSession, "PMS_NAME") & ", d.CN_PROGRESS"
             strSelect &= " FROM " & strTblDocument & " d, " & strTblDependent & " dp"
             strSelect &= " WHERE "

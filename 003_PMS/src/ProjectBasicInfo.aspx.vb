@@ -91,7 +91,7 @@ Public Class ProjectBasicInfo
             Dim SimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
             ' Both branches build the same query and differ only in outer-join syntax, so a column
             ' change must be made in both.
-            If SmSession.Database.DatabaseType = 4 Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 SQL = "SELECT p." + PMSModule.GetRealName(SmSession, "PRJ_ID") + " prj_id, "
                 SQL = SQL + "p." + PMSModule.GetRealName(SmSession, "PRJ_CODE") + " prj_code, "
                 SQL = SQL + "p." + PMSModule.GetRealName(SmSession, "PRJ_NAME") + " prj_name, "
@@ -103,7 +103,7 @@ Public Class ProjectBasicInfo
                 SQL = SQL + ("FROM " & tabProject & " p LEFT OUTER JOIN " & tabPrjLeaf & " pu ON p.OBJECT_ID = pu.OBJECT_ID ")
                 ' cid and oid are already numeric, so only digits reach this text.
                 SQL = SQL + "WHERE p.CLASS_ID = " + CStr(cid) + " AND p.OBJECT_ID = " + CStr(oid)
-            ElseIf SmSession.Database.DatabaseType = 2 Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                 SQL = "SELECT p." + PMSModule.GetRealName(SmSession, "PRJ_ID") + " prj_id, "
                 SQL = SQL + "p." + PMSModule.GetRealName(SmSession, "PRJ_CODE") + " prj_code, "
                 SQL = SQL + "p." + PMSModule.GetRealName(SmSession, "PRJ_NAME") + " prj_name, "
