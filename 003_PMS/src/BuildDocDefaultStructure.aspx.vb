@@ -108,7 +108,7 @@ Public Class BuildDocDefaultStructure
                 Dim NumberOfProjects As Integer
 
                 ' Groups are rows of the Projects table whose class is the folder class.
-                Dim ClassID As Integer = CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_FOLDER_CLASS")), ISmClass).ClassId ' Folder
+                Dim ClassID As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_FOLDER_CLASS")).ClassId ' Folder
                 TempRecList = SmSession.ObjectStore.NewSimpleQuery()
                 TempRecList.RunQueryMode = 1
 
@@ -241,7 +241,7 @@ Public Class BuildDocDefaultStructure
             Dim TempRecList As ISmSimpleQuery
             Dim SplitResult() As String
 
-            Dim ProjectLeafClassID As Integer = CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")), ISmClass).ClassId
+            Dim ProjectLeafClassID As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
 
             ' Guards against an empty project list, e.g. a group with no projects other than the
             ' target.
