@@ -113,7 +113,7 @@ Public Class BuildDocDefaultStructure
                 TempRecList.RunQueryMode = 1
 
                 Dim SelectQuery As String
-                SelectQuery = "select " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & ", " & PMSModule.GetRealName(SmSession, "PRJ_NAME") & " from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
+                SelectQuery = "select " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & ", " & PMSModule.GetRealName(SmSession, "PRJ_NAME") & " from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                 SelectQuery = SelectQuery & " where class_id = " & ClassID
                 ' Sorts by the second selected column, the project name.
                 SelectQuery = SelectQuery & " order by 2"
@@ -170,7 +170,7 @@ Public Class BuildDocDefaultStructure
 
             If SplitResult.Length > 1 Then
                 If Not (SplitResult(0) Is Nothing) Then
-                    SqlQuery = "select object_id from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
+                    SqlQuery = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                     ' Single quotes are doubled so the code stays one SQL string literal.
                     SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(0)), "'", "''") & "'"
                     TempRecList = SmSession.ObjectStore.NewSimpleQuery
@@ -252,7 +252,7 @@ Public Class BuildDocDefaultStructure
 
             If SplitResult.Length > 1 Then
                 If Not (SplitResult(0) Is Nothing) Then
-                    SqlQuery = "select object_id from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
+                    SqlQuery = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                     ' The last piece here, unlike index 0 in the group handler, because project
                     ' items put the code after the last comma; the path and the name may hold commas.
                     SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(UBound(SplitResult))), "'", "''") & "'"
