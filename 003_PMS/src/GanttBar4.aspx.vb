@@ -54,7 +54,7 @@ Partial Class GanttBar4
             Dim Height As Integer = 0
             Dim projectScheduleClassId As Short = 0
             Dim projectScheduleObjectId As Integer = 0
-            Dim NorBar As String
+            Dim NavBar As String
             Dim objProjectSchedule As ISmObject
 
             Dim objLicense As LC
@@ -72,7 +72,7 @@ Partial Class GanttBar4
 
             Width = CInt(Request.QueryString("Width"))
             Height = CInt(Request.QueryString("Height"))
-            NorBar = Request.QueryString("nb")
+            NavBar = Request.QueryString("nb")
 
             objProjectSchedule = SmSession.ObjectStore.RetrieveObject(projectScheduleClassId, projectScheduleObjectId)
 
@@ -171,7 +171,7 @@ Partial Class GanttBar4
 
             '''''localization gantt chart, Page_Load
             lblPageSubject.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLGANTTCHART", "Project Schedule Report")
-            lblPageNav.Text = HttpUtility.HtmlEncode(NorBar) & "&gt;" & lblPageSubject.Text
+            lblPageNav.Text = HttpUtility.HtmlEncode(NavBar) & "&gt;" & lblPageSubject.Text
 
 
             sb.Append("<tr><td width='100%' rowspan='2'>" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLWBS", "WBS") & "</td>")
