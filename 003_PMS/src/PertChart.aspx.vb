@@ -204,9 +204,9 @@ Public Class PertClass
 
                 If (MyConnector.Node.PosX = 0 And MyConnector.Node.PosY = 0) Then
                     If (i = 0) Then
-                        PreLogPosY = MyConnector.Node.SetPosition(CInt(Me.PosX + 1), PreLogPosY)
+                        PreLogPosY = MyConnector.Node.SetPosition(Me.PosX + 1, PreLogPosY)
                     Else
-                        PreLogPosY = MyConnector.Node.SetPosition(CInt(Me.PosX + 1), PreLogPosY + 1)
+                        PreLogPosY = MyConnector.Node.SetPosition(Me.PosX + 1, PreLogPosY + 1)
                     End If
                 End If
                 i = i + 1
