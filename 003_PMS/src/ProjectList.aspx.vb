@@ -35,8 +35,8 @@ Public Class ProjectList
             Dim memid As Integer
             Dim oLC As LC
             oLC = New LC
-            Dim oJuti As NlsUtility
-            oJuti = New NlsUtility
+            Dim oNlsUtil As NlsUtility
+            oNlsUtil = New NlsUtility
 
             SmSession = SessionUtility.SmSession
             'get license.
