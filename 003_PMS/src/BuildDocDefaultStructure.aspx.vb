@@ -108,12 +108,12 @@ Public Class BuildDocDefaultStructure
                 Dim NumberOfProjects As Integer
 
                 ' Groups are rows of the Projects table whose class is the folder class.
-                Dim ClassID As Integer = CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_FOLDER_CLASS")), ISmClass).ClassId ' Folder
+                Dim ClassID As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_FOLDER_CLASS")).ClassId ' Folder
                 TempRecList = SmSession.ObjectStore.NewSimpleQuery()
                 TempRecList.RunQueryMode = 1
 
                 Dim SelectQuery As String
-                SelectQuery = "select " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & ", " & PMSModule.GetRealName(SmSession, "PRJ_NAME") & " from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
+                SelectQuery = "select " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & ", " & PMSModule.GetRealName(SmSession, "PRJ_NAME") & " from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                 SelectQuery = SelectQuery & " where class_id = " & ClassID
                 ' Sorts by the second selected column, the project name.
                 SelectQuery = SelectQuery & " order by 2"
@@ -170,7 +170,7 @@ Public Class BuildDocDefaultStructure
 
             If SplitResult.Length > 1 Then
                 If Not (SplitResult(0) Is Nothing) Then
-                    SqlQuery = "select object_id from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
+                    SqlQuery = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                     ' Single quotes are doubled so the code stays one SQL string literal.
                     SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(0)), "'", "''") & "'"
                     TempRecList = SmSession.ObjectStore.NewSimpleQuery
@@ -241,7 +241,7 @@ Public Class BuildDocDefaultStructure
             Dim TempRecList As ISmSimpleQuery
             Dim SplitResult() As String
 
-            Dim ProjectLeafClassID As Integer = CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")), ISmClass).ClassId
+            Dim ProjectLeafClassID As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
 
             ' Guards against an empty project list, e.g. a group with no projects other than the
             ' target.
@@ -252,7 +252,7 @@ Public Class BuildDocDefaultStructure
 
             If SplitResult.Length > 1 Then
                 If Not (SplitResult(0) Is Nothing) Then
-                    SqlQuery = "select object_id from " & CType(SmSession, ISmSession).MetaInfo.SmClassByName("Projects").TableName
+                    SqlQuery = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                     ' The last piece here, unlike index 0 in the group handler, because project
                     ' items put the code after the last comma; the path and the name may hold commas.
                     SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(UBound(SplitResult))), "'", "''") & "'"

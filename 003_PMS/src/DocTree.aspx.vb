@@ -107,10 +107,10 @@ Public Class DocTree
                 DocNode.Id = CStr(DocObject.ObjectId) & "," & CStr(DocObject.classId)
                 ' Nodedata holds ID, revision, state and name in that order, joined by the same
                 ' separator. MakeTree must keep the same order and separator.
-                DocNode.Nodedata = CStr(DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"))) & "¤ý" & CStr(DocObject.Data.ValueAsString("REVISION")) & "¤ý" & nStateClass.Item(CType(DocObject.Data, ISmRecord).ValueAsInteger("STATE")).DisplayName & "¤ý" & DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
-                DocNode.Text = CStr(DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"))) + " " + DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
+                DocNode.Nodedata = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) & "¤ý" & DocObject.Data.ValueAsString("REVISION") & "¤ý" & nStateClass.Item(CType(DocObject.Data, ISmRecord).ValueAsInteger("STATE")).DisplayName & "¤ý" & DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
+                DocNode.Text = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) + " " + DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
                 ' Folders get separate open and closed images. Other documents get a single image.
-                If CStr(DocObject.Data.ValueAsString("CLASS_ID")) = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
+                If DocObject.Data.ValueAsString("CLASS_ID") = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
                     DocNode.ExpandedImageUrl = "images/treeimages/folder_open_16.gif"
                     DocNode.ImageUrl = "images/treeimages/folder_close_16.gif"
                 Else
@@ -127,9 +127,9 @@ Public Class DocTree
     ''' that have no children in the link table.
     ''' </summary>
     Protected Sub MakeTree(ByRef DocNode As Microsoft.Web.UI.WebControls.TreeNode)
-        Dim cid As String = DocNode.Id
-        Dim oid() As String = cid.Split(","c)
-        Dim nOid As Integer = CInt(oid(0))
+        Dim nodeId As String = DocNode.Id
+        Dim idParts() As String = nodeId.Split(","c)
+        Dim nOid As Integer = CInt(idParts(0))
         Dim rootTable As String = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_CLASS")).TableName
         Dim linkTable As String = SmSession.MetaInfo.SmClassByName("Documents Tree").TableName
         Dim stateTable As String = SmSession.MetaInfo.SmClassByName("State").TableName
@@ -137,7 +137,7 @@ Public Class DocTree
         Dim sql As String
         ' Both branches select the same aliased columns. The second branch writes the state outer
         ' join in the (+) form.
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             ' The OBJECT_ID, CLASS_ID and STATE aliases are read by name below. STATE carries the
             ' state's TDM_NAME.
             sql = "select a.object_id OBJECT_ID, a.class_id CLASS_ID, a." + PMSModule.GetRealName(SmSession, "DOC_ID") + ", a.REVISION, c.TDM_NAME AS STATE, a." + PMSModule.GetRealName(SmSession, "DOC_NAME") + " from "
@@ -145,7 +145,7 @@ Public Class DocTree
             ' The outer join keeps documents that have no matching state row.
             sql += " LEFT OUTER JOIN " & stateTable & " c ON a.STATE = c.OBJECT_ID "
             sql += " Where b.par_object_id = " & CStr(nOid)
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             sql = "select a.object_id OBJECT_ID, a.class_id CLASS_ID, a." + PMSModule.GetRealName(SmSession, "DOC_ID") + ", a.REVISION, c.TDM_NAME AS STATE, a." + PMSModule.GetRealName(SmSession, "DOC_NAME") + " from "
             sql += rootTable & " a, " & linkTable & " b, " & stateTable & " c "
             sql += " Where a.object_id = b.son_object_id And b.par_object_id = " & CStr(nOid)
@@ -158,8 +158,8 @@ Public Class DocTree
         For i As Integer = 0 To SimpleQuery.QueryResult.RecordCount - 1
             Dim ChildNode As New TreeNode()
             ChildNode.Text = SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"), i) + " " + SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"), i)
-            ChildNode.Id = CStr(SimpleQuery.QueryResult.ValueAsString("OBJECT_ID", i)) & "," & CStr(SimpleQuery.QueryResult.ValueAsString("CLASS_ID", i))
-            ChildNode.Nodedata = CStr(SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"), i)) & "¤ý" & CStr(SimpleQuery.QueryResult.ValueAsString("REVISION", i)) & "¤ý" & CStr(SimpleQuery.QueryResult.ValueAsString("STATE", i)) & "¤ý" & CStr(SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"), i))
+            ChildNode.Id = SimpleQuery.QueryResult.ValueAsString("OBJECT_ID", i) & "," & SimpleQuery.QueryResult.ValueAsString("CLASS_ID", i)
+            ChildNode.Nodedata = SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID"), i) & "¤ý" & SimpleQuery.QueryResult.ValueAsString("REVISION", i) & "¤ý" & SimpleQuery.QueryResult.ValueAsString("STATE", i) & "¤ý" & SimpleQuery.QueryResult.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"), i)
             If SimpleQuery.QueryResult.ValueAsInteger("CLASS_ID", i) = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
                 ChildNode.ImageUrl = "images/treeimages/folder_close_16.gif"
                 ChildNode.ExpandedImageUrl = "images/treeimages/folder_open_16.gif"

@@ -114,18 +114,18 @@ Public Class SubProject
 
     Private Sub ShowSubProjects()
         Dim strSelect As String = ""
-        Dim strTblDependent = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName("PMS Dependent Of").TableName
-        Dim strTblDocument = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
+        Dim strTblDependent = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").TableName
+        Dim strTblDocument = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
         Dim Qry As SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
         Dim drow As DataRow
         Dim TotalCount As Integer
 
-        If CType(SmSession.Database, SmApplic.ISmDatabase).DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
             strSelect = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "PMS_ID") & ", dp.CN_WEIGHT, d.CN_TERM, d.CN_COST, d." & GetRealName(SmSession, "PMS_NAME") & ", d.CN_PROGRESS "
             strSelect &= " FROM " & strTblDocument & " d , "
             strSelect &= strTblDependent & " dp "
             strSelect &= " WHERE "
-        ElseIf CType(SmSession.Database, SmApplic.ISmDatabase).DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtOracle Then
             strSelect = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "PMS_ID") & ", dp.CN_WEIGHT, d.CN_TERM, d.CN_COST, d." & GetRealName(SmSession, "PMS_NAME") & ", d.CN_PROGRESS"
             strSelect &= " FROM " & strTblDocument & " d, " & strTblDependent & " dp"
             strSelect &= " WHERE "
@@ -195,7 +195,7 @@ Public Class SubProject
             Dim Weight As Short
             Dim CurWeight As Short
             Dim currentweightList() As String
-            Dim classe, vcid As Object
+            Dim strTblDependent, vcid As Object
             Dim qrydeps As SmApplic.ISmSimpleQuery
             Dim qHist As String
 
@@ -227,9 +227,9 @@ Public Class SubProject
             'Linking documents
             TotUpdated = 0
 
-            classe = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName("PMS Dependent Of").TableName
-            vcid = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName("PMS Dependent Of").ClassId
-            Obj2ClassId = CType(SmSession.MetaInfo, SmApplic.ISmMetaInfo).SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId
+            strTblDependent = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").TableName
+            vcid = SmSession.MetaInfo.SmClassByName("PMS Dependent Of").ClassId
+            Obj2ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId
 
             qrydeps = SmSession.ObjectStore.NewSimpleQuery
             qrydeps.RunQueryMode = CType(1, SmApplic.RunQueryModeEnum)
@@ -240,7 +240,7 @@ Public Class SubProject
                     tmps = DocToLink(i).Split("|")
                     DocId = CInt(tmps(0))
                     Obj1ClassId = tmps(1)
-                    qHist = "SELECT CN_WEIGHT FROM " & classe
+                    qHist = "SELECT CN_WEIGHT FROM " & strTblDependent
                     qHist = qHist & " WHERE CLASS_ID = " & vcid
                     qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                     qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -265,13 +265,13 @@ Public Class SubProject
                         TotUpdated += 1
                         TotLinked += 1
 
-                        qHist = "UPDATE " & classe & " SET CN_WEIGHT = " & Weight
+                        qHist = "UPDATE " & strTblDependent & " SET CN_WEIGHT = " & Weight
                         qHist = qHist & " WHERE CLASS_ID = " & vcid
                         qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                         qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
 
-                        CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).ExecSQL3(qHist)
-                        CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).TransactionCommit()
+                        SmSession.DatabaseConnection.ExecSQL3(qHist)
+                        SmSession.DatabaseConnection.TransactionCommit()
 
                         TotChanged += 1
 
@@ -280,13 +280,13 @@ Public Class SubProject
 
                         If CurWeight <> Weight Then
 
-                            qHist = "UPDATE " & classe & " SET CN_WEIGHT = " & Weight
+                            qHist = "UPDATE " & strTblDependent & " SET CN_WEIGHT = " & Weight
                             qHist = qHist & " WHERE CLASS_ID = " & vcid
                             qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                             qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
 
-                            CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).ExecSQL3(qHist)
-                            CType(SmSession.DatabaseConnection, SmApplic.ISmDatabaseConnection).TransactionCommit()
+                            SmSession.DatabaseConnection.ExecSQL3(qHist)
+                            SmSession.DatabaseConnection.TransactionCommit()
 
                             TotChanged += 1
 
@@ -304,7 +304,7 @@ Public Class SubProject
                     DocId = CInt(tmps(0))
                     Obj1ClassId = tmps(1)
 
-                    qHist = "SELECT OBJECT_ID FROM " & classe
+                    qHist = "SELECT OBJECT_ID FROM " & strTblDependent
                     qHist = qHist & " WHERE CLASS_ID = " & vcid
                     qHist += " AND ((OBJECT_ID1 = " & DocId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                     qHist += " OR (OBJECT_ID2 = " & DocId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"

@@ -35,8 +35,8 @@ Public Class ProjectList
             Dim memid As Integer
             Dim oLC As LC
             oLC = New LC
-            Dim oJuti As NlsUtility
-            oJuti = New NlsUtility
+            Dim oNlsUtil As NlsUtility
+            oNlsUtil = New NlsUtility
 
             SmSession = SessionUtility.SmSession
             'get license.
@@ -81,12 +81,12 @@ Public Class ProjectList
             rs1 = SmSession.ObjectStore.NewSimpleQuery
 
 
-            Dim tabProject, tabPrjLeaf, tabPms, tabPrjUsrRel, TabUsrPrjRel As Object
+            Dim tabProject, tabPrjLeaf, tabPms, tabPmsPrjRel, TabUsrPrjRel As Object
             Dim reltype As ISmLookUpObjects
             tabProject = SmSession.MetaInfo.SmClassByName("Projects").TableName
             tabPrjLeaf = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).TableName
             tabPms = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_CLASS")).TableName
-            tabPrjUsrRel = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName
+            tabPmsPrjRel = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName
             TabUsrPrjRel = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
             reltype = SmSession.ObjectStore.GetLookUpList(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId)
 
@@ -94,8 +94,8 @@ Public Class ProjectList
                 sqlstr = "SELECT p.OBJECT_ID, p.CLASS_ID, p." + PMSModule.GetRealName(SmSession, "PRJ_NAME")
                 sqlstr = sqlstr + " FROM " + tabProject + " p, " + TabUsrPrjRel + " ul"
                 sqlstr = sqlstr + " WHERE ul.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PM)).id
-                sqlstr = sqlstr + " AND ((p.OBJECT_ID = ul.OBJECT_ID1 AND ul.OBJECT_ID2 = " + CStr(UsersId) + " AND ul.CLASS_ID2 = " & CShort(UsersClassId) & ")"
-                sqlstr = sqlstr + " OR (p.OBJECT_ID = ul.OBJECT_ID2 AND ul.OBJECT_ID1 = " + CStr(UsersId) + " AND ul.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                sqlstr = sqlstr + " AND ((p.OBJECT_ID = ul.OBJECT_ID1 AND ul.OBJECT_ID2 = " + CStr(UsersId) + " AND ul.CLASS_ID2 = " & UsersClassId & ")"
+                sqlstr = sqlstr + " OR (p.OBJECT_ID = ul.OBJECT_ID2 AND ul.OBJECT_ID1 = " + CStr(UsersId) + " AND ul.CLASS_ID1 = " & UsersClassId & "))"
             Else
                 sqlstr = "SELECT p.OBJECT_ID, p.CLASS_ID, p." + PMSModule.GetRealName(SmSession, "PRJ_NAME")
                 sqlstr = sqlstr + " FROM " + tabProject + " p, " + tabPrjLeaf + " pu"
@@ -115,13 +115,13 @@ Public Class ProjectList
                 If pmname <> "" Then
                     sqlstr = sqlstr + " AND PMUser.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PM)).id
                     sqlstr = sqlstr + " AND ((p.OBJECT_ID = PMUser.OBJECT_ID1 AND PMUser.OBJECT_ID2 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID2 = " & UsersClassId & ")"
-                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID1 = " & UsersClassId & "))"
                     sqlstr = sqlstr + " AND PMUSERS.LOGIN LIKE '%" + pmname.Replace("'", "''") + "%'"
                 End If
                 If plname <> "" Then
                     sqlstr = sqlstr + " AND PLUser.CN_LINK_TYPE = " & reltype.ItemByUniqueName(PMSModule.GetUserRole(UserRole.PL)).id
                     sqlstr = sqlstr + " AND ((p.OBJECT_ID = PLUser.OBJECT_ID1 AND PLUser.OBJECT_ID2 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID2 = " & UsersClassId & ")"
-                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID1 = " & CShort(UsersClassId) & "))"
+                    sqlstr = sqlstr + " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID1 = " & UsersClassId & "))"
 
                     sqlstr = sqlstr + " AND PLUSERS.LOGIN LIKE '%" + plname.Replace("'", "''") + "%'"
                 End If
@@ -155,7 +155,7 @@ Public Class ProjectList
                     tvProject.Nodes.Add(ParentNode)
 
                     sqlstr = "select b.OBJECT_ID, b.CLASS_ID, b." + PMSModule.GetRealName(SmSession, "PMS_NAME") + ", b.REVISION"
-                    sqlstr = sqlstr + " from " + tabPrjUsrRel + " a, " + tabPms + " b"
+                    sqlstr = sqlstr + " from " + tabPmsPrjRel + " a, " + tabPms + " b"
                     sqlstr = sqlstr + " where ((a.object_id2 = " & rs.QueryResult.ValueAsString("OBJECT_ID", i)
                     sqlstr = sqlstr + " and a.class_id1 = " & SmSession.MetaInfo.SmClassByName("Schedule").ClassId
                     sqlstr = sqlstr + " and a.object_id1 = b.object_id and a.class_id1 = b.class_id )"
