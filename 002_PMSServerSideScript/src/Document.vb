@@ -113,7 +113,7 @@ Module Document
             Dim FuncName As String
             oSq = SmSession.ObjectStore.NewSimpleQuery()
             oSq.RunQueryMode = SmApplic.RunQueryModeEnum.RQWait
-            If (SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.ssSQLServer) Then
+            If (SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtMSSQLServer) Then
 
 
                 ' On SQL Server the function name is qualified with the schema owner.
@@ -123,7 +123,7 @@ Module Document
                 ' zero-padded, so March 5 is sent as 3 and 5.
                 sql = sql & ", convert( datetime, '" & EndDate.Year & "-" & EndDate.Month & "-" & EndDate.Day & "', 120 )"
                 sql = sql & ", " & Duration & ") enddate from dual"
-            ElseIf (SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.ssOracle) Then
+            ElseIf (SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtOracle) Then
                 'GET_START_DATE( owner_id, owner_class_id, Attribute, end_date, Duration ) RETURN DATE;
                 sql = "SELECT GET_START_DATE( " & ObjectId
 

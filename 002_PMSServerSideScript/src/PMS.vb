@@ -132,7 +132,7 @@ Module PMS
 
             Dim str_sel As String
             Dim i As Integer
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 ' Apart from the string concatenation operator, the SQL Server and Oracle
                 ' queries are the same. Any change to one must be made to the other.
                 str_sel = "select a.cn_reluser_id, 'L' + b.login login ,b.cn_korean_name, b.first_name, b.last_name, b.user_title, b.user_division, b.cn_daily_rate, a.cn_prate, a.cn_delegate"
@@ -140,7 +140,7 @@ Module PMS
                 str_sel = str_sel & " where cn_task_id = " & CurTask.ObjectId
                 str_sel = str_sel + " and a.cn_reluser_id = b.object_id"
 
-            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                 str_sel = "select a.cn_reluser_id, 'L' || b.login login ,b.cn_korean_name, b.first_name, b.last_name, b.user_title, b.user_division, b.cn_daily_rate, a.cn_prate, a.cn_delegate"
                 str_sel = str_sel + " from pms_taskuser a, users b"
                 str_sel = str_sel & " where cn_task_id = " & CurTask.ObjectId
@@ -269,7 +269,7 @@ Module PMS
 
         Dim strSQL As String = Nothing
 
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             ' get_expand_pms fills pms_expand with the nodes under this object, keyed by user
             ' id and session name. This keeps concurrent sessions apart. Single quotes in the
             ' session name are doubled so they cannot end the string.
@@ -277,7 +277,7 @@ Module PMS
             strSQL += SmSession.UserMetaInfo.UserId & ","
             strSQL += "'" & Replace(SmSession.SessionName, "'", "''") & "'"
 
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             strSQL = "call get_expand_pms (" & FirstPar.GetRecord(0).Value("OBJECT_ID") & ","
             strSQL += SmSession.UserMetaInfo.UserId & ","
             strSQL += "'" & Replace(SmSession.SessionName, "'", "''") & "')"
@@ -363,11 +363,11 @@ Module PMS
         sq.RunQueryMode = Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
         'select linked records in such order: children, last children, root project; this needed to eliminate deletion errors (link check on delete etc.)
-        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
             str_sql = "exec get_expand_pms " & RootObject.ObjectId & ","
             str_sql = str_sql & SmSession.UserMetaInfo.UserId & ","
             str_sql = str_sql & "'" & Replace(SmSession.SessionName, "'", "''") & "'"
-        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
             str_sql = "call get_expand_pms (" & RootObject.ObjectId & ","
             str_sql = str_sql & SmSession.UserMetaInfo.UserId & ","
             str_sql = str_sql & "'" & Replace(SmSession.SessionName, "'", "''") & "')"
@@ -378,13 +378,13 @@ Module PMS
         ResID = SmSession.DatabaseConnection.ExecSQL3(str_sql)
         SmSession.DatabaseConnection.TransactionCommit()
 
-        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
             str_sql = "select son_object_id, son_class_id from pms_expand"
             str_sql = str_sql & " where current_id = " & SmSession.UserMetaInfo.UserId
             str_sql = str_sql & " and session_name = '" & Replace(SmSession.SessionName, "'", "''") & "'"
             ' Deepest level first, so children are deleted before their parents.
             str_sql = str_sql + " order by ilevel desc"
-        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
             str_sql = "select son_object_id, son_class_id from pms_expand"
             str_sql = str_sql & " where current_id = " & SmSession.UserMetaInfo.UserId
             str_sql = str_sql & " and session_name = '" & Replace(SmSession.SessionName, "'", "''") & "'"

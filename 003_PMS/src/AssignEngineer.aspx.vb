@@ -224,11 +224,11 @@ Public Class AssignEngineer
         UserTableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
 
         '    COLUMN : LOGIN, KOREAN NAME, USER TITLE, USER DIVISION, USER ROLE(FROM TAKUSER TABLE)
-        If SmSession.Database.DatabaseType() = SMApplic.SmoDatabaseTypeEnum.SM_DB_TYPE_SQL_SERVER Then
+        If SmSession.Database.DatabaseType() = SMApplic.DatabaseTypeEnum.dbtMSSQLServer Then
             '** 090504 **
             aSelectStr = "select b.object_id, 'L' + b.login as login,b.cn_korean_name, b.first_name, b.last_name, b.user_title, " & _
                     "b.user_division"
-        ElseIf SmSession.Database.DatabaseType() = SMApplic.SmoDatabaseTypeEnum.SM_DB_TYPE_ORACLE Then
+        ElseIf SmSession.Database.DatabaseType() = SMApplic.DatabaseTypeEnum.dbtOracle Then
             ' The 'L' prefix is removed again by Substring(1) when rows are read, so the select
             ' list and that call must change together.
             aSelectStr = "select b.object_id, 'L' || b.login as login,b.cn_korean_name, b.first_name, b.last_name, b.user_title, " & _
@@ -301,7 +301,7 @@ Public Class AssignEngineer
 
         '  1. Make Query String
         '     '-- 090504 --ORACLE, add the string type char 'L' before login
-        If SmSession.Database.DatabaseType() = SMApplic.SmoDatabaseTypeEnum.SM_DB_TYPE_SQL_SERVER Then
+        If SmSession.Database.DatabaseType() = SMApplic.DatabaseTypeEnum.dbtMSSQLServer Then
             ' Only users with a row in pms_taskuser for this task are listed. The 'L' prefix pairs
             ' with Substring(1) below.
             aSelectStr = "select a.cn_reluser_id, 'L' + b.login login ," & _
@@ -314,7 +314,7 @@ Public Class AssignEngineer
 
             aSelectStr = aSelectStr & " and a.cn_reluser_id = b.object_id"
 
-        ElseIf SmSession.Database.DatabaseType() = SMApplic.SmoDatabaseTypeEnum.SM_DB_TYPE_ORACLE Then
+        ElseIf SmSession.Database.DatabaseType() = SMApplic.DatabaseTypeEnum.dbtOracle Then
             aSelectStr = "select a.cn_reluser_id, 'L' || b.login login ," & _
                          "b.cn_korean_name, b.first_name, b.last_name, b.user_title," & _
                          " b.user_division, a.cn_prate, a.cn_delegate"

@@ -69,7 +69,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
         Dim WhrStr As String
         Dim QueryTaskID As Long
 
-        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseTypeEnum.SmDatabaseTypeORACLE Then
+        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
             'Respond Ver
             SQueryR = SmSession.ObjectStore.NewSimpleQuery()
             SQueryR.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.SmSelectAll
@@ -93,7 +93,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
             Else
                 Return True
             End If
-        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.SmDatabaseTypeEnum.SmDatabaseTypeMSSQL Then
+        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
 
             ' Defines the CNT column that is read after the cursor is appended.
             RecL.AddHeader("CNT", -1, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.SmInt)

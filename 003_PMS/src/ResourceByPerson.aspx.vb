@@ -105,10 +105,10 @@ Partial Public Class ResourceByPerson
 
         Dim StartDateToBound As String = Nothing
         Dim EndDateToBound As String = Nothing
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             StartDateToBound = "convert(datetime, '" & StartDateBound.ToString("yyyyMMdd") & "', 120)"
             EndDateToBound = "convert(datetime, '" & EndDateBound.ToString("yyyyMMdd") & "', 120)"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             StartDateToBound = "to_date('" & StartDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
             EndDateToBound = "to_date('" & EndDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
         End If
@@ -238,10 +238,10 @@ Partial Public Class ResourceByPerson
 
         Dim StartDateToBound As String = Nothing
         Dim EndDateToBound As String = Nothing
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             StartDateToBound = "convert(datetime, '" & StartDateBound.ToString("yyyyMMdd") & "', 120)"
             EndDateToBound = "convert(datetime, '" & EndDateBound.ToString("yyyyMMdd") & "', 120)"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             StartDateToBound = "to_date('" & StartDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
             EndDateToBound = "to_date('" & EndDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
         End If

@@ -124,12 +124,12 @@ Public Class RetrieveOutputs
 
         ' Both branches keep documents that have no state through an outer join. One uses ANSI
         ' join syntax and the other uses the (+) form.
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             sQuery = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & PMSModule.GetRealName(SmSession, "DOC_ID") & ", dp.CN_WEIGHT, d.REVISION, d." & PMSModule.GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE"
             sQuery += " FROM " & sDocClassTableName & " d LEFT OUTER JOIN " & sStateTableName & " s ON d.STATE = s.OBJECT_ID, "
             sQuery += sTaskLinkTableName & " dp"
             sQuery += " WHERE d.OBJECT_ID IS NOT NULL"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             sQuery = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & PMSModule.GetRealName(SmSession, "DOC_ID") & ", dp.CN_WEIGHT, d.REVISION, d." & PMSModule.GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE"
             sQuery += " FROM " & sDocClassTableName & " d, " & sStateTableName & " s, " & sTaskLinkTableName & " dp"
             sQuery += " WHERE d.STATE = s.OBJECT_ID(+)"

@@ -674,17 +674,17 @@ Public Class SetParticipants
         sqSchedule.Run()
         If sqSchedule.QueryResult.RecordCount > 0 Then
             For i As Integer = 0 To sqSchedule.QueryResult.RecordCount - 1
-                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.enumDatabaseType.smDbTypeMsSql2000 Then
+                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
                     stSql = "exec get_expand_pms " & sqSchedule.QueryResult.Value("OBJECT_ID", i) & ","
                     stSql = stSql & SmSession.UserMetaInfo.UserId & ","
                     stSql = stSql & "'" & SmSession.SessionName & "'"
-                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.enumDatabaseType.smDbTypeOracle Then
+                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
                     stSql = "call get_expand_pms (" & sqSchedule.QueryResult.Value("OBJECT_ID", i) & ","
                     stSql = stSql & SmSession.UserMetaInfo.UserId & ", '" & SmSession.SessionName & "')"
                 End If
                 lrc = SmSession.DatabaseConnection.ExecSQL3(stSql)
                 SmSession.DatabaseConnection.TransactionCommit()
-                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.enumDatabaseType.smDbTypeMsSql2000 Then
+                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
                     stSql = "update tn_pms set user_object_id = " & rObjectIdPL
                     stSql = stSql & " from (select son_object_id from pms_expand"
                     stSql = stSql & " where Session_name = '" & SmSession.SessionName & "'"
@@ -692,7 +692,7 @@ Public Class SetParticipants
                     stSql = stSql & " select " & sqSchedule.QueryResult.Value("OBJECT_ID", i) & " as son_object_id"
                     stSql = stSql & " ) x"
                     stSql = stSql & " where tn_pms.object_id = x.son_object_id"
-                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.enumDatabaseType.smDbTypeOracle Then
+                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
                     stSql = "update tn_pms set user_object_id = " & rObjectIdPL
                     stSql = stSql & " where object_id in (select son_object_id from pms_expand where Session_name = '" & SmSession.SessionName & "'"
                     stSql = stSql & " union all  select " & sqSchedule.QueryResult.Value("OBJECT_ID", i) & " as son_object_id from dual)"

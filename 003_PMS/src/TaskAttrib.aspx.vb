@@ -203,7 +203,7 @@ Public Class TaskAttrib
 
         'tree를 만든다
 
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             ' The type 4 branches use T-SQL syntax (exec, convert style 120, LEFT OUTER JOIN) and
             ' the type 2 branches use Oracle syntax (call, to_char, (+)). A change to one branch
             ' has to be mirrored in the other.
@@ -212,7 +212,7 @@ Public Class TaskAttrib
             ' Single quotes in the session name are doubled so it stays one string literal. For
             ' example, a'b is sent as 'a''b'.
             SQL = SQL & "'" & Replace(SmSession.SessionName, "'", "''") & "'"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             SQL = "call pms_tree_imp (" & SelectedTask.ObjectId & ","
             SQL = SQL & SmSession.UserMetaInfo.UserId & ","
             SQL = SQL & "'" & Replace(SmSession.SessionName, "'", "''") & "')"
@@ -224,7 +224,7 @@ Public Class TaskAttrib
         ret = SmSession.DatabaseConnection.ExecSQL3(SQL)
         SmSession.DatabaseConnection.TransactionCommit()
 
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             SQL = "select a.ilevel, b.class_id, b.object_id as object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             SQL = SQL & "c.class_id as son_class_id, c.object_id as son_object_id,"
             SQL = SQL & "c." & GetRealName(SmSession, "PMS_ID") & " as son_pms_id, c." & GetRealName(SmSession, "PMS_NAME") & " as son_pms_name,"
@@ -238,7 +238,7 @@ Public Class TaskAttrib
             ' therefore decides the chain, so another order would put nodes under the wrong
             ' parent.
             SQL = SQL & " order by a.ilevel desc"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             SQL = "select a.ilevel, b.class_id, b.object_id as object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             SQL = SQL & "c.class_id as son_class_id, c.object_id as son_object_id,"
             SQL = SQL & "c." & GetRealName(SmSession, "PMS_ID") & " as son_pms_id, c." & GetRealName(SmSession, "PMS_NAME") & " as son_pms_name,"
@@ -461,7 +461,7 @@ Public Class TaskAttrib
         Dim PrecedenceSearch As ISmSimpleQuery
         PrecedenceSearch = SmSession.ObjectStore.NewSimpleQuery
         PrecedenceSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qrmEqual
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
 
             SQL = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             ' Style 120 yields yyyy-mm-dd hh:mi:ss, and varchar(10) keeps only the date part. This
@@ -474,7 +474,7 @@ Public Class TaskAttrib
             SQL = SQL & "a.cn_relation"
             SQL = SQL & " from pms_prectask a, tn_pms b where a.cn_reltask_id = b.object_id"
             SQL = SQL & " and cn_task_id = " & SelectedTask.ObjectId
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             SQL = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             SQL = SQL & "to_char(b.cn_plan_start, 'yyyy-mm-dd') as cn_plan_start,"
             SQL = SQL & "to_char(b.cn_plan_end, 'yyyy-mm-dd') as cn_plan_end,"
@@ -657,7 +657,7 @@ Public Class TaskAttrib
         Dim DeliverablesSearch As ISmSimpleQuery
         DeliverablesSearch = SmSession.ObjectStore.NewSimpleQuery
         DeliverablesSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qrmEqual
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             SQL = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "DOC_ID") & ", dp.CN_WEIGHT, d.REVISION, d." & GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE"
             ' The outer join keeps documents that have no matching STATE row, so they still appear
             ' in the list.
@@ -668,7 +668,7 @@ Public Class TaskAttrib
             SQL = SQL & " WHERE d.OBJECT_ID IS NOT NULL"
 
 
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             SQL = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "DOC_ID") & ", dp.CN_WEIGHT, d.REVISION, d." & GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE"
             SQL += " FROM " + DocTable + " d, STATE s, " & DocRelTable & " dp"
             SQL = SQL & " WHERE d.STATE = s.OBJECT_ID(+)"

@@ -53,13 +53,13 @@ Public Class TaskInfo
                 Dim q As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
                 q.RunQueryMode = RunQueryModeEnum.RunQueryModeImmediateResult
                 ' Each database type needs its own call syntax for the same stored procedure.
-                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                     sSqlTree = "exec pms_tree_imp " & ISmObject.ObjectId & ","
                     sSqlTree &= SmSession.UserMetaInfo.UserId & ","
                     ' Single quotes are doubled so the session name stays inside the SQL string
                     ' literal.
                     sSqlTree &= "'" & Replace(SmSession.SessionName, "'", "''") & "'"
-                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                     sSqlTree = "call PMS_TREE_IMP (" & ISmObject.ObjectId & ","
                     sSqlTree &= SmSession.UserMetaInfo.UserId & ","
                     sSqlTree &= "'" & Replace(SmSession.SessionName, "'", "''") & "')"
@@ -68,7 +68,7 @@ Public Class TaskInfo
                 Dim iResult As Integer = SmSession.DatabaseConnection.ExecSQL3(sSqlTree)
                 ' Commits the refreshed hierarchy rows before the next query reads them.
                 SmSession.DatabaseConnection.TransactionCommit()
-                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                     sSqlTree = "select a.ilevel, b.class_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
                     sSqlTree &= "c.class_id as son_class_id,"
                     sSqlTree &= "c." & GetRealName(SmSession, "PMS_ID") & " as son_pms_id, c." & GetRealName(SmSession, "PMS_NAME") & " as son_pms_name,"
@@ -83,7 +83,7 @@ Public Class TaskInfo
                     ' Row 0's parent becomes the root, so rows must run from the project level
                     ' down to the task.
                     sSqlTree &= " order by a.ilevel desc"
-                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                     sSqlTree = "select a.ilevel, b.class_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
                     sSqlTree &= "c.class_id as son_class_id,"
                     sSqlTree &= "c." & GetRealName(SmSession, "PMS_ID") & " as son_pms_id, c." & GetRealName(SmSession, "PMS_NAME") & " as son_pms_name,"

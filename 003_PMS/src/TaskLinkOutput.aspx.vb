@@ -152,11 +152,11 @@ Public Class TaskLinkOutput
             ' Both database branches cap the result at 1000 rows, so a broad search shows only the
             ' first 1000 matches. The filters below start with " AND", so each branch must end
             ' inside a WHERE clause.
-            If SmSession.Database.DatabaseType = eSmDatabaseType.SmDatabaseTypeMSSQL Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 sSql = "SELECT TOP 1000 d.OBJECT_ID, d.CLASS_ID, d." & PMSModule.GetRealName(SmSession, "DOC_ID") & ", d.REVISION, d." & PMSModule.GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE" & _
                 " from " & sDocTableName & " d ,STATE s"
                 sSql = sSql & " where d.state = s.object_id "
-            ElseIf SmSession.Database.DatabaseType = eSmDatabaseType.SmDatabaseTypeOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                 sSql = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & PMSModule.GetRealName(SmSession, "DOC_ID") & ", d.REVISION, d." & PMSModule.GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE " & _
                     "from " & sDocTableName & " d ,STATE s"
                 ' Filters appended after this are ANDed into the same WHERE, so the 1000-row cap

@@ -154,7 +154,7 @@ Partial Public Class TaskLinkSubProject
 
             ' Each database type caps the result at 1000 rows in its own syntax: TOP on type 4 and
             ' rownum on type 2.
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 ObjStmt = "SELECT TOP 1000 d.OBJECT_ID, d.CLASS_ID, " & "d." & PMSModule.GetRealName(SmSession, "PMS_ID") & ", d.CN_TERM, d.CN_PROGRESS, d.CN_COST, " _
                                 & "d." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ", d.CN_PROGRESS"
 
@@ -163,7 +163,7 @@ Partial Public Class TaskLinkSubProject
                 ' The WHERE clause is always opened here, so every filter below can start with
                 ' AND.
                 ObjStmt += " WHERE d.CLASS_ID = " & ClassId & " AND d.OBJECT_ID IS NOT NULL"
-            ElseIf (SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle) Then
+            ElseIf (SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle) Then
                 ObjStmt = "SELECT d.OBJECT_ID, d.CLASS_ID, " & "d." & PMSModule.GetRealName(SmSession, "PMS_ID") & ", d.CN_TERM, d.CN_PROGRESS, d.CN_COST, " _
                                 & "d." & PMSModule.GetRealName(SmSession, "PMS_NAME") _
                                 & " FROM " & PMSDocTable & " d "

@@ -93,7 +93,7 @@ Public Class Tasks
             oSQ = SmSession.ObjectStore.NewSimpleQuery
             oSQ.RunQueryMode = RunQueryModeEnum.rqmClientServerQuery
 
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbSQLServer Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 strSQL = "select a.cn_task_id as son_task_id,"
                 strSQL = strSQL & "a.cn_prate as participant_rate,"
                 strSQL = strSQL & "b." & PMSModule.GetRealName(SmSession, "PMS_ID") & " as son_task_code,"
@@ -115,7 +115,7 @@ Public Class Tasks
                 strSQL = strSQL & " and b.cn_project_id = e.object_id"
                 strSQL = strSQL & " and b.cn_project_id = " & iProjectObjectId
                 strSQL = strSQL & " order by b.cn_wbs_code"
-            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                 strSQL = "select a.cn_task_id as son_task_id,"
                 strSQL = strSQL & "a.cn_prate as participant_rate,"
                 strSQL = strSQL & "b." & PMSModule.GetRealName(SmSession, "PMS_ID") & " as son_task_code,"

@@ -769,14 +769,14 @@ Public Class UserPortalInfo
             AsDate = AsDate.Replace("'", "''")
             AeDate = AeDate.Replace("'", "''")
             Select Case SmSession.Database.DatabaseType
-                Case DatabaseTypeEnum.ssSQLServer ' MS SQL Server
+                Case DatabaseTypeEnum.dbtMSSQLServer ' MS SQL Server
                     If AsDate = "" Then AsDate = "null" Else AsDate = "CONVERT(datetime, '" & AsDate & "', 120)"
                     If AeDate = "" Then AeDate = "null" Else AeDate = "CONVERT(datetime, '" & AeDate & "', 120)"
 
                     UpdateSQL = "UPDATE " & PMSTable & " SET CN_PROGRESS = " & newRatio & ", CN_RESULT_START = " & AsDate & ", CN_RESULT_END = " & AeDate
                     UpdateSQL = UpdateSQL & " WHERE OBJECT_ID = " & ObjectId & " AND CLASS_ID = " & ClassId
 
-                Case DatabaseTypeEnum.ssOracle ' Oracle
+                Case DatabaseTypeEnum.dbtOracle ' Oracle
                     If AsDate = "" Then AsDate = "null" Else AsDate = "to_date('" & AsDate & "')"
                     If AeDate = "" Then AeDate = "null" Else AeDate = "to_date('" & AeDate & "')"
 

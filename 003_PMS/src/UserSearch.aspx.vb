@@ -243,10 +243,10 @@ Public Class UserSearch
                         txtSearchName.Text = ""
 
                         'Get Division
-                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                             sSQL = "select distinct ( case len(rtrim(user_division)) when 0 then 'Others'"
                             sSQL = sSQL & " else user_division end) as user_division from users order by 1"
-                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                             sSQL = "select distinct (decode(length(user_division),1,'Others',user_division))"
                             sSQL = sSQL & " as user_division from users order by 1"
                         End If

@@ -208,10 +208,10 @@ Public Class UserSearchForResource
                         ' Only SQL Server and Oracle get a statement here. On SQL Server an empty
                         ' or all-space division is listed as 'Others'. On Oracle a one-character
                         ' division is listed as 'Others'.
-                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SD_SQL_SERVER Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                             sSql = "select distinct ( case len(rtrim(user_division)) when 0 then 'Others'"
                             sSql += " else user_division end) as user_division from users order by 1"
-                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SD_ORACLE Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
 
                             sSql = "select distinct (decode(length(user_division),1,'Others',user_division))"
                             sSql += " as user_division from users order by 1"

@@ -140,11 +140,11 @@ Public Class WBSClass
             ' The same procedure is called with exec or call depending on the database type. The
             ' count below reads the rows it leaves in pms_expand for this user and session, so it
             ' is committed first.
-            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssSQLServer Then
+            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
                 strSQL = "exec get_expand_pms " & target_drawing.ObjectId & ","
                 strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                 strSQL = strSQL & "'" + SmSession.SessionName + "'"
-            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssOracle Then
+            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
                 strSQL = "call get_expand_pms (" & target_drawing.ObjectId & ","
                 strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                 strSQL = strSQL & "'" + SmSession.SessionName + "')"
@@ -233,11 +233,11 @@ Public Class WBSClass
             ' ids. The new schedule is expanded first so its tasks can be found by code.
             If simpleQuery.QueryResult.RecordCount > 0 Then
 
-                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssSQLServer Then
+                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
                     strSQL = "exec get_expand_pms " & new_drawing.ObjectId & ","
                     strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                     strSQL = strSQL & "'" + SmSession.SessionName + "'"
-                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssOracle Then
+                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
                     strSQL = "call get_expand_pms (" & new_drawing.ObjectId & ","
                     strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                     strSQL = strSQL & "'" + SmSession.SessionName + "')"
@@ -436,11 +436,11 @@ Public Class WBSClass
                     sSmsql = " select DESCRIPTION from off_day where ("
                     ' The date text is yyyy-mm-dd hh:mi:ss, whatever the culture's: style 120 reads it on
                     ' SQL Server, and the format given to to_date on Oracle.
-                    If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssSQLServer Then
+                    If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
                         sSmsql += " off_day > ="
                         sSmsql = sSmsql & "( convert(datetime, '" & befSTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) "
                         sSmsql = sSmsql & " and ( off_day < = convert(datetime, '" & befETime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ))"
-                    ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssOracle Then
+                    ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
                         sSmsql = sSmsql & " off_day >= to_date('" & befSTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 'YYYY-MM-DD HH24:MI:SS') "
                         sSmsql = sSmsql & " and off_day <= to_date('" & befETime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 'YYYY-MM-DD HH24:MI:SS'))"
                     End If
@@ -460,9 +460,9 @@ Public Class WBSClass
                         smQueryOffDay2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
                         sSmsql = " select DESCRIPTION from off_day where ("
                         sSmsql += " off_day ="
-                        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssSQLServer Then
+                        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
                             sSmsql = sSmsql & "( convert(datetime, '" & newEndTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 120) ) )"
-                        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.ssOracle Then
+                        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
                             sSmsql = sSmsql & " to_date('" & newEndTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "', 'YYYY-MM-DD HH24:MI:SS'))"
                         End If
                         smQueryOffDay2.SelectStatement = sSmsql

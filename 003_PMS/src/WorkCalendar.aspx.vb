@@ -126,9 +126,9 @@ Public Class WorkCalendar
                                 sqlStmt = "update off_day set "
                                 sqlStmt = sqlStmt & "yes_no = " & offDay & ","
                                 sqlStmt = sqlStmt & " description = '" & Replace(Trim(offDesc), "'", "''") & "'"
-                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                                     sqlStmt = sqlStmt & " where convert(varchar(8), off_day.off_day, 112) = '" & offDate & "'"
-                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                                     sqlStmt = sqlStmt & " where off_day.off_day = to_date('" & offDate & "','YYYYMMDD')"
                                 End If
 
@@ -153,9 +153,9 @@ Public Class WorkCalendar
                                 ' Every row written by this page uses project_object_id 0.
                                 sqlStmt = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                                 sqlStmt = sqlStmt & "0 , "
-                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                                     sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                                     sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                                 End If
                                 sqlStmt = sqlStmt & offDay & ", "
@@ -185,9 +185,9 @@ Public Class WorkCalendar
                                 Dim sqlStmt As String
 
                                 sqlStmt = "delete from off_day "
-                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                                     sqlStmt = sqlStmt & " where convert(varchar(8), off_day.off_day, 112) = '" & offDate & "'"
-                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                                     sqlStmt = sqlStmt & " where TO_CHAR (off_day,'YYYYMMDD')  = '" & offDate & "'"
                                 End If
 
@@ -243,10 +243,10 @@ Public Class WorkCalendar
         Dim lDay As String = curDate.Month & "/" & DateTime.DaysInMonth(curDate.Year, curDate.Month) & "/" & curDate.Year
 
         Dim SqlStmt As String = "select off_day, yes_no, description from off_day"
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             SqlStmt = SqlStmt & " where off_day >= convert(datetime, '" & fDay & "', 120)"
             SqlStmt = SqlStmt & " and off_day <= convert(datetime, '" & lDay & "', 120)"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             SqlStmt = SqlStmt & " where off_day >= to_date('" & fDay & "', 'MM/DD/YYYY')"
             SqlStmt = SqlStmt & " and off_day <= to_date('" & lDay & "', 'MM/DD/YYYY')"
         End If
@@ -376,9 +376,9 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         sqlStmt = sqlStmt & "1, '" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
@@ -413,9 +413,9 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         If halfOffDay = 1 Then
@@ -451,9 +451,9 @@ Public Class WorkCalendar
             If Not SmSession.UserMetaInfo.UserAdmin Then Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             Dim sqlStmt As String
 
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 sqlStmt = "delete from off_day where left(convert(varchar, off_day, 112),6) = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
-            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                 sqlStmt = "delete from off_day where TO_CHAR (off_day,'YYYYMM') = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
             End If
             Select Case SmSession.DatabaseConnection.ExecSQL3(sqlStmt)
@@ -498,9 +498,9 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         sqlStmt = sqlStmt & "1, '" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
@@ -521,9 +521,9 @@ Public Class WorkCalendar
                         Dim sqlStmt As String = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         Dim rtnVal As Integer
                         sqlStmt = sqlStmt & " 0, "
-                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.ssSQLServer Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                             sqlStmt = sqlStmt & "convert(datetime, '" & offDate & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.ssOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
                             sqlStmt = sqlStmt & "to_date('" & offDate & "', 'YYYYMMDD'), "
                         End If
                         sqlStmt = sqlStmt & halfOffDay & ", "

@@ -6,33 +6,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     ''' <summary>The database type: Oracle is 2, SQL Server 4. The stand-in reports Oracle.</summary>
     Public Enum DatabaseTypeEnum
         dbtOracle = 2
-        ssOracle = 2
-        dbOracle = 2
-        SD_ORACLE = 2
         dbtMSSQLServer = 4
-        ssSQLServer = 4
-        dbSQLServer = 4
-        SD_SQL_SERVER = 4
-    End Enum
-
-    Public Enum SmDatabaseTypeEnum
-        SmDatabaseTypeORACLE = 2
-        SmDatabaseTypeMSSQL = 4
-    End Enum
-
-    Public Enum SmoDatabaseTypeEnum
-        SM_DB_TYPE_ORACLE = 2
-        SM_DB_TYPE_SQL_SERVER = 4
-    End Enum
-
-    Public Enum enumDatabaseType
-        smDbTypeOracle = 2
-        smDbTypeMsSql2000 = 4
-    End Enum
-
-    Public Enum eSmDatabaseType
-        SmDatabaseTypeOracle = 2
-        SmDatabaseTypeMSSQL = 4
     End Enum
 
     ''' <summary>What ExecSQL3 returns: 0 done, 1 duplicate record, 2 record not found, 3 invalid reference, 4 cancelled (5: any other failure).</summary>
