@@ -285,7 +285,7 @@ Module PMS
 
         ' Each statement commits on its own. The returned code reflects the last statement
         ' that ran.
-        If SmSession.DatabaseConnection.ExecSQL3(strSQL) = DatabaseOperationResultEnum.dbaDone Then
+        If SmSession.DatabaseConnection.ExecSQL3(strSQL) = DatabaseOperationResultEnum.Success Then
             After_Update_Schedule = ErrorCodeEnum.ssOK
             SmSession.DatabaseConnection.TransactionCommit()
         Else
@@ -300,7 +300,7 @@ Module PMS
             strSQL = strSQL + " (select son_object_id from pms_expand"
             strSQL = strSQL & " where current_id = " & SmSession.UserMetaInfo.UserId
             strSQL = strSQL & " and session_name = '" & Replace(SmSession.SessionName, "'", "''") & "')"
-            If SmSession.DatabaseConnection.ExecSQL3(strSQL) = DatabaseOperationResultEnum.dbaDone Then
+            If SmSession.DatabaseConnection.ExecSQL3(strSQL) = DatabaseOperationResultEnum.Success Then
                 After_Update_Schedule = ErrorCodeEnum.ssOK
                 SmSession.DatabaseConnection.TransactionCommit()
             Else
@@ -315,7 +315,7 @@ Module PMS
             strSQL = strSQL + " (select son_object_id from pms_expand"
             strSQL = strSQL & " where current_id = " & SmSession.UserMetaInfo.UserId
             strSQL = strSQL & " and session_name = '" & Replace(SmSession.SessionName, "'", "''") & "')"
-            If SmSession.DatabaseConnection.ExecSQL3(strSQL) = DatabaseOperationResultEnum.dbaDone Then
+            If SmSession.DatabaseConnection.ExecSQL3(strSQL) = DatabaseOperationResultEnum.Success Then
                 After_Update_Schedule = ErrorCodeEnum.ssOK
                 SmSession.DatabaseConnection.TransactionCommit()
             Else
@@ -409,12 +409,12 @@ Module PMS
                 ' are removed before the object, so no link rows point at a deleted task.
                 If SonClassId = taskClassId Then
                     str_sql = "delete from pms_taskuser where cn_task_id = " & obj_id
-                    If SmSession.DatabaseConnection.ExecSQL3(str_sql) = DatabaseOperationResultEnum.dbaDone Then
+                    If SmSession.DatabaseConnection.ExecSQL3(str_sql) = DatabaseOperationResultEnum.Success Then
                         SmSession.DatabaseConnection.TransactionCommit()
                     End If
 
                     str_sql = "delete from pms_prectask where cn_task_id = " & obj_id & " or cn_reltask_id = " & obj_id
-                    If SmSession.DatabaseConnection.ExecSQL3(str_sql) = DatabaseOperationResultEnum.dbaDone Then
+                    If SmSession.DatabaseConnection.ExecSQL3(str_sql) = DatabaseOperationResultEnum.Success Then
                         SmSession.DatabaseConnection.TransactionCommit()
                     End If
                 End If

@@ -475,7 +475,7 @@ Public Class AssignEngineer
                         sSqlStatement = sSqlStatement & arrRatio(i) & ","
                         sSqlStatement = sSqlStatement & "'" & sDelegate & "')"
 
-                        If SmSession.DatabaseConnection.ExecSQL3(sSqlStatement) = SMApplic.DatabaseOperationResultEnum.SM_DB_OPR_OK Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sSqlStatement) = SMApplic.DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             ' Counting Executed Result Count
                             iExecResultCount += 1
@@ -489,7 +489,7 @@ Public Class AssignEngineer
                         sSqlStatement = sSqlStatement & " where cn_task_id = " & SmObject.ObjectId
                         sSqlStatement = sSqlStatement & " and cn_reluser_id = " & arrObjectId(i)
 
-                        If SmSession.DatabaseConnection.ExecSQL3(sSqlStatement) = SMApplic.DatabaseOperationResultEnum.SM_DB_OPR_OK Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sSqlStatement) = SMApplic.DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             iExecResultCount += 1
                         End If
@@ -514,7 +514,7 @@ Public Class AssignEngineer
                     If bFound = False Then
                         sSqlStatement = "delete from pms_taskuser where cn_task_id = " & SmObject.ObjectId
                         sSqlStatement = sSqlStatement & " and cn_reluser_id = " & CStr(Me.dtOperators.Rows(k).Item("RelUserId"))
-                        If SmSession.DatabaseConnection.ExecSQL3(sSqlStatement) = SMApplic.DatabaseOperationResultEnum.SM_DB_OPR_OK Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sSqlStatement) = SMApplic.DatabaseOperationResultEnum.Success Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             iExecResultCount += 1
                         End If

@@ -190,7 +190,7 @@ Public Class DelParticipant
                     sSQL &= " and cn_reluser_id = " & CStr(SelectedUser.ObjectId)
                     ' Each row is committed on its own. If a later step fails, the rows already
                     ' committed stay deleted.
-                    If SmSession.DatabaseConnection.ExecSQL3(sSQL) = DatabaseOperationResultEnum.smDatabaseOperationOK Then
+                    If SmSession.DatabaseConnection.ExecSQL3(sSQL) = DatabaseOperationResultEnum.Success Then
                         SmSession.DatabaseConnection.TransactionCommit()
                     End If
                 Next

@@ -103,11 +103,11 @@ Friend Module CommonModule2
         Dim Flag As Boolean
 
         SQLStatement = "delete from pms_expand where session_name = '" & SmSession.SessionName & "'"
-        Flag = (SmSession.DatabaseConnection.ExecSQL3(SQLStatement) = DatabaseOperationResultEnum.orSuccess)
+        Flag = (SmSession.DatabaseConnection.ExecSQL3(SQLStatement) = DatabaseOperationResultEnum.Success)
         If Flag Then SmSession.DatabaseConnection.TransactionCommit()
 
         SQLStatement = "delete from tn_pms_imp where session_name = '" & SmSession.SessionName & "'"
-        Flag = (SmSession.DatabaseConnection.ExecSQL3(SQLStatement) = DatabaseOperationResultEnum.orSuccess)
+        Flag = (SmSession.DatabaseConnection.ExecSQL3(SQLStatement) = DatabaseOperationResultEnum.Success)
         If Flag Then SmSession.DatabaseConnection.TransactionCommit()
     End Sub
 

@@ -11,10 +11,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     ''' <summary>What ExecSQL3 returns: 0 done, 1 duplicate record, 2 record not found, 3 invalid reference, 4 cancelled (5: any other failure).</summary>
     Public Enum DatabaseOperationResultEnum
-        orSuccess = 0
-        dbaDone = 0
-        SM_DB_OPR_OK = 0
-        smDatabaseOperationOK = 0
         Success = 0
         DuplicateRecord = 1
         RecordNotFound = 2

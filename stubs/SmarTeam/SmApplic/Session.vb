@@ -155,7 +155,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             If String.IsNullOrEmpty(sql) Then Return CType(5, DatabaseOperationResultEnum)
             Try
                 Session.Db.Exec(sql)
-                Return DatabaseOperationResultEnum.orSuccess
+                Return DatabaseOperationResultEnum.Success
             Catch ex As Npgsql.PostgresException
                 Trace.WriteLine("ExecSQL3: " & ex.Message & " in: " & sql)
                 Select Case ex.SqlState
