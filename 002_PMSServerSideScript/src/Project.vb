@@ -20,7 +20,7 @@ Module Project
 
         ' Cloned so these settings do not change the session's default behavior.
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = ConfirmOperationEnum.coNever
+        Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         Behavior.CheckAuthorization = False
         ' Scripts are off, so saving the schedule does not run hooks in turn. Authorization checks
         ' and confirmations are skipped as well.

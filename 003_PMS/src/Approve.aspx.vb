@@ -103,7 +103,7 @@ Public Class Approve
                     query = SmSession.ObjectStore.NewQueryDefinition
                     query = Nothing
                     Dim behavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-                    behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.Disabled
+                    behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
                     behavior.InvokeScripts = False
 
                     TEXTAREA1.Value = SmarTeam.Std.Foundation.NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "WFAPPROK.TEXTAREA1", "Informed these projects' schedule is approved" & ControlChars.CrLf & "It's ready to input actual results." & ControlChars.CrLf)

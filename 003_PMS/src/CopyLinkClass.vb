@@ -27,7 +27,7 @@ Public Class CopyLinkClass
             ' Works on a clone so the session's default behavior stays unchanged. The link and
             ' update calls below then run without confirmations, authorization checks or scripts.
             b = SmSession.ObjectStore.DefaultBehavior.Clone
-            b.ConfirmOperations = ConfirmOperationEnum.coNone
+            b.ConfirmOperations = ConfirmOperationEnum.AnswerNo
             b.CheckAuthorization = False
             b.InvokeScripts = False
 

@@ -87,7 +87,7 @@ Public Class DOCClass
         ' scripts are turned off for every insert and link made here, so no prompts appear during
         ' the request.
         mBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        mBehavior.ConfirmOperations = ConfirmOperationEnum.smNoConfirmations
+        mBehavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         mBehavior.InvokeScripts = False
 
         SQ = SmSession.ObjectStore.NewSimpleQuery
@@ -344,7 +344,7 @@ Public Class DOCClass
         ReportRecord.ValueAsSmallInt("CHECKININ_MODE") = 1
 
         mBehaviorDocChild = SmSession.ObjectStore.DefaultBehavior.Clone
-        mBehaviorDocChild.ConfirmOperations = ConfirmOperationEnum.smNoConfirmations
+        mBehaviorDocChild.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         mBehaviorDocChild.InvokeScripts = False
 
         SQ = SmSession.ObjectStore.NewSimpleQuery

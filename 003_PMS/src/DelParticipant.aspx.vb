@@ -155,7 +155,7 @@ Public Class DelParticipant
 
             bh = SmSession.ObjectStore.DefaultBehavior.Clone
             bh.CheckAuthorization = False
-            bh.ConfirmOperations = ConfirmOperationEnum.smNoConfirmation
+            bh.ConfirmOperations = ConfirmOperationEnum.AnswerNo
             bh.InvokeScripts = False
 
             iClassID = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId

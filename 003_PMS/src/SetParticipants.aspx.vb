@@ -530,7 +530,7 @@ Public Class SetParticipants
             behFlag = SmSession.ObjectStore.DefaultBehavior.Clone
             behFlag.CheckAuthorization = True
 
-            behFlag.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.ocoNone
+            behFlag.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
             behFlag.InvokeScripts = False
 
             Dim UpdatedCount As Integer

@@ -35,7 +35,7 @@ Public Class WBSClass
         ' The clone leaves the session default untouched, while the copy runs without prompts,
         ' authorization checks or scripts.
         smBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        smBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cfoNO
+        smBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
         smBehavior.CheckLinksOnDelete = SmarTeam.Std.Interop.SmarTeam.SmApplic.CheckLinksOnDeleteEnum.cldNO
         smBehavior.CheckAuthorization = False
         smBehavior.InvokeScripts = False
@@ -351,7 +351,7 @@ Public Class WBSClass
         linkCls = 0
 
         smBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        smBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cfoNO
+        smBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
         smBehavior.CheckLinksOnDelete = SmarTeam.Std.Interop.SmarTeam.SmApplic.CheckLinksOnDeleteEnum.cldNO
         smBehavior.CheckAuthorization = False
         smBehavior.InvokeScripts = False

@@ -170,7 +170,7 @@ Public Class WBSOrderChange
         Try
             Dim mySmBehavior As ISmBehavior
             mySmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-            mySmBehavior.ConfirmOperations = ConfirmOperationEnum.smConfirmNever
+            mySmBehavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
             mySmBehavior.InvokeScripts = False
 
             Dim Ids() As String = Request.Form("ClassIds").Split(","c)
@@ -219,7 +219,7 @@ Public Class WBSOrderChange
     Private Sub RegenerateWbsCode(ByVal SmObj As SmApplic.ISmObject)
         Dim mySmBehavior As ISmBehavior
         mySmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        mySmBehavior.ConfirmOperations = ConfirmOperationEnum.smConfirmNever
+        mySmBehavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         mySmBehavior.InvokeScripts = False
 
         Dim sCode2 As String

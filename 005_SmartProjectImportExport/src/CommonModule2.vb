@@ -134,7 +134,7 @@ Friend Module CommonModule2
         Query.SelectMode = SelectModeEnum.stQueryOnData
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
-        Behavior.ConfirmOperations = ConfirmOperationEnum.coNoConfirm
+        Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         Behavior.CheckAuthorization = False
         Behavior.InvokeScripts = False
 
@@ -471,7 +471,7 @@ ExitLabel:
         Dim TotalWeight As Double
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
-        Behavior.ConfirmOperations = ConfirmOperationEnum.coNoConfirm
+        Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         Behavior.CheckAuthorization = False
         Behavior.InvokeScripts = False
 
@@ -593,7 +593,7 @@ ExitLabel:
         Dim i As Integer
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
-        Behavior.ConfirmOperations = ConfirmOperationEnum.coNoConfirm
+        Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         Behavior.CheckAuthorization = False
         Behavior.InvokeScripts = False
 

@@ -98,7 +98,7 @@ ExcelReady:
             ' A clone is changed so the session's DefaultBehavior keeps its own settings. Inserts
             ' made with it run without confirmation dialogs or scripts, within the user's rights.
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-            Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
+            Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
             Behavior.CheckAuthorization = True
             Behavior.InvokeScripts = False
 
@@ -219,7 +219,7 @@ ErrCatch:
             mp.FileOpen(MyDialogBox.FileName)
             MSPjt = mp.ActiveProject
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-            Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
+            Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
             Behavior.CheckAuthorization = True
             Behavior.InvokeScripts = False
 

@@ -119,7 +119,7 @@ Module ThreadClass
 
             ' The cloned behaviour turns off confirmations and scripts for these writes only, which
             ' stay within the user's rights. The session's default behaviour is left as it was.
-            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
+            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
             SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
@@ -207,7 +207,7 @@ Module ThreadClass
             ' The behaviour is cloned so the unattended inserts change no session-wide setting.
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
-            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
+            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
             SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
@@ -584,7 +584,7 @@ Module ThreadClass
 
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
-            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
+            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
             SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 
@@ -720,7 +720,7 @@ Module ThreadClass
 
             SmBehavior = Me.SmSession.ObjectStore.DefaultBehavior.Clone
 
-            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmAllOff
+            SmBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.AnswerNo
             SmBehavior.CheckAuthorization = True
             SmBehavior.InvokeScripts = False
 

@@ -94,7 +94,7 @@ Friend Module Schedules
     ''' <summary>The project and its schedule that an import fills, made as the import buttons make them: {project, schedule}.</summary>
     Friend Function NewSchedule(ByVal Name As String, ByRef Sequence As ISmSequence) As ISmObject()
         Dim Behavior As ISmBehavior = Session.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = ConfirmOperationEnum.smConfirmOperationsNone
+        Behavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
         Behavior.CheckAuthorization = True
         Behavior.InvokeScripts = False
         Dim Project As ISmObject = Session.ObjectStore.NewObject(Session.MetaInfo.SmClassByName(CommonModule2.GetRealName(Session, "PRJ_LEAF_CLASS")).ClassId)

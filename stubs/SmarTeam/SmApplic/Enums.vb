@@ -23,18 +23,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         ConfirmAll = 0
         Yes = 1
         AnswerNo = 2
-        coNever = 2
-        coNoConfirm = 2
-        coConfirmAllOff = 2
-        smConfirmOperationsNone = 2
         SM_CONFIRM_NO = 2
-        coNone = 2
-        smNoConfirmations = 2
-        smNoConfirmation = 2
-        cfoNO = 2
-        Disabled = 2
-        ocoNone = 2
-        smConfirmNever = 2
     End Enum
 
     Public Enum CheckLinksOnDeleteEnum
