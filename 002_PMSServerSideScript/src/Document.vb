@@ -112,7 +112,7 @@ Module Document
             Dim oSq As SmApplic.ISmSimpleQuery
             Dim FuncName As String
             oSq = SmSession.ObjectStore.NewSimpleQuery()
-            oSq.RunQueryMode = SmApplic.RunQueryModeEnum.RQWait
+            oSq.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
             If (SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.dbtMSSQLServer) Then
 
 

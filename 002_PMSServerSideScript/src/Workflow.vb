@@ -62,7 +62,7 @@ Module Workflow
                             qq = qq & " ((DOC.OBJECT_ID = PC.OBJECT_ID1 AND PC.OBJECT_ID2 = " & (prsDoc.ObjectId) & " AND PC.CLASS_ID1 = DOC.CLASS_ID ) OR "
                             qq = qq & " (DOC.OBJECT_ID = PC.OBJECT_ID2 AND PC.OBJECT_ID1 = " & (prsDoc.ObjectId) & " AND PC.CLASS_ID2 = DOC.CLASS_ID ))"
                             q.SelectStatement = qq
-                            q.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.RQM_REPORT
+                            q.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                             q.Run()
                             Dim partp As Double = 0
                             ' partp is assigned only when the document belongs to some flow

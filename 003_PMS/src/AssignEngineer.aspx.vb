@@ -220,7 +220,7 @@ Public Class AssignEngineer
         iUsr_Prj_Rel_Id = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).ClassId
 
         objReleaseQuery = SmSession.ObjectStore.NewSimpleQuery
-        objReleaseQuery.RunQueryMode = SMApplic.RunQueryModeEnum.SM_RUN_QUERY_MODE_SELECT_STATEMENT
+        objReleaseQuery.RunQueryMode = SMApplic.RunQueryModeEnum.QueryDatabase
         UserTableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
 
         '    COLUMN : LOGIN, KOREAN NAME, USER TITLE, USER DIVISION, USER ROLE(FROM TAKUSER TABLE)
@@ -297,7 +297,7 @@ Public Class AssignEngineer
         Dim drNew As DataRow
 
         objReleaseQuery = SmSession.ObjectStore.NewSimpleQuery
-        objReleaseQuery.RunQueryMode = SMApplic.RunQueryModeEnum.SM_RUN_QUERY_MODE_SELECT_STATEMENT
+        objReleaseQuery.RunQueryMode = SMApplic.RunQueryModeEnum.QueryDatabase
 
         '  1. Make Query String
         '     '-- 090504 --ORACLE, add the string type char 'L' before login

@@ -110,7 +110,7 @@ Public Class BuildDocDefaultStructure
                 ' Groups are rows of the Projects table whose class is the folder class.
                 Dim ClassID As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_FOLDER_CLASS")).ClassId ' Folder
                 TempRecList = SmSession.ObjectStore.NewSimpleQuery()
-                TempRecList.RunQueryMode = 1
+                TempRecList.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
                 Dim SelectQuery As String
                 SelectQuery = "select " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & ", " & PMSModule.GetRealName(SmSession, "PRJ_NAME") & " from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
@@ -174,7 +174,7 @@ Public Class BuildDocDefaultStructure
                     ' Single quotes are doubled so the code stays one SQL string literal.
                     SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(0)), "'", "''") & "'"
                     TempRecList = SmSession.ObjectStore.NewSimpleQuery
-                    TempRecList.RunQueryMode = 1
+                    TempRecList.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     TempRecList.SelectStatement = SqlQuery
                     TempRecList.Run()
                     cboSourceProject.Items.Clear()
@@ -257,7 +257,7 @@ Public Class BuildDocDefaultStructure
                     ' items put the code after the last comma; the path and the name may hold commas.
                     SqlQuery = SqlQuery & " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(SplitResult(UBound(SplitResult))), "'", "''") & "'"
                     TempRecList = SmSession.ObjectStore.NewSimpleQuery
-                    TempRecList.RunQueryMode = 1
+                    TempRecList.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     TempRecList.SelectStatement = SqlQuery
                     TempRecList.Run()
 

@@ -79,7 +79,7 @@ Public Class DelParticipant
             nParticipantClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
             Dim aSimpleQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
             aSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            aSimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smRunQueryReadOnly
+            aSimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             Dim sSQLClause As String
             sSQLClause = "select a.cn_task_id as son_task_id,"
@@ -161,7 +161,7 @@ Public Class DelParticipant
             iClassID = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
             Dim aSimpleQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
             aSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            aSimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smRunQueryReadOnly
+            aSimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             Dim sSQLClause As String
             sSQLClause = "select a.cn_task_id as OBJECT_ID"

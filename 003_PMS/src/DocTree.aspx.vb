@@ -152,7 +152,7 @@ Public Class DocTree
             sql += " And a.STATE = c.OBJECT_ID(+)"
         End If
         SimpleQuery.SelectStatement = sql
-        SimpleQuery.RunQueryMode = CType(1, RunQueryModeEnum)
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
         SimpleQuery.Run()
 
         For i As Integer = 0 To SimpleQuery.QueryResult.RecordCount - 1

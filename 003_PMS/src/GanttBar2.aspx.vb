@@ -416,7 +416,7 @@ Public Class GanttBar2
         sql = sql & " WHERE  b.OBJECT_ID = a.SON_OBJECT_ID And PAR_OBJECT_ID = " & ProjectSchedule.ObjectId
         sql = sql & " ORDER BY b.CN_WBS_CODE"
         sq.SelectStatement = sql
-        sq.RunQueryMode = CType(1, RunQueryModeEnum)
+        sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
         sq.Run()
 
         'Get children object list
@@ -454,7 +454,7 @@ Public Class GanttBar2
         'Begin of charger column
         'Display login names of users in charger column of WBS table.
         sq.SelectStatement = "Select u.login from users u, pms_taskuser tu where TU.CN_RELUSER_ID = U.OBJECT_ID AND TU.CN_TASK_ID=" & ProjectSchedule.ObjectId
-        sq.RunQueryMode = CType(1, RunQueryModeEnum)
+        sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
         sq.Run()
         sb.Append("<td width='60' nowrap rowspan='2' style='BORDER-TOP:medium none;'>")
         Dim j As Integer

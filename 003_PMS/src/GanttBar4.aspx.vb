@@ -310,7 +310,7 @@ Partial Class GanttBar4
             sqlchild = sqlchild & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).TableName & " itask where pms.object_id = itask.object_id(+)"
             sqlchild = sqlchild & " order by pms.cn_wbs_code"
         End If
-        qryChild.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.CS_DBMS_QUERY
+        qryChild.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
         qryChild.SelectStatement = sqlchild
         qryChild.Run()
         If qryChild.QueryResult.RecordCount < 1 Then

@@ -37,7 +37,7 @@ Module MyPMSModule
         ' The caller's query is replaced here, so each recursion level runs its own query. A
         ' nested call therefore cannot overwrite the results this level is still looping over.
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.QRY_QUERY_OBJECTS_NO_COUNT
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
         strSql = "select P.CLASS_ID, P.OBJECT_ID, P.CN_PLAN_START, P.CN_PLAN_END, PT.CN_RELATION "
         strSql &= " from PMS_PRECTASK PT, TN_PMS P "
         ' This selects successors, the tasks whose related task is the changed task.
@@ -168,7 +168,7 @@ Module MyPMSModule
         Dim iRecordCount As Object
         Dim dParentStartDate As Date
         Dim ItemRelation As String
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.QRY_QUERY_OBJECTS_NO_COUNT
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
         sSql = "select P.CN_WBS_CODE, P.CN_PLAN_START, P.CN_PLAN_END, PT.CN_RELATION from PMS_PRECTASK PT, TN_PMS P WHERE P.OBJECT_ID = PT.CN_RELTASK_ID "
         sSql = sSql & " AND CN_TASK_ID = '" & SmObject.ObjectId & "'"
         SimpleQuery.SelectStatement = sSql

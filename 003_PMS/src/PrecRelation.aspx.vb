@@ -73,7 +73,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
             'Respond Ver
             SQueryR = SmSession.ObjectStore.NewSimpleQuery()
             SQueryR.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.SmSelectAll
-            SQueryR.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmReadAll
+            SQueryR.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             ' Walks PMS_PRECTASK from RelTaskID along CN_RELTASK_ID. For example, with rows (5,7)
             ' and (7,9), RelTaskID 5 and orgTaskID 9, row (7,9) matches and the result is False.

@@ -114,7 +114,7 @@ Public Class ProjectBasicInfo
                 SQL = SQL + "WHERE p.CLASS_ID = " + CStr(cid) + " AND p.OBJECT_ID = " + CStr(oid) + " AND p.OBJECT_ID = pu.OBJECT_ID(+)"
             End If
             SimpleQuery.SelectStatement = SQL
-            SimpleQuery.RunQueryMode = CType(1, RunQueryModeEnum)
+            SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
             SimpleQuery.Run()
             ' Only the first row is used. With no match, the fields stay empty.
             If SimpleQuery.QueryResult.RecordCount > 0 Then

@@ -107,7 +107,7 @@ Public Class ProjectCopy
                 Dim classId As Int32 = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_FOLDER_CLASS")).ClassId
                 Dim sssProjects As ISmSimpleQuery
                 sssProjects = SmSession.ObjectStore.NewSimpleQuery
-                sssProjects.RunQueryMode = RunQueryModeEnum.Residents
+                sssProjects.RunQueryMode = RunQueryModeEnum.QueryDatabase
                 Dim statement As String
                 ' Only project group folders are selected. "order by 2" sorts them by name.
                 statement = "select " + PMSModule.GetRealName(SmSession, "PRJ_CODE") + ", " + PMSModule.GetRealName(SmSession, "PRJ_NAME") + " from " + SmSession.MetaInfo.SmClassByName("Projects").TableName
@@ -159,7 +159,7 @@ Public Class ProjectCopy
                     Dim bstrCondition As String = "select object_id from " + SmSession.MetaInfo.SmClassByName("Projects").TableName + " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(SourceProjArray(0)).Replace("'", "''") & "'"
                     Dim sqlQuery As ISmSimpleQuery
                     sqlQuery = SmSession.ObjectStore.NewSimpleQuery
-                    sqlQuery.RunQueryMode = RunQueryModeEnum.Residents
+                    sqlQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     sqlQuery.SelectStatement = bstrCondition
                     sqlQuery.Run()
 
@@ -244,7 +244,7 @@ Public Class ProjectCopy
                     Dim bstrCondition As String = "select object_id from " + SmSession.MetaInfo.SmClassByName("Projects").TableName + " where " & PMSModule.GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(SourceProjArray(UBound(SourceProjArray))).Replace("'", "''") & "'"
                     Dim sqlQuery As ISmSimpleQuery
                     sqlQuery = SmSession.ObjectStore.NewSimpleQuery
-                    sqlQuery.RunQueryMode = RunQueryModeEnum.Residents
+                    sqlQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     sqlQuery.SelectStatement = bstrCondition
                     sqlQuery.Run()
 

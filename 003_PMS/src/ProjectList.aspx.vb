@@ -135,7 +135,7 @@ Public Class ProjectList
             End If
 
             rs.SelectStatement = sqlstr
-            rs.RunQueryMode = RunQueryModeEnum.RUN_QUERY_NORMAL
+            rs.RunQueryMode = RunQueryModeEnum.QueryDatabase
             rs.Run()
             row = rs.QueryResult.RecordCount()
 
@@ -164,7 +164,7 @@ Public Class ProjectList
                     sqlstr = sqlstr + " and a.object_id2 = b.object_id and a.class_id2 = b.class_id ))"
 
                     rs1.SelectStatement = sqlstr
-                    rs1.RunQueryMode = RunQueryModeEnum.RUN_QUERY_NORMAL
+                    rs1.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     Try
                         rs1.Run()
                     Catch ex As Exception

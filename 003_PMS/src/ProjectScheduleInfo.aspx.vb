@@ -75,7 +75,7 @@ Public Class ProjectScheduleInfo
             Dim selectStatment As String = "SELECT OBJECT_ID, TDM_NAME FROM STATE ORDER BY VALUE_ORDER"
 
             smSimpleQuery.SelectStatement = selectStatment
-            smSimpleQuery.RunQueryMode = RunQueryModeEnum.RunQueryAutoMaxRecords
+            smSimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
             smSimpleQuery.Run()
 
@@ -118,7 +118,7 @@ Public Class ProjectScheduleInfo
 
             smSimpleQuery.SelectStatement = selectStatment
 
-            smSimpleQuery.RunQueryMode = RunQueryModeEnum.RunQueryAutoMaxRecords
+            smSimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
             smSimpleQuery.Run()
 
 

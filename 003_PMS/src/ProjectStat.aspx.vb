@@ -78,7 +78,7 @@ Public Class ProjectStat
                 Dim intCount As Integer
                 strSelect = "SELECT p.DESCRIPTION FROM TN_OEM_NAME p"
                 SimpleQueryObj.SelectStatement = strSelect
-                SimpleQueryObj.RunQueryMode = SmApplic.RunQueryModeEnum.QrmOnDemand
+                SimpleQueryObj.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
                 SimpleQueryObj.Run()
                 ddlType.Items.Add(New ListItem(NLS.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLALL", "All"), "All"))
                 For intCount = 0 To SimpleQueryObj.QueryResult.RecordCount - 1
@@ -122,7 +122,7 @@ Public Class ProjectStat
             If ddlType.SelectedValue <> "All" Then strSelect = strSelect + " AND OEM_NAME.OBJECT_ID=PU.CN_OEM_NAME" + " AND OEM_NAME.DESCRIPTION = '" + ddlType.SelectedValue.Replace("'", "''") + "'"
 
             SimpleQueryObj.SelectStatement = strSelect
-            SimpleQueryObj.RunQueryMode = SmApplic.RunQueryModeEnum.QrmOnDemand
+            SimpleQueryObj.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
             SimpleQueryObj.Run()
             Dim intrecord As Integer
             intrecord = SimpleQueryObj.QueryResult.RecordCount
@@ -147,7 +147,7 @@ Public Class ProjectStat
                     strSelect1 = strSelect1 + " or (a.object_id1 = " + SimpleQueryObj.QueryResult.ValueAsString("OBJECT_ID", index) + " and a.class_id2 = B.CLASS_ID and a.object_id2 = b.object_id)"
 
                     SimpleQueryObjChild.SelectStatement = strSelect1
-                    SimpleQueryObjChild.RunQueryMode = SmApplic.RunQueryModeEnum.QrmOnDemand
+                    SimpleQueryObjChild.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
                     SimpleQueryObjChild.Run()
 
                     Dim indexchild As Integer

@@ -129,7 +129,7 @@ Public Class ResourceBar
 
 
             SqResUser.SelectStatement = RStr
-            SqResUser.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rdComput
+            SqResUser.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
             SqResUser.Run()
 
             'check plan date and result date (start, end) to get most suitable date.
@@ -224,7 +224,7 @@ Public Class ResourceBar
 
 
             SqResUser = SmSession.ObjectStore.NewSimpleQuery()
-            SqResUser.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rdComput
+            SqResUser.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
 
             UserClsId = SmSession.MetaInfo.SmClassByName("Users").ClassId

@@ -120,7 +120,7 @@ Partial Public Class ResourceByPerson
         tempsql += " Where(A." & GetRealName(SmSession, "PMS_ID") & " = b." & GetRealName(SmSession, "PMS_ID") & ") and   a.revision = b.revision and p.object_id = b.cn_project_id "
 
         sq.SelectStatement = tempsql
-        sq.RunQueryMode = CType(1, RunQueryModeEnum)
+        sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
         sq.Run()
 
 
@@ -253,7 +253,7 @@ Partial Public Class ResourceByPerson
         tempsql += ")group by a.cn_reluser_id, c." & GetRealName(SmSession, "PMS_ID") & ", a.cn_prate) a, tn_pms B, " & ClassTable & " p"
         tempsql += " Where(A." & GetRealName(SmSession, "PMS_ID") & " = b." & GetRealName(SmSession, "PMS_ID") & ") and   a.revision = b.revision and p.object_id = b.cn_project_id"
         sql.SelectStatement = tempsql
-        sql.RunQueryMode = CType(1, RunQueryModeEnum)
+        sql.RunQueryMode = RunQueryModeEnum.QueryDatabase
         sql.Run()
 
         Dim StartDateMinTemp, EndDateMaxTemp As Date

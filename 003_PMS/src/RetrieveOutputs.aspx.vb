@@ -140,7 +140,7 @@ Public Class RetrieveOutputs
         sQuery += " OR (d.OBJECT_ID = dp.OBJECT_ID2 AND dp.OBJECT_ID1 = " & TaskObjectId & " AND dp.CLASS_ID1 = " & TaskClassId & "))"
 
         sq.SelectStatement = sQuery
-        sq.RunQueryMode = RunQueryModeEnum.Minimal
+        sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
         sq.Run()
         NumOfDocuments = sq.QueryResult.RecordCount
 
@@ -221,7 +221,7 @@ Public Class RetrieveOutputs
             sSelClassName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_DOC_REL")).TableName
             Dim sSelClassId As Object = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_DOC_REL")).ClassId
             Dim sq1 As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            sq1.RunQueryMode = RunQueryModeEnum.Minimal
+            sq1.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
             Dim sWeight As Short
             Dim check As Short

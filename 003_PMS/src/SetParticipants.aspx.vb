@@ -261,7 +261,7 @@ Public Class SetParticipants
 
             If Not PMSModule.IsLoginUserAdmin(SmSession) Then
                 sqPM = SmSession.ObjectStore.NewSimpleQuery
-                sqPM.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smQueryModeSql
+                sqPM.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
                 Dim stmQ As String
                 stmQ = "select count(*) as counting from users a, user_group b, auth_groups c"
@@ -310,7 +310,7 @@ Public Class SetParticipants
 
         Dim sqPM As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         sqPM = SmSession.ObjectStore.NewSimpleQuery
-        sqPM.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smQueryModeSql
+        sqPM.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
         rPM_PRJ_RELCid = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).ClassId
 
         Dim sqlString As String
@@ -423,7 +423,7 @@ Public Class SetParticipants
         Dim sqCountTask As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         sqCountTask = SmSession.ObjectStore.NewSimpleQuery
 
-        sqCountTask.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smQueryModeSql
+        sqCountTask.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
         Dim strSql As String
         'default condition
@@ -658,7 +658,7 @@ Public Class SetParticipants
 
         Dim sqSchedule As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         sqSchedule = SmSession.ObjectStore.NewSimpleQuery
-        sqSchedule.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smQueryModeSql
+        sqSchedule.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
         stSql = "select object_id2 as object_id from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName
         stSql = stSql & " where class_id1 = " & rProjectObject.ClassId

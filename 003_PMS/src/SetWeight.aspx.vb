@@ -170,7 +170,7 @@ Public Class SetWeight
             TaskClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "TASK_CLASS")).ClassId
 
             sq = SmSession.ObjectStore.NewSimpleQuery()
-            sq.RunQueryMode = RunQueryModeEnum.SqlOnly
+            sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
             sq.SelectMode = SelectModeEnum.AllVersion
             'Created sql statement query
             Dim sql As String
@@ -315,7 +315,7 @@ Public Class SetWeight
 
             Dim sq As ISmSimpleQuery
             sq = SmSession.ObjectStore.NewSimpleQuery()
-            sq.RunQueryMode = RunQueryModeEnum.SqlOnly
+            sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
             sq.SelectMode = SelectModeEnum.TransientObjects
 
 

@@ -199,7 +199,7 @@ Public Class TaskAttrib
         nTaskClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId
 
         oLocSearch = SmSession.ObjectStore.NewSimpleQuery
-        oLocSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qrmEqual
+        oLocSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
         'tree를 만든다
 
@@ -333,7 +333,7 @@ Public Class TaskAttrib
     Private Sub ShowOperator()
         Dim OperatorSearch As ISmSimpleQuery
         OperatorSearch = SmSession.ObjectStore.NewSimpleQuery
-        OperatorSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qrmEqual
+        OperatorSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
         Dim SQL As String
 
         SQL = "select b.login, b.cn_korean_name as name, b.last_name, b.first_name, a.cn_prate, b.user_division, b.user_phone, b.user_email, b.object_id, b.class_id"
@@ -460,7 +460,7 @@ Public Class TaskAttrib
         nTaskClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId
         Dim PrecedenceSearch As ISmSimpleQuery
         PrecedenceSearch = SmSession.ObjectStore.NewSimpleQuery
-        PrecedenceSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qrmEqual
+        PrecedenceSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
         If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
 
             SQL = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
@@ -656,7 +656,7 @@ Public Class TaskAttrib
         Dim DocTable As Object = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "DOC_CLASS")).TableName
         Dim DeliverablesSearch As ISmSimpleQuery
         DeliverablesSearch = SmSession.ObjectStore.NewSimpleQuery
-        DeliverablesSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qrmEqual
+        DeliverablesSearch.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
         If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
             SQL = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "DOC_ID") & ", dp.CN_WEIGHT, d.REVISION, d." & GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE"
             ' The outer join keeps documents that have no matching STATE row, so they still appear

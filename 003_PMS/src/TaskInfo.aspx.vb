@@ -51,7 +51,7 @@ Public Class TaskInfo
             ' nodes.
             If Not IsPostBack Then
                 Dim q As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-                q.RunQueryMode = RunQueryModeEnum.RunQueryModeImmediateResult
+                q.RunQueryMode = RunQueryModeEnum.QueryDatabase
                 ' Each database type needs its own call syntax for the same stored procedure.
                 If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                     sSqlTree = "exec pms_tree_imp " & ISmObject.ObjectId & ","

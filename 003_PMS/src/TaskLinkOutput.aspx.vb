@@ -111,7 +111,7 @@ Public Class TaskLinkOutput
                 Dim sSql As String = "SELECT OBJECT_ID, TDM_NAME FROM STATE" & _
                                   " ORDER BY VALUE_ORDER"
                 oQuery.SelectStatement = sSql
-                oQuery.RunQueryMode = RunQueryModeEnum.SM_REPOSITORY_QUERY
+                oQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
                 oQuery.Run()
 
@@ -184,7 +184,7 @@ Public Class TaskLinkOutput
             End If
 
             oQuery.SelectStatement = sSql
-            oQuery.RunQueryMode = RunQueryModeEnum.SM_REPOSITORY_QUERY
+            oQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
             oQuery.Run()
             ' The table is rebuilt on every search and lives only for this request; nothing is

@@ -193,7 +193,7 @@ Partial Public Class TaskLinkSubProject
             End If
 
             QueryDoc.SelectStatement = ObjStmt
-            QueryDoc.RunQueryMode = RunQueryModeEnum.rqmCorporate
+            QueryDoc.RunQueryMode = RunQueryModeEnum.QueryDatabase
             QueryDoc.Run()
 
             dtDocuments = New DataTable("tblDocuments")

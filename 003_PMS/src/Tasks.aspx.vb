@@ -91,7 +91,7 @@ Public Class Tasks
             iTaskClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
 
             oSQ = SmSession.ObjectStore.NewSimpleQuery
-            oSQ.RunQueryMode = RunQueryModeEnum.rqmClientServerQuery
+            oSQ.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
             If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 strSQL = "select a.cn_task_id as son_task_id,"

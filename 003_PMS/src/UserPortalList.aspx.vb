@@ -88,7 +88,7 @@ Public Class UserPortalList
         p_intClassId_prj = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
         Dim SmSimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
 
-        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.smRunBriefQuery
+        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
         Dim sbSelect As String
         sbSelect = "select a.class_id1, a.object_id1, a.class_id2, a.object_id2, b." & GetRealName(SmSession, "PRJ_CODE") & ", b." & GetRealName(SmSession, "PRJ_NAME")
 

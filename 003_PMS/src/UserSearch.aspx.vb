@@ -169,7 +169,7 @@ Public Class UserSearch
             If Not (IsPostBack) Then
                 Dim sQueryRole As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
                 Dim sSQL As String
-                sQueryRole.RunQueryMode = CType(1, RunQueryModeEnum)
+                sQueryRole.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
                 'Get Role of User - Show Project Manager and Project Leader only
                 Select Case AddMode
@@ -210,7 +210,7 @@ Public Class UserSearch
                         End If
                         sSQL = sSQL & " and b.object_id = a.grp_object_id) order by last_name, first_name"
                         sQueryRole.SelectStatement = sSQL
-                        sQueryRole.RunQueryMode = CType(1, RunQueryModeEnum)
+                        sQueryRole.RunQueryMode = RunQueryModeEnum.QueryDatabase
                         sQueryRole.Run()
                         nRecord = sQueryRole.QueryResult.RecordCount
                         If nRecord > 0 Then
@@ -252,7 +252,7 @@ Public Class UserSearch
                         End If
 
                         sQueryRole.SelectStatement = sSQL
-                        sQueryRole.RunQueryMode = CType(1, RunQueryModeEnum)
+                        sQueryRole.RunQueryMode = RunQueryModeEnum.QueryDatabase
                         sQueryRole.Run()
                         nRecord = sQueryRole.QueryResult.RecordCount
                         If nRecord > 0 Then
@@ -378,7 +378,7 @@ Public Class UserSearch
             End Select
 
             sSearchObj.SelectStatement = sSQL
-            sSearchObj.RunQueryMode = CType(1, RunQueryModeEnum)
+            sSearchObj.RunQueryMode = RunQueryModeEnum.QueryDatabase
             sSearchObj.Run()
             nRecord = sSearchObj.QueryResult.RecordCount
             ' Rows are appended to the table Page_Load created empty in this request.

@@ -134,7 +134,7 @@ Public Class UserSearchForResource
                 Dim sSql As String
                 Dim smQry As ISmSimpleQuery
                 smQry = SmSession.ObjectStore.NewSimpleQuery
-                smQry.RunQueryMode = RunQueryModeEnum.CLASSIC
+                smQry.RunQueryMode = RunQueryModeEnum.QueryDatabase
                 ' Modes 1 and 2 offer just their fixed role. Mode 6 offers "All" followed by every
                 ' group whose name matches a TN_USER_PMS_ROLE description.
                 Select Case AddMode
@@ -175,7 +175,7 @@ Public Class UserSearchForResource
                         sSql += " and b.object_id = a.grp_object_id) order by last_name, first_name"
 
                         smQry.SelectStatement = sSql
-                        smQry.RunQueryMode = RunQueryModeEnum.CLASSIC '.SQL_ODBC
+                        smQry.RunQueryMode = RunQueryModeEnum.QueryDatabase '.SQL_ODBC
                         smQry.Run()
                         Dim i As Integer
                         Dim iCount As Integer = smQry.QueryResult.RecordCount
@@ -219,7 +219,7 @@ Public Class UserSearchForResource
                         End If
 
                         smQry.SelectStatement = sSql
-                        smQry.RunQueryMode = RunQueryModeEnum.CLASSIC '.SQL_ODBC
+                        smQry.RunQueryMode = RunQueryModeEnum.QueryDatabase '.SQL_ODBC
                         smQry.Run()
                         Dim i As Integer
                         Dim iCount As Integer = smQry.QueryResult.RecordCount
@@ -379,7 +379,7 @@ Public Class UserSearchForResource
             End Select
 
             smQry.SelectStatement = sSql
-            smQry.RunQueryMode = RunQueryModeEnum.CLASSIC '.SQL_ODBC
+            smQry.RunQueryMode = RunQueryModeEnum.QueryDatabase '.SQL_ODBC
             smQry.Run()
             Dim i As Integer
             Dim iCount As Integer = smQry.QueryResult.RecordCount

@@ -51,12 +51,12 @@ Public Class WBSClass
 
         Dim simpleQuery, simpleQuery2 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         simpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        simpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+        simpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
 
 
         simpleQuery2 = SmSession.ObjectStore.NewSimpleQuery
-        simpleQuery2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+        simpleQuery2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
         simpleQuery2.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSELECT_SIMPLE
 
         Dim sequence As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSequence
@@ -248,7 +248,7 @@ Public Class WBSClass
                 ' The code lookups run on a query of their own: simpleQuery2 holds the schedule rows
                 ' that later turns of the schedule loop read.
                 Dim simpleQuery3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                simpleQuery3.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+                simpleQuery3.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                 simpleQuery3.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSELECT_SIMPLE
                 For iIdx = 0 To simpleQuery.QueryResult.RecordCount - 1
 
@@ -432,7 +432,7 @@ Public Class WBSClass
                     Dim recCnt2 As Integer
 
                     smQueryOffDay = SmSession.ObjectStore.NewSimpleQuery
-                    smQueryOffDay.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+                    smQueryOffDay.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                     sSmsql = " select DESCRIPTION from off_day where ("
                     ' The date text is yyyy-mm-dd hh:mi:ss, whatever the culture's: style 120 reads it on
                     ' SQL Server, and the format given to to_date on Oracle.
@@ -457,7 +457,7 @@ Public Class WBSClass
                         befDate = newEndTime
                         newEndTime = befETime.AddDays(idx)
                         smQueryOffDay2 = SmSession.ObjectStore.NewSimpleQuery
-                        smQueryOffDay2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+                        smQueryOffDay2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                         sSmsql = " select DESCRIPTION from off_day where ("
                         sSmsql += " off_day ="
                         If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
@@ -522,7 +522,7 @@ Public Class WBSClass
                 Dim smTaskUserSql As String = ""
                 Dim smTaskUserQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
                 smTaskUserQuery = SmSession.ObjectStore.NewSimpleQuery
-                smTaskUserQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmRecordList
+                smTaskUserQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                 smTaskUserSql = "SELECT CN_RELUSER_ID FROM PMS_TASKUSER A WHERE A.CN_TASK_ID = " + tempObj.ObjectId.ToString()
                 smTaskUserQuery.SelectStatement = smTaskUserSql
                 smTaskUserQuery.Run()

@@ -125,7 +125,7 @@ Partial Class WBSCopy
                 Dim sQuery As ISmSimpleQuery
                 sQuery = SmSession.ObjectStore.NewSimpleQuery
                 Dim SqlStr As String
-                sQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_ALL
+                sQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
                 SqlStr = "select " & GetRealName(SmSession, "PRJ_CODE") & ", " & GetRealName(SmSession, "PRJ_NAME") & " from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                 ' Only rows of the folder class are listed, sorted by the second column, the name.
                 ' Each item reads "code , name".
@@ -179,7 +179,7 @@ Partial Class WBSCopy
                     SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ValueArray(0)), "'", "''") & "'"
 
                     Dim MySimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                    MySimpleQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_ALL
+                    MySimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     MySimpleQuery.SelectStatement = SqlStr
                     MySimpleQuery.Run()
 
@@ -275,7 +275,7 @@ Partial Class WBSCopy
                     SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ValueArray(UBound(ValueArray))), "'", "''") & "'"
 
                     Dim MySimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                    MySimpleQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_ALL
+                    MySimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
                     MySimpleQuery.SelectStatement = SqlStr
                     MySimpleQuery.Run()
 

@@ -114,7 +114,7 @@ Public Class WBSOrderChange
 
 	Private Sub GetList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.smQueryExecution
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
         SimpleQuery.SelectStatement = " SELECT A.OBJECT_ID, A.CLASS_ID " & _
                                       "FROM TN_PMS A, PMS_TREE B " & _
                                       " WHERE B.PAR_OBJECT_ID = " & SmObject.Data.ValueAsString("OBJECT_ID") & _
@@ -227,7 +227,7 @@ Public Class WBSOrderChange
 
         Dim SimpleQuery2 As ISmSimpleQuery
         SimpleQuery2 = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery2.RunQueryMode = RunQueryModeEnum.smQueryExecution
+        SimpleQuery2.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
         SimpleQuery2.SelectStatement = "SELECT A.OBJECT_ID, A.CLASS_ID " & _
                 "FROM TN_PMS A, PMS_TREE B " & _

@@ -89,7 +89,7 @@ Public Class WorkCalendar
             End If
 
             Dim SimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-            SimpleQuery.RunQueryMode = CType(1, RunQueryModeEnum)
+            SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
             btnInitCalendar.Attributes.Add("onClick", "return confirm_delete()")
 
@@ -253,7 +253,7 @@ Public Class WorkCalendar
         SqlStmt = SqlStmt & " order by off_day"
 
         Dim SimpleQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = CType(1, RunQueryModeEnum)
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.QueryDatabase
         SimpleQuery.SelectStatement = SqlStmt
         SimpleQuery.Run()
         Dim daysInMonth As Integer = DateTime.DaysInMonth(curDate.Year, curDate.Month)

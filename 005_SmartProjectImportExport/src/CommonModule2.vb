@@ -130,7 +130,7 @@ Friend Module CommonModule2
         Dim Behavior As ISmBehavior
 
         Query = SmSession.ObjectStore.NewSimpleQuery()
-        Query.RunQueryMode = RunQueryModeEnum.rqptQueryResult
+        Query.RunQueryMode = RunQueryModeEnum.QueryDatabase
         Query.SelectMode = SelectModeEnum.stQueryOnData
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
@@ -382,7 +382,7 @@ ExitLabel:
     Function GetDBOwner(ByRef SmSession As ISmSession) As String
         Dim Query As ISmSimpleQuery
         Query = SmSession.ObjectStore.NewSimpleQuery()
-        Query.RunQueryMode = RunQueryModeEnum.rqptQueryResult
+        Query.RunQueryMode = RunQueryModeEnum.QueryDatabase
         Query.SelectMode = SelectModeEnum.stQueryOnData
 
         If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
@@ -390,7 +390,7 @@ ExitLabel:
             Query.Run()
         ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
             Query = SmSession.ObjectStore.NewSimpleQuery()
-            Query.RunQueryMode = RunQueryModeEnum.rqptQueryResult
+            Query.RunQueryMode = RunQueryModeEnum.QueryDatabase
             Query.SelectMode = SelectModeEnum.stQueryOnData
 
             ' The quotes make Oracle return the literal text SYSTEM_USER, not a user name. The
@@ -422,7 +422,7 @@ ExitLabel:
             SqlStr = Nothing
 
             Query = SmSession.ObjectStore.NewSimpleQuery()
-            Query.RunQueryMode = RunQueryModeEnum.rqptQueryResult
+            Query.RunQueryMode = RunQueryModeEnum.QueryDatabase
             Dim tmp As String
 
             If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
@@ -526,7 +526,7 @@ ExitLabel:
         Dim Query As ISmSimpleQuery
 
         Query = SmSession.ObjectStore.NewSimpleQuery()
-        Query.RunQueryMode = RunQueryModeEnum.rqptQueryResult
+        Query.RunQueryMode = RunQueryModeEnum.QueryDatabase
 
         Dim tmp As String
         If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then

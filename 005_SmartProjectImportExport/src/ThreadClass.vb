@@ -395,7 +395,7 @@ Module ThreadClass
 
                         simQ = Me.SmSession.ObjectStore.NewSimpleQuery
 
-                        simQ.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
+                        simQ.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                         simQ.QueryResult.Clear()
                         ' Doubling single quotes keeps a login containing an apostrophe inside the
                         ' SQL string literal.
@@ -600,7 +600,7 @@ Module ThreadClass
                 If Me.MSPjt.Resources.Item(i + 1) Is Nothing Then Continue For
 
                 simQ = Me.SmSession.ObjectStore.NewSimpleQuery
-                simQ.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
+                simQ.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
                 SQLStr = "select object_id from users WHERE LOGIN = '" & Replace(Me.MSPjt.Resources.Item(i + 1).Name, "'", "''") & "'"
                 simQ.QueryResult.Clear()
                 simQ.SelectStatement = SQLStr
@@ -1007,7 +1007,7 @@ Module ThreadClass
             PmsClassName = Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "PMS_CLASS")).TableName
 
             SmQuery = Me.SmSession.ObjectStore.NewSimpleQuery()
-            SmQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
+            SmQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             ' Children are ordered by CN_WBS_CODE. With two-digit parts, string order matches
             ' numeric order, so "0102" comes before "0110".
@@ -1077,7 +1077,7 @@ Module ThreadClass
 
                 '--------------------------------------------------------------------------------------
                 SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery()
-                SimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
+                SimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
                 SqlStr = "SELECT A.CN_TASK_ID, B.LOGIN FROM PMS_TASKUSER A, USERS B WHERE B.OBJECT_ID = A.CN_RELUSER_ID and A.CN_TASK_ID = " & PmsObject.ObjectId
 
@@ -1251,7 +1251,7 @@ Module ThreadClass
             PmsClassName = Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "PMS_CLASS")).TableName
 
             SmQuery = Me.SmSession.ObjectStore.NewSimpleQuery()
-            SmQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
+            SmQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             SqlStr = "select b.class_id as CLASS_ID, a.son_object_id as OBJECT_ID, b.cn_wbs_code as CN_WBS_CODE "
             SqlStr = SqlStr & " from pms_tree a, " & PmsClassName & " b "
@@ -1336,7 +1336,7 @@ Module ThreadClass
                 Me.AddObjectsList.Add(NewMSPjTask.ID, "A" & PmsObject.ObjectId)
                 '--------------------------------------------------------------------------------------
                 SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
-                SimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmResultSet
+                SimpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
                 ' Only rows where this object is the successor are read, so each link is buffered
                 ' once.

@@ -37,34 +37,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     ''' <summary>How a query runs: the stand-in always runs it on the database and keeps the rows (1).</summary>
     Public Enum RunQueryModeEnum
-        rqptQueryResult = 1
-        rqmResultSet = 1
         QueryDatabase = 1
-        RQWait = 1
-        RQM_REPORT = 1
-        QRY_QUERY_OBJECTS_NO_COUNT = 1
-        rqmRecordList = 1
-        SM_RUN_QUERY_MODE_SELECT_STATEMENT = 1
-        smRunQueryReadOnly = 1
-        CS_DBMS_QUERY = 1
-        SmReadAll = 1
-        Residents = 1
-        RUN_QUERY_NORMAL = 1
-        RunQueryAutoMaxRecords = 1
-        QrmOnDemand = 1
-        rdComput = 1
-        Minimal = 1
-        smQueryModeSql = 1
-        SqlOnly = 1
-        qrmEqual = 1
-        RunQueryModeImmediateResult = 1
-        SM_REPOSITORY_QUERY = 1
-        rqmCorporate = 1
-        rqmClientServerQuery = 1
-        smRunBriefQuery = 1
-        CLASSIC = 1
-        SM_QUERY_ALL = 1
-        smQueryExecution = 1
     End Enum
 
     ''' <summary>Which rows a query selects: the stand-in returns what the statement returns (0).</summary>

@@ -15,7 +15,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
 
         Public Property SelectStatement As String
-        Public Property RunQueryMode As RunQueryModeEnum = RunQueryModeEnum.rqptQueryResult
+        Public Property RunQueryMode As RunQueryModeEnum = RunQueryModeEnum.QueryDatabase
         Public Property SelectMode As SelectModeEnum
         ''' <summary>-1: no limit.</summary>
         Public Property MaxSelectedRecords As Integer = -1
