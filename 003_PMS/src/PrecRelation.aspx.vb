@@ -72,7 +72,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
         If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
             'Respond Ver
             SQueryR = SmSession.ObjectStore.NewSimpleQuery()
-            SQueryR.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.SmSelectAll
+            SQueryR.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData
             SQueryR.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             ' Walks PMS_PRECTASK from RelTaskID along CN_RELTASK_ID. For example, with rows (5,7)
@@ -97,7 +97,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
 
             ' Defines the CNT column that is read after the cursor is appended.
             RecL.AddHeader("CNT", -1, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.SmInt)
-            SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.SmSelectAll, QueryTaskID)
+            SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData, QueryTaskID)
             SmSession.DatabaseConnection.GoFirstQueryRecord(QueryTaskID)
             SmSession.DatabaseConnection.AppendRecordFromDBCursor(QueryTaskID, RecL)
 

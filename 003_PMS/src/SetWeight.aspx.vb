@@ -171,7 +171,7 @@ Public Class SetWeight
 
             sq = SmSession.ObjectStore.NewSimpleQuery()
             sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
-            sq.SelectMode = SelectModeEnum.AllVersion
+            sq.SelectMode = SelectModeEnum.stQueryOnData
             'Created sql statement query
             Dim sql As String
             sql = "select a.son_object_id, b.class_id, b.cn_wbs_code, b.cn_term, b.cn_weight, b." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ""
@@ -316,7 +316,7 @@ Public Class SetWeight
             Dim sq As ISmSimpleQuery
             sq = SmSession.ObjectStore.NewSimpleQuery()
             sq.RunQueryMode = RunQueryModeEnum.QueryDatabase
-            sq.SelectMode = SelectModeEnum.TransientObjects
+            sq.SelectMode = SelectModeEnum.stQueryOnData
 
 
             ' The parent itself is recomputed from its children's new weights, then the levels above it.

@@ -57,7 +57,7 @@ Public Class WBSClass
 
         simpleQuery2 = SmSession.ObjectStore.NewSimpleQuery
         simpleQuery2.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
-        simpleQuery2.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSELECT_SIMPLE
+        simpleQuery2.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData
 
         Dim sequence As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSequence
 
@@ -249,7 +249,7 @@ Public Class WBSClass
                 ' that later turns of the schedule loop read.
                 Dim simpleQuery3 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
                 simpleQuery3.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
-                simpleQuery3.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSELECT_SIMPLE
+                simpleQuery3.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData
                 For iIdx = 0 To simpleQuery.QueryResult.RecordCount - 1
 
                     strSQL = "select object_id from pms_expand a, tn_pms b"

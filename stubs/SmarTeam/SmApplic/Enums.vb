@@ -43,10 +43,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     ''' <summary>Which rows a query selects: the stand-in returns what the statement returns (0).</summary>
     Public Enum SelectModeEnum
         stQueryOnData = 0
-        smSELECT_SIMPLE = 0
-        SmSelectAll = 0
-        AllVersion = 0
-        TransientObjects = 0
     End Enum
 
     Public Enum LinkQueryDirectionEnum
