@@ -1,5 +1,5 @@
-' Part of the SmarTeam stand-in: the enumerations of its object API (SmApplic). The callers spell the
-' same member in many ways; each spelling they use is here, and spellings of one meaning share one value.
+' Part of the SmarTeam stand-in: the enumerations of its object API (SmApplic), with the members the callers use.
+' The licence check (003's LC) names "no confirmation" SM_CONFIRM_NO, the other callers AnswerNo.
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
