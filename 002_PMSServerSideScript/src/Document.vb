@@ -93,7 +93,7 @@ Module Document
             Propagation2(SmSession, tasks_calc_Obj, tasks_calc_Obj.ClassId)
         Next
 
-        resCode = SmartServerHook.ErrorCodeEnum.Success
+        resCode = SmartServerHook.ErrorCodeEnum.ssOK
         Return resCode
 
     End Function

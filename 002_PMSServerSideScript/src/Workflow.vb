@@ -116,11 +116,11 @@ Module Workflow
                     Next K
                 Next J
             Next I
-            Return ErrorCodeEnum.SM_SUCCESS
+            Return ErrorCodeEnum.ssOK
         Catch ex As Exception
             ' Any exception in the loops ends the hook with SM_ERROR. Items already updated before
             ' the failure stay updated.
-            Return ErrorCodeEnum.SM_ERROR
+            Return ErrorCodeEnum.ssGeneralError
         End Try
     End Function
     ''' <summary>
@@ -199,7 +199,7 @@ Module Workflow
             End If
         Catch
             ' Errors while fetching or updating any item end the hook with SM_ERROR.
-            Return ErrorCodeEnum.SM_ERROR
+            Return ErrorCodeEnum.ssGeneralError
         End Try
     End Function
 End Module

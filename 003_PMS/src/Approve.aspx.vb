@@ -135,7 +135,7 @@ Public Class Approve
                                 sessionUtility = SmSession.Services.Item("SmUtil.SmSessionUtil")
                                 Dim ApprovalRecord As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecord
                                 ApprovalRecord = CreateObject("SmRecList.SmRecord", "")
-                                ApprovalRecord.AddHeader("CHECKININ_MODE", 2, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.Dt_SmallInt)
+                                ApprovalRecord.AddHeader("CHECKININ_MODE", 2, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.sm_dtSmallInt)
                                 ApprovalRecord.ValueAsSmallInt("CHECKININ_MODE") = SmarTeam.Std.Interop.SmarTeam.SmUtil.SmUpdatingTypeEnum.Upd_Normal
 
                                 Dim pMSOneSet As Object

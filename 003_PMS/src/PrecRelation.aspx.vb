@@ -96,7 +96,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
         ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
 
             ' Defines the CNT column that is read after the cursor is appended.
-            RecL.AddHeader("CNT", -1, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.SmInt)
+            RecL.AddHeader("CNT", -1, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.sm_dtSmallInt)
             SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData, QueryTaskID)
             SmSession.DatabaseConnection.GoFirstQueryRecord(QueryTaskID)
             SmSession.DatabaseConnection.AppendRecordFromDBCursor(QueryTaskID, RecL)

@@ -485,7 +485,7 @@ ExitLabel:
             ' The weight column may be absent from the retrieved data, so it is added before the
             ' value is set.
             If (Not CurObject.Data.Headers.HeaderExists("CN_WEIGHT")) Then
-                CurObject.Data.AddHeader("CN_WEIGHT", 8, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.dtNumber)
+                CurObject.Data.AddHeader("CN_WEIGHT", 8, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.dtNumeric)
             End If
 
             ' The divisor is the full child count, including the last child, which is set
@@ -500,7 +500,7 @@ ExitLabel:
         If Sisters.Count > 0 Then
             CurObject = SmSession.ObjectStore.RetrieveObject(Sisters.Item(i).ClassId, Sisters.Item(i).ObjectId)
             If (Not CurObject.Data.Headers.HeaderExists("CN_WEIGHT")) Then
-                CurObject.Data.AddHeader("CN_WEIGHT", 8, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.dtNumber)
+                CurObject.Data.AddHeader("CN_WEIGHT", 8, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.dtNumeric)
             End If
 
             CurObject.Data.ValueAsString("CN_WEIGHT") = 100 - TotalWeight

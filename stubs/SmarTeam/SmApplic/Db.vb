@@ -56,7 +56,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                     If t Is GetType(Date) Then
                         kind = SmDataTypesEnum.dtDate
                     ElseIf t IsNot GetType(String) AndAlso t.IsPrimitive OrElse t Is GetType(Decimal) Then
-                        kind = SmDataTypesEnum.dtNumber
+                        kind = SmDataTypesEnum.dtNumeric
                     End If
                     list.HeaderSet.List.Add(New SmHeader With {.Name = reader.GetName(i).ToUpperInvariant(), .Size = -1, .DataType = kind})
                 Next

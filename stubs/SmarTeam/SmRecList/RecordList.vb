@@ -9,10 +9,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
     Public Enum SmDataTypesEnum
         dtString = 0
         dtNumeric = 1
-        dtNumber = 1
         sm_dtSmallInt = 2
-        Dt_SmallInt = 2
-        SmInt = 2
         dtDate = 3
     End Enum
 

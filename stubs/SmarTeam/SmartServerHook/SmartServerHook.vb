@@ -5,10 +5,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartServerHook
 
     Public Enum ErrorCodeEnum
         ssOK = 0
-        Success = 0
-        SM_SUCCESS = 0
         ssGeneralError = 1
-        SM_ERROR = 1
     End Enum
 
     Public Enum HookStageEnum
