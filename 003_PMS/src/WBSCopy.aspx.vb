@@ -16,7 +16,7 @@ Imports System.Web.HttpRequest
 Imports System.Web.HttpResponse
 Imports SmarTeam.Std.Foundation
 Imports SmarTeam.Std.Foundation.Specialized
-Imports SmarTeam.Std.SysConfig
+Imports SmarTeam.Std.SystemConfiguration
 Imports VB = Microsoft.VisualBasic
 Imports System.Drawing
 Imports System.Web.HttpServerUtility
