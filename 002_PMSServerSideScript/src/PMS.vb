@@ -10,7 +10,7 @@ Module PMS
 
     Function Before_Add_PMS(SmSession As Interop.SmarTeam.SmApplic.ISmSession, ClassId As Integer, Operation As Interop.SmarTeam.SmApplic.ISmOperation, Stage As Interop.SmarTeam.SmartServerHook.HookStageEnum, Str As String, FirstPar As Interop.SmarTeam.SmRecList.SmRecordList, SecondPar As Interop.SmarTeam.SmRecList.SmRecordList, ThirdPar As Interop.SmarTeam.SmRecList.SmRecordList) As Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Dim ScheduleClassId As Integer = SmSession.MetaInfo.SmClassByName("Schedule").ClassId
-        Dim ScheduleTaskId As Integer = SmSession.MetaInfo.SmClassByName("Task").ClassId
+        Dim TaskClassId As Integer = SmSession.MetaInfo.SmClassByName("Task").ClassId
 
         If (FirstPar.GetRecord(0).Value("CLASS_ID") = ScheduleClassId) Then
             ' The value line below runs whichever way the check goes.
