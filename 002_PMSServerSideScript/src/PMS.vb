@@ -646,9 +646,9 @@ Module PMS
         sq.QueryResult.Clear()
         sq = Nothing
 
-        Dim CurParentObj As Interop.SmarTeam.SmApplic.ISmObject = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("CLASS_ID2", 0), FirstPar.Value("OBJECT_ID2", 0))
+        Dim CurSonObj As Interop.SmarTeam.SmApplic.ISmObject = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("CLASS_ID2", 0), FirstPar.Value("OBJECT_ID2", 0))
 
-        Propagation2(SmSession, CurParentObj, CurParentObj.ClassId)
+        Propagation2(SmSession, CurSonObj, CurSonObj.ClassId)
         Remove_Temp_Record(SmSession)
     End Function
 
