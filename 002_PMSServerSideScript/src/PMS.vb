@@ -653,7 +653,7 @@ Module PMS
     End Function
 
     Function Before_Delete_PMSTree(SmSession As Interop.SmarTeam.SmApplic.ISmSession, ClassId As Integer, Operation As Interop.SmarTeam.SmApplic.ISmOperation, Stage As Interop.SmarTeam.SmartServerHook.HookStageEnum, Str As String, FirstPar As Interop.SmarTeam.SmRecList.SmRecordList, SecondPar As Interop.SmarTeam.SmRecList.SmRecordList, ThirdPar As Interop.SmarTeam.SmRecList.SmRecordList) As Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
-        Dim CurLink, M1ParObj, M2ParObj As Interop.SmarTeam.SmApplic.ISmObject
+        Dim CurLink, M1ParObj, LinkObj As Interop.SmarTeam.SmApplic.ISmObject
 
         CurLink = SmSession.ObjectStore.ObjectFromData(FirstPar.GetRecord(0), True)
         If CurLink Is Nothing Then
@@ -662,9 +662,9 @@ Module PMS
 
         ' The parent ids are stored in session data now, because After_Delete_PMSTree runs
         ' after the link is gone and reads them from there.
-        M2ParObj = SmSession.ObjectStore.RetrieveObject(CInt(FirstPar.Value("CLASS_ID", 0)), CLng(FirstPar.Value("OBJECT_ID", 0)))
+        LinkObj = SmSession.ObjectStore.RetrieveObject(CInt(FirstPar.Value("CLASS_ID", 0)), CLng(FirstPar.Value("OBJECT_ID", 0)))
 
-        M1ParObj = SmSession.ObjectStore.RetrieveObject(CInt(M2ParObj.Value("CLASS_ID1")), CLng(M2ParObj.Value("OBJECT_ID1")))
+        M1ParObj = SmSession.ObjectStore.RetrieveObject(CInt(LinkObj.Value("CLASS_ID1")), CLng(LinkObj.Value("OBJECT_ID1")))
         If M1ParObj Is Nothing Then
             ' An empty string is stored when the parent cannot be retrieved.
             SmSession.GlobalData.Value("M1PAR_OBJECT_ID") = ""
