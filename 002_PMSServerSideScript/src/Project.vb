@@ -31,7 +31,7 @@ Module Project
         ' When the updated record has no project-name column, the schedule is left alone and the
         ' hook still returns 0.
         If Not FirstPar.Headers.HeaderExists(GetRealName(SmSession, "PRJ_NAME")) Then
-            After_Update_Pjt = 0
+            After_Update_Pjt = ErrorCodeEnum.ssOK
             Exit Function
         End If
         Dim ProjectName As String
@@ -44,7 +44,7 @@ Module Project
             ScheduleObject.Data.Value(GetRealName(SmSession, "PMS_NAME")) = ProjObj.Data.Value(GetRealName(SmSession, "PRJ_NAME"))
             ScheduleObject.UpdateEx(Behavior)
         End If
-        After_Update_Pjt = 0
+        After_Update_Pjt = ErrorCodeEnum.ssOK
     End Function
 
     Public Function After_DocsRetrieve(ByVal SmSession As ISmSession, ByVal ClassId As Integer, _
