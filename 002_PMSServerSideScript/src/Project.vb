@@ -39,7 +39,7 @@ Module Project
 
         ' Only a result of 0 leads to the schedule being loaded and renamed; any other result
         ' leaves it untouched.
-        If GetProjectSchedule(SmSession, ScheduleObject, ProjObj) = 0 Then
+        If GetProjectSchedule(SmSession, ScheduleObject, ProjObj) = ERR_NONE Then
             ScheduleObject.Retrieve()
             ScheduleObject.Data.Value(GetRealName(SmSession, "PMS_NAME")) = ProjObj.Data.Value(GetRealName(SmSession, "PRJ_NAME"))
             ScheduleObject.UpdateEx(Behavior)
