@@ -10,7 +10,6 @@ Module Document
                         ByVal SecondPar As SmRecList.SmRecordList, _
                         ByVal ThirdPar As SmRecList.SmRecordList) _
                         As SmartServerHook.ErrorCodeEnum
-        Dim resCode As SmartServerHook.ErrorCodeEnum
         Dim DocRelClass, PMSClass As SmApplic.ISmClass
         Dim idx As Integer
         Dim doc_rel As SmApplic.ISmObject
@@ -93,8 +92,7 @@ Module Document
             Propagation2(SmSession, tasks_calc_Obj, tasks_calc_Obj.ClassId)
         Next
 
-        resCode = SmartServerHook.ErrorCodeEnum.ssOK
-        Return resCode
+        Return SmartServerHook.ErrorCodeEnum.ssOK
 
     End Function
 
