@@ -1001,10 +1001,10 @@ Module ThreadClass
 
             Dim TaskTaskList As String
 
-            Dim PmsClassName As String
+            Dim PmsTableName As String
 
             '20110527----------------------------------------------
-            PmsClassName = Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "PMS_CLASS")).TableName
+            PmsTableName = Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "PMS_CLASS")).TableName
 
             SmQuery = Me.SmSession.ObjectStore.NewSimpleQuery()
             SmQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
@@ -1012,7 +1012,7 @@ Module ThreadClass
             ' Children are ordered by CN_WBS_CODE. With two-digit parts, string order matches
             ' numeric order, so "0102" comes before "0110".
             SqlStr = "select b.class_id as CLASS_ID, a.son_object_id as OBJECT_ID, b.cn_wbs_code as CN_WBS_CODE "
-            SqlStr = SqlStr & " from pms_tree a, " & PmsClassName & " b "
+            SqlStr = SqlStr & " from pms_tree a, " & PmsTableName & " b "
             SqlStr = SqlStr & " Where a.par_object_id = " & ParentObject.ObjectId
             SqlStr = SqlStr & " and b.object_id = a.son_object_id order by CN_WBS_CODE"
             SmQuery.SelectStatement = SqlStr
@@ -1102,7 +1102,7 @@ Module ThreadClass
                 SimpleQuery.QueryResult.Clear()
                 ' Predecessors are written as dotted WBS codes in column S. The relation type is
                 ' not exported to Excel.
-                SqlStr = "SELECT A.CN_TASK_ID, A.CN_RELATION, B.CN_WBS_CODE FROM PMS_PRECTASK A, " & PmsClassName & " B WHERE A.CN_RELTASK_ID = B.OBJECT_ID AND A.CN_TASK_ID = " & PmsObject.ObjectId
+                SqlStr = "SELECT A.CN_TASK_ID, A.CN_RELATION, B.CN_WBS_CODE FROM PMS_PRECTASK A, " & PmsTableName & " B WHERE A.CN_RELTASK_ID = B.OBJECT_ID AND A.CN_TASK_ID = " & PmsObject.ObjectId
                 SimpleQuery.SelectStatement = SqlStr
                 SimpleQuery.Run()
 
@@ -1246,15 +1246,15 @@ Module ThreadClass
 
             Dim TaskTaskList As String
 
-            Dim PmsClassName As String
+            Dim PmsTableName As String
 
-            PmsClassName = Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "PMS_CLASS")).TableName
+            PmsTableName = Me.SmSession.MetaInfo.SmClassByName(GetRealName(Me.SmSession, "PMS_CLASS")).TableName
 
             SmQuery = Me.SmSession.ObjectStore.NewSimpleQuery()
             SmQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
 
             SqlStr = "select b.class_id as CLASS_ID, a.son_object_id as OBJECT_ID, b.cn_wbs_code as CN_WBS_CODE "
-            SqlStr = SqlStr & " from pms_tree a, " & PmsClassName & " b "
+            SqlStr = SqlStr & " from pms_tree a, " & PmsTableName & " b "
             SqlStr = SqlStr & " Where a.par_object_id = " & ParentObject.ObjectId
             SqlStr = SqlStr & " and b.object_id = a.son_object_id order by CN_WBS_CODE"
             SmQuery.SelectStatement = SqlStr
