@@ -149,32 +149,15 @@ Friend Module CommonModule2
         Dim ObjectsTypeId As Integer
         Dim ParentObjects As ISmObjects
         Dim QueryDef As ISmQueryDefinition
-        Dim TreeInit As String()
         Dim CurLevel As Integer
 
         ' The rows read back from tn_pms_imp below are filtered by the same session name and user
         ' id that are passed here.
         If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
-            TreeInit = New String(6) {}
-            TreeInit(0) = "exec pms_tree_imp "
-            TreeInit(1) = CurObject.ObjectId
-            TreeInit(2) = ","
-            TreeInit(3) = SmSession.UserMetaInfo.UserId
-            TreeInit(4) = ",'"
-            TreeInit(5) = SmSession.SessionName
-            TreeInit(6) = "'"
-            q_sql = [String].Concat(TreeInit)
+            q_sql = "exec pms_tree_imp " & CurObject.ObjectId & "," & SmSession.UserMetaInfo.UserId & ",'" & SmSession.SessionName & "'"
 
         ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
-            TreeInit = New String(6) {}
-            TreeInit(0) = "call pms_tree_imp ("
-            TreeInit(1) = CurObject.ObjectId
-            TreeInit(2) = ","
-            TreeInit(3) = SmSession.UserMetaInfo.UserId
-            TreeInit(4) = ",'"
-            TreeInit(5) = SmSession.SessionName
-            TreeInit(6) = "')"
-            q_sql = [String].Concat(TreeInit)
+            q_sql = "call pms_tree_imp (" & CurObject.ObjectId & "," & SmSession.UserMetaInfo.UserId & ",'" & SmSession.SessionName & "')"
 
         End If
 
