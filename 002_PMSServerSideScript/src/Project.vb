@@ -31,7 +31,7 @@ Module Project
         ' When the updated record has no project-name column, the schedule is left alone and the
         ' hook still returns 0.
         If Not FirstPar.Headers.HeaderExists(GetRealName(SmSession, "PRJ_NAME")) Then
-            After_Update_Pjt = 0
+            After_Update_Pjt = ErrorCodeEnum.ssOK
             Exit Function
         End If
         Dim ProjectName As String
@@ -39,12 +39,12 @@ Module Project
 
         ' Only a result of 0 leads to the schedule being loaded and renamed; any other result
         ' leaves it untouched.
-        If GetProjectSchedule(SmSession, ScheduleObject, ProjObj) = 0 Then
+        If GetProjectSchedule(SmSession, ScheduleObject, ProjObj) = ERR_NONE Then
             ScheduleObject.Retrieve()
             ScheduleObject.Data.Value(GetRealName(SmSession, "PMS_NAME")) = ProjObj.Data.Value(GetRealName(SmSession, "PRJ_NAME"))
             ScheduleObject.UpdateEx(Behavior)
         End If
-        After_Update_Pjt = 0
+        After_Update_Pjt = ErrorCodeEnum.ssOK
     End Function
 
     Public Function After_DocsRetrieve(ByVal SmSession As ISmSession, ByVal ClassId As Integer, _
