@@ -125,14 +125,14 @@ Public Class WBSClass
             Throw New Exception("Can't get source schedule object.")
         End If
 
-        Dim target_drawing As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+        Dim source_schedule As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
 
 
         For iBase = 0 To simpleQuery2.QueryResult.RecordCount - 1
-            target_drawing = SmSession.ObjectStore.RetrieveObject(simpleQuery2.QueryResult.Value("CLASS_ID", iBase), simpleQuery2.QueryResult.Value("OBJECT_ID", iBase))
+            source_schedule = SmSession.ObjectStore.RetrieveObject(simpleQuery2.QueryResult.Value("CLASS_ID", iBase), simpleQuery2.QueryResult.Value("OBJECT_ID", iBase))
 
-            If target_drawing Is Nothing Then
+            If source_schedule Is Nothing Then
                 Throw New Exception("Failed to create schedule info!")
             End If
 
@@ -141,11 +141,11 @@ Public Class WBSClass
             ' count below reads the rows it leaves in pms_expand for this user and session, so it
             ' is committed first.
             If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
-                strSQL = "exec get_expand_pms " & target_drawing.ObjectId & ","
+                strSQL = "exec get_expand_pms " & source_schedule.ObjectId & ","
                 strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                 strSQL = strSQL & "'" + SmSession.SessionName + "'"
             ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
-                strSQL = "call get_expand_pms (" & target_drawing.ObjectId & ","
+                strSQL = "call get_expand_pms (" & source_schedule.ObjectId & ","
                 strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                 strSQL = strSQL & "'" + SmSession.SessionName + "')"
             End If
@@ -172,42 +172,42 @@ Public Class WBSClass
             CurIdx = 0
             i = 0
 
-            Dim new_drawing As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+            Dim new_schedule As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
             sequence = SmSession.ObjectStore.Sequences.ItemByName(GetRealName(SmSession, "PMS_SEQUENCE"))
 
 
-            new_drawing = SmSession.ObjectStore.NewObject(target_drawing.ClassId)
-            new_drawing.AddAllAttributes()
-            new_drawing.FillDefaults()
+            new_schedule = SmSession.ObjectStore.NewObject(source_schedule.ClassId)
+            new_schedule.AddAllAttributes()
+            new_schedule.FillDefaults()
 
-            new_drawing.Data.Value(GetRealName(SmSession, "PMS_NAME")) = target_drawing.Data.Value(GetRealName(SmSession, "PMS_NAME"))
+            new_schedule.Data.Value(GetRealName(SmSession, "PMS_NAME")) = source_schedule.Data.Value(GetRealName(SmSession, "PMS_NAME"))
 
 
-            new_drawing.Data.Value("CN_PROJECT_ID") = TargetProject.ObjectId
+            new_schedule.Data.Value("CN_PROJECT_ID") = TargetProject.ObjectId
 
             ' Each copy draws a new PMS_ID from the global sequence.
-            new_drawing.Data.ValueAsString(GetRealName(SmSession, "PMS_ID")) = sequence.IncrementGlobal
+            new_schedule.Data.ValueAsString(GetRealName(SmSession, "PMS_ID")) = sequence.IncrementGlobal
 
-            new_drawing.Data.Value("CN_TERM") = target_drawing.Data.Value("CN_TERM")
-            new_drawing.Data.Value("CN_PLAN_START") = target_drawing.Data.Value("CN_PLAN_START")
-            new_drawing.Data.Value("CN_PLAN_END") = target_drawing.Data.Value("CN_PLAN_END")
+            new_schedule.Data.Value("CN_TERM") = source_schedule.Data.Value("CN_TERM")
+            new_schedule.Data.Value("CN_PLAN_START") = source_schedule.Data.Value("CN_PLAN_START")
+            new_schedule.Data.Value("CN_PLAN_END") = source_schedule.Data.Value("CN_PLAN_END")
 
-            Difference = GetDifference(new_drawing, TargetProject)
-            ShiftingSchedule = ShiftSchedule(TargetProject, new_drawing)
+            Difference = GetDifference(new_schedule, TargetProject)
+            ShiftingSchedule = ShiftSchedule(TargetProject, new_schedule)
 
-            new_drawing.InsertEx(smBehavior)
+            new_schedule.InsertEx(smBehavior)
 
-            ObjectCollection.Add(New STObject(new_drawing.ClassId, new_drawing.ObjectId, target_drawing.ObjectId), target_drawing.ObjectId)
-            new_drawing.Retrieve()
+            ObjectCollection.Add(New STObject(new_schedule.ClassId, new_schedule.ObjectId, source_schedule.ObjectId), source_schedule.ObjectId)
+            new_schedule.Retrieve()
 
             ' The copied root points CN_REF_PMS_ID at itself, and RefPmsId passes that id to every
             ' task copied below it. It must be set before Sub_Schedule_Create runs.
-            new_drawing.Data.Value("CN_REF_PMS_ID") = new_drawing.ObjectId
-            new_drawing.UpdateEx(smBehavior)
-            RefPmsId = new_drawing.ObjectId
+            new_schedule.Data.Value("CN_REF_PMS_ID") = new_schedule.ObjectId
+            new_schedule.UpdateEx(smBehavior)
+            RefPmsId = new_schedule.ObjectId
 
-            new_drawing.AddToDesktopEx(TargetProject, CShort(addMode), smBehavior, smObj, otherSmObj)
+            new_schedule.AddToDesktopEx(TargetProject, CShort(addMode), smBehavior, smObj, otherSmObj)
 
             ' A schedule without tasks leaves nothing in pms_expand to copy or clear, so the next
             ' schedule row follows.
@@ -215,7 +215,7 @@ Public Class WBSClass
                 Continue For
             End If
 
-            resultCode = Sub_Schedule_Create(target_drawing, new_drawing, strWbsCode, lngOid)
+            resultCode = Sub_Schedule_Create(source_schedule, new_schedule, strWbsCode, lngOid)
 
             'pre next task
             strSQL = "select c.cn_wbs_code as task_wbs_code, "
@@ -234,11 +234,11 @@ Public Class WBSClass
             If simpleQuery.QueryResult.RecordCount > 0 Then
 
                 If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtMSSQLServer Then
-                    strSQL = "exec get_expand_pms " & new_drawing.ObjectId & ","
+                    strSQL = "exec get_expand_pms " & new_schedule.ObjectId & ","
                     strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                     strSQL = strSQL & "'" + SmSession.SessionName + "'"
                 ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
-                    strSQL = "call get_expand_pms (" & new_drawing.ObjectId & ","
+                    strSQL = "call get_expand_pms (" & new_schedule.ObjectId & ","
                     strSQL = strSQL & SmSession.UserMetaInfo.UserId & ","
                     strSQL = strSQL & "'" + SmSession.SessionName + "')"
                 End If
