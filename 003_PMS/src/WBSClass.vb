@@ -65,7 +65,7 @@ Public Class WBSClass
 
         addMode = 0
 
-        Dim WorkTaskClsId As Object = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "USR_PRJ_REL")).ClassId
+        Dim UsrPrjRelClsId As Object = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "USR_PRJ_REL")).ClassId
 
         'copy related project
         Dim QueryDefinitionInRelation As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmQueryDefinition
@@ -80,7 +80,7 @@ Public Class WBSClass
         QueryResultInRelation = QueryDefinitionInRelation.Select
         RoleInRelation = QueryDefinitionInRelation.Roles
         RoleInRelation.Add(SmSession.MetaInfo.SmClassByName("Users").ClassId, "S")
-        RoleInRelation.Add(WorkTaskClsId, "L")
+        RoleInRelation.Add(UsrPrjRelClsId, "L")
         QueryResultInRelation.Add("CN_LINK_TYPE", "S", False)
 
         RelationObjects = SourceProject.RetrieveRelations(QueryDefinitionInRelation)
@@ -89,7 +89,7 @@ Public Class WBSClass
             Try
                 ' An error on one related user skips only that user; the loop goes on with the
                 ' rest.
-                newrelprjObj = TargetProject.LinkOneLevelEx(CShort(WorkTaskClsId), RelationObjects.Item(i), Nothing, smBehavior)
+                newrelprjObj = TargetProject.LinkOneLevelEx(CShort(UsrPrjRelClsId), RelationObjects.Item(i), Nothing, smBehavior)
                 If Not IsNothing(newrelprjObj) Then
                     smLookUpObj = SmSession.ObjectStore.GetSmLookUpByUniqueName(CShort(newrelprjObj.Attributes("CN_LINK_TYPE").ReferencedClassId), GetUserRole(UserRole.Engineer))
                     newrelprjObj.Data.Value("CN_LINK_TYPE") = smLookUpObj.Id
