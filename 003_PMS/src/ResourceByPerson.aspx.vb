@@ -389,16 +389,16 @@ Partial Public Class ResourceByPerson
                 End If
             Else
                 If Date.Compare(EndDateMaxTempZ, Date.Today) < 0 Or Date.Compare(EndDateMaxTempZ, EndDateMaxTemp) > 0 Then
-                    Dim PRATE As Integer
+                    Dim Progress As Integer
                     If sql.QueryResult.ValueAsInteger("CN_PROGRESS", i) < 0 Then
-                        PRATE = 0
+                        Progress = 0
                     Else
-                        PRATE = sql.QueryResult.ValueAsInteger("CN_PROGRESS", i)
+                        Progress = sql.QueryResult.ValueAsInteger("CN_PROGRESS", i)
                     End If
                     Dim length As Integer
                     length = CInt(DateDiff("d", StartDate, EndDateMaxTempZ) * Ratio - DateDiff("d", StartDate, StartDateMinTempZ) * Ratio)
-                    sb.Append("<IMG height='8' src='./images/delayed.gif' width='" & CStr((length * PRATE) / 100) & "' border='0'>")
-                    sb.Append("<IMG height='8' src='./images/delayed2.gif' width='" & CStr(length - ((length * PRATE) / 100)) & "' border='0'>")
+                    sb.Append("<IMG height='8' src='./images/delayed.gif' width='" & CStr((length * Progress) / 100) & "' border='0'>")
+                    sb.Append("<IMG height='8' src='./images/delayed2.gif' width='" & CStr(length - ((length * Progress) / 100)) & "' border='0'>")
                 Else
                     sb.Append("<IMG height='8' src='./images/inprogress.gif' width='" & CStr(DateDiff("d", StartDate, EndDateMaxTempZ) * Ratio - DateDiff("d", StartDate, StartDateMinTempZ) * Ratio) & "' border='0'>")
                 End If
