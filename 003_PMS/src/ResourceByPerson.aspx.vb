@@ -258,7 +258,7 @@ Partial Public Class ResourceByPerson
 
         Dim StartDateMinTemp, EndDateMaxTemp As Date
         Dim i, j, k As Integer
-        Dim row As Double
+        Dim MonthMM As Double
 
         For i = 0 To sql.QueryResult.RecordCount - 1
 
@@ -292,23 +292,23 @@ Partial Public Class ResourceByPerson
             For j = 0 To EndDateMaxTemp.Year * 12 + EndDateMaxTemp.Month - StartDateMinTemp.Year * 12 - StartDateMinTemp.Month
                 If j = 0 Then
                     If EndDateMaxTemp.Year * 12 + EndDateMaxTemp.Month = StartDateMinTemp.Year * 12 + StartDateMinTemp.Month Then
-                        row = DateDiff(DateInterval.Day, StartDateMinTemp, EndDateMaxTemp) + 1
-                        row = CDbl(row * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(StartDateMinTemp.Year, StartDateMinTemp.Month)))
-                        SumMMByMonth += row
-                        PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
+                        MonthMM = DateDiff(DateInterval.Day, StartDateMinTemp, EndDateMaxTemp) + 1
+                        MonthMM = CDbl(MonthMM * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(StartDateMinTemp.Year, StartDateMinTemp.Month)))
+                        SumMMByMonth += MonthMM
+                        PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                     Else
-                        row = CDbl((DateDiff(DateInterval.Day, StartDateMinTemp, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTemp.Year) & "-" & CStr(StartDateMinTemp.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTemp).Year, DateAdd(DateInterval.Month, j, StartDateMinTemp).Month)))
-                        SumMMByMonth += row
-                        PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
+                        MonthMM = CDbl((DateDiff(DateInterval.Day, StartDateMinTemp, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTemp.Year) & "-" & CStr(StartDateMinTemp.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTemp).Year, DateAdd(DateInterval.Month, j, StartDateMinTemp).Month)))
+                        SumMMByMonth += MonthMM
+                        PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                     End If
                 ElseIf j = EndDateMaxTemp.Year * 12 + EndDateMaxTemp.Month - StartDateMinTemp.Year * 12 - StartDateMinTemp.Month Then
-                    row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTemp.Year) & "-" & CStr(EndDateMaxTemp.Month) & "-1"), EndDateMaxTemp)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTemp.Year, EndDateMaxTemp.Month)))
-                    SumMMByMonth += row
-                    PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
+                    MonthMM = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTemp.Year) & "-" & CStr(EndDateMaxTemp.Month) & "-1"), EndDateMaxTemp)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTemp.Year, EndDateMaxTemp.Month)))
+                    SumMMByMonth += MonthMM
+                    PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                 Else
-                    row = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
-                    SumMMByMonth += row
-                    PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + row, k + j)
+                    MonthMM = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
+                    SumMMByMonth += MonthMM
+                    PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                 End If
             Next
 
@@ -325,19 +325,19 @@ Partial Public Class ResourceByPerson
             For j = 0 To EndDateMaxTempZTodayMonth.Year * 12 + EndDateMaxTempZTodayMonth.Month - tempToday.Year * 12 - tempToday.Month
                 If j = 0 Then
                     If EndDateMaxTempZTodayMonth.Year * 12 + EndDateMaxTempZTodayMonth.Month = tempToday.Year * 12 + tempToday.Month Then
-                        row = DateDiff(DateInterval.Day, tempToday, EndDateMaxTempZTodayMonth) + 1
-                        row = CDbl(row * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(tempToday.Year, tempToday.Month)))
-                        SumMMByMonthZ += row
+                        MonthMM = DateDiff(DateInterval.Day, tempToday, EndDateMaxTempZTodayMonth) + 1
+                        MonthMM = CDbl(MonthMM * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(tempToday.Year, tempToday.Month)))
+                        SumMMByMonthZ += MonthMM
                     Else
-                        row = CDbl((1 + DateDiff(DateInterval.Day, tempToday, DateAdd(DateInterval.Month, 1, CDate(CStr(tempToday.Year) & "-" & CStr(tempToday.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, tempToday).Year, DateAdd(DateInterval.Month, j, tempToday).Month)))
-                        SumMMByMonthZ += row
+                        MonthMM = CDbl((1 + DateDiff(DateInterval.Day, tempToday, DateAdd(DateInterval.Month, 1, CDate(CStr(tempToday.Year) & "-" & CStr(tempToday.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, tempToday).Year, DateAdd(DateInterval.Month, j, tempToday).Month)))
+                        SumMMByMonthZ += MonthMM
                     End If
                 ElseIf j = EndDateMaxTempZTodayMonth.Year * 12 + EndDateMaxTempZTodayMonth.Month - tempToday.Year * 12 - tempToday.Month Then
-                    row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZTodayMonth.Year) & "-" & CStr(EndDateMaxTempZTodayMonth.Month) & "-1"), EndDateMaxTempZTodayMonth)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTempZTodayMonth.Year, EndDateMaxTempZTodayMonth.Month)))
-                    SumMMByMonthZ += row
+                    MonthMM = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZTodayMonth.Year) & "-" & CStr(EndDateMaxTempZTodayMonth.Month) & "-1"), EndDateMaxTempZTodayMonth)) * sql.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(EndDateMaxTempZTodayMonth.Year, EndDateMaxTempZTodayMonth.Month)))
+                    SumMMByMonthZ += MonthMM
                 Else
-                    row = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
-                    SumMMByMonthZ += row
+                    MonthMM = CDbl(sql.QueryResult.Value("CN_PRATE", i) / 100)
+                    SumMMByMonthZ += MonthMM
                 End If
             Next
 
@@ -345,23 +345,23 @@ Partial Public Class ResourceByPerson
             For j = 0 To EndDateMaxTempZ.Year * 12 + EndDateMaxTempZ.Month - StartDateMinTempZ.Year * 12 - StartDateMinTempZ.Month
                 If j = 0 Then
                     If EndDateMaxTempZ.Year * 12 + EndDateMaxTempZ.Month = StartDateMinTempZ.Year * 12 + StartDateMinTempZ.Month Then
-                        row = DateDiff(DateInterval.Day, StartDateMinTempZ, EndDateMaxTempZ) + 1
-                        row = CDbl(row * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(EndDateMaxTempZ.Year, EndDateMaxTempZ.Month)))
-                        SumProgress += row
-                        ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
+                        MonthMM = DateDiff(DateInterval.Day, StartDateMinTempZ, EndDateMaxTempZ) + 1
+                        MonthMM = CDbl(MonthMM * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(EndDateMaxTempZ.Year, EndDateMaxTempZ.Month)))
+                        SumProgress += MonthMM
+                        ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                     Else
-                        row = CDbl((DateDiff(DateInterval.Day, StartDateMinTempZ, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTempZ.Year) & "-" & CStr(StartDateMinTempZ.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTempZ).Year, DateAdd(DateInterval.Month, j, StartDateMinTempZ).Month)))
-                        SumProgress += row
-                        ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
+                        MonthMM = CDbl((DateDiff(DateInterval.Day, StartDateMinTempZ, DateAdd(DateInterval.Month, 1, CDate(CStr(StartDateMinTempZ.Year) & "-" & CStr(StartDateMinTempZ.Month) & "-1")))) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(DateInterval.Month, j, StartDateMinTempZ).Year, DateAdd(DateInterval.Month, j, StartDateMinTempZ).Month)))
+                        SumProgress += MonthMM
+                        ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                     End If
                 ElseIf j = EndDateMaxTempZ.Year * 12 + EndDateMaxTempZ.Month - StartDateMinTempZ.Year * 12 - StartDateMinTempZ.Month Then
-                    row = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZ.Year) & "-" & CStr(EndDateMaxTempZ.Month) & "-1"), EndDateMaxTempZ)) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(EndDateMaxTempZ.Year, EndDateMaxTempZ.Month)))
-                    SumProgress += row
-                    ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
+                    MonthMM = CDbl((1 + DateDiff(DateInterval.Day, CDate(CStr(EndDateMaxTempZ.Year) & "-" & CStr(EndDateMaxTempZ.Month) & "-1"), EndDateMaxTempZ)) * sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(EndDateMaxTempZ.Year, EndDateMaxTempZ.Month)))
+                    SumProgress += MonthMM
+                    ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                 Else
-                    row = CDbl(sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / 10000)
-                    SumProgress += row
-                    ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + row, k + j)
+                    MonthMM = CDbl(sql.QueryResult.Value("CN_PRATE", i) * sql.QueryResult.Value("CN_PROGRESS", i) / 10000)
+                    SumProgress += MonthMM
+                    ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(k + j) + MonthMM, k + j)
                 End If
             Next
             sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;font-family:Arial;border-collapse:collapse;border:none;mso-border-alt:solid'><tr>")
