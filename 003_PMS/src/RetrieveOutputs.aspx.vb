@@ -217,8 +217,8 @@ Public Class RetrieveOutputs
             Dim RetObj As ISmObject
             ChangedCnt = 0
 
-            Dim tableNameDocTask, sSelClassName As Object
-            sSelClassName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_DOC_REL")).TableName
+            Dim tableNameDocTask, sTaskLinkTableName As Object
+            sTaskLinkTableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_DOC_REL")).TableName
             Dim sSelClassId As Object = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_DOC_REL")).ClassId
             Dim sq1 As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
             sq1.RunQueryMode = RunQueryModeEnum.QueryDatabase
@@ -267,7 +267,7 @@ Public Class RetrieveOutputs
 
                         ChangedCnt = ChangedCnt + 1
                         AddCnt = AddCnt + 1
-                        query = "UPDATE " & sSelClassName & " SET CN_WEIGHT = " & sWeight
+                        query = "UPDATE " & sTaskLinkTableName & " SET CN_WEIGHT = " & sWeight
                         query = query & " WHERE CLASS_ID = " & sSelClassId
                         query = query & " AND ((OBJECT_ID1 = " & RetObjId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                         query = query & " OR (OBJECT_ID2 = " & RetObjId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -278,7 +278,7 @@ Public Class RetrieveOutputs
                         ReturnCnt = ReturnCnt + 1
                     End If
                     If nCount = 2 Then
-                        query = "SELECT CN_WEIGHT FROM " & sSelClassName
+                        query = "SELECT CN_WEIGHT FROM " & sTaskLinkTableName
                         query = query & " WHERE CLASS_ID = " & sSelClassId
                         query = query & " AND ((OBJECT_ID1 = " & RetObjId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                         query = query & " OR (OBJECT_ID2 = " & RetObjId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -292,7 +292,7 @@ Public Class RetrieveOutputs
                             ' Only a real numeric change is written. A text-only difference ends
                             ' here without an update.
                             If check <> sWeight Then
-                                query = "UPDATE " & sSelClassName & " SET CN_WEIGHT = " & sWeight
+                                query = "UPDATE " & sTaskLinkTableName & " SET CN_WEIGHT = " & sWeight
                                 query = query & " WHERE CLASS_ID = " & sSelClassId
                                 query = query & " AND ((OBJECT_ID1 = " & RetObjId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                                 query = query & " OR (OBJECT_ID2 = " & RetObjId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
@@ -325,7 +325,7 @@ Public Class RetrieveOutputs
                     If Not ck Then
                         RetObjId = dtDocuments.Rows(i).Item("ObjectId")
                         RetClassId = dtDocuments.Rows(i).Item("ClassId")
-                        query = "SELECT OBJECT_ID FROM " & sSelClassName
+                        query = "SELECT OBJECT_ID FROM " & sTaskLinkTableName
                         query = query & " WHERE CLASS_ID = " & sSelClassId
                         query = query & " AND ((OBJECT_ID1 = " & RetObjId & " AND OBJECT_ID2 = " & TaskObjectId & " AND CLASS_ID2 = " & TaskClassId & ")"
                         query = query & " OR (OBJECT_ID2 = " & RetObjId & " AND OBJECT_ID1 = " & TaskObjectId & " AND CLASS_ID1 = " & TaskClassId & "))"
