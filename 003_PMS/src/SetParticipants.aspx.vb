@@ -292,7 +292,7 @@ Public Class SetParticipants
 
     Private Sub ShowProjectUser()
         Dim rPrjUser_link_type As String = ""
-        Dim rPM_PRJ_RELCid As Int32
+        Dim rUSR_PRJ_RELCid As Int32
         Dim rAttr As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmAttribute
         Dim rRoleName As String
         Dim rListItem As System.Web.UI.WebControls.ListItem
@@ -311,7 +311,7 @@ Public Class SetParticipants
         Dim sqPM As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         sqPM = SmSession.ObjectStore.NewSimpleQuery
         sqPM.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.QueryDatabase
-        rPM_PRJ_RELCid = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).ClassId
+        rUSR_PRJ_RELCid = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).ClassId
 
         Dim sqlString As String
         sqlString = "SELECT b.object_id, b.login, b.cn_korean_name, b.first_name, b.last_name, b.user_title, b.user_division,"
@@ -320,7 +320,7 @@ Public Class SetParticipants
         Dim RelTableName As String
         RelTableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
         sqlString = sqlString & " FROM " & RelTableName & " a, users b"
-        sqlString = sqlString & " WHERE a.class_id = " & rPM_PRJ_RELCid
+        sqlString = sqlString & " WHERE a.class_id = " & rUSR_PRJ_RELCid
         sqlString = sqlString & " and ((a.object_id2 = b.object_id AND A.CLASS_ID2 = B.CLASS_ID AND a.object_id1 = " & ProjectObject.ObjectId & ")"
         sqlString = sqlString & " or   (a.object_id1 = b.object_id AND A.CLASS_ID1 = B.CLASS_ID AND a.object_id2 = " & ProjectObject.ObjectId & "))"
 
