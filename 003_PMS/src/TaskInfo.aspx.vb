@@ -44,7 +44,7 @@ Public Class TaskInfo
             lblPageNav.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGETASKINFO.PAGESUBJECT", "Task Location Infomation")
             ' TaskInfoCall stores this object. If it is absent, reading ObjectId below throws and
             ' the error goes to the alert.
-            Dim ISmObject As ISmObject = Session("SelectedTask")
+            Dim SelectedTask As ISmObject = Session("SelectedTask")
 
             SmSession = SessionUtility.SmSession
             ' The tree is built only on first load. Postbacks rely on the TreeView keeping its own
@@ -54,13 +54,13 @@ Public Class TaskInfo
                 q.RunQueryMode = RunQueryModeEnum.QueryDatabase
                 ' Each database type needs its own call syntax for the same stored procedure.
                 If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
-                    sSqlTree = "exec pms_tree_imp " & ISmObject.ObjectId & ","
+                    sSqlTree = "exec pms_tree_imp " & SelectedTask.ObjectId & ","
                     sSqlTree &= SmSession.UserMetaInfo.UserId & ","
                     ' Single quotes are doubled so the session name stays inside the SQL string
                     ' literal.
                     sSqlTree &= "'" & Replace(SmSession.SessionName, "'", "''") & "'"
                 ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtOracle Then
-                    sSqlTree = "call PMS_TREE_IMP (" & ISmObject.ObjectId & ","
+                    sSqlTree = "call PMS_TREE_IMP (" & SelectedTask.ObjectId & ","
                     sSqlTree &= SmSession.UserMetaInfo.UserId & ","
                     sSqlTree &= "'" & Replace(SmSession.SessionName, "'", "''") & "')"
                 End If

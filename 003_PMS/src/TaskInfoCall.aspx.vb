@@ -28,7 +28,7 @@ Public Class TaskInfoCall
         '在此处放置用户代码以初始化页面
         Try
             Dim requestcoll As Specialized.NameValueCollection
-            Dim iClassId As Integer, lObjectId As Long, ISmObject As ISmObject
+            Dim iClassId As Integer, lObjectId As Long, SelectedTask As ISmObject
             requestcoll = Request.QueryString
             '得到Window中的ClassId属性值
             iClassId = requestcoll.Get("ItmClassId")
@@ -37,10 +37,10 @@ Public Class TaskInfoCall
             '得到Session实例
             Dim iSmSession As ISmSession = SmarTeam.Std.Foundation.SessionUtility.SmSession
             '得到ISmObject对象实例
-            ISmObject = iSmSession.ObjectStore.RetrieveObject(iClassId, lObjectId)
+            SelectedTask = iSmSession.ObjectStore.RetrieveObject(iClassId, lObjectId)
             ' With no matching object, nothing is stored and no dialog opens.
-            If Not ISmObject Is Nothing Then
-                Session("SelectedTask") = ISmObject
+            If Not SelectedTask Is Nothing Then
+                Session("SelectedTask") = SelectedTask
                 ' showModalDialog runs only in browsers that support it. The opener window is
                 ' passed as the dialog argument.
                 RegisterStartupScript("SmScript", "<script language='javascript'>window.showModalDialog('TaskInfo.aspx',window,'status:no;dialogWidth:656px;dialogHeight:407px;dialogHide:true;help:no;scroll:no');</script>")
