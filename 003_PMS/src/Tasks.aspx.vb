@@ -83,12 +83,12 @@ Public Class Tasks
             RegisterStartupScript("SmScript", sb.ToString)
 
             Dim strSQL As String
-            Dim iUserClassId, iTaskClassId As Integer
+            Dim iUserClassId, iPmsPrjRelClassId As Integer
             Dim oSQ As ISmSimpleQuery
             SmSession = SmarTeam.Std.Foundation.SessionUtility.SmSession
 
             iUserClassId = SmSession.MetaInfo.SmClassByName("Users").ClassId
-            iTaskClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
+            iPmsPrjRelClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
 
             oSQ = SmSession.ObjectStore.NewSimpleQuery
             oSQ.RunQueryMode = RunQueryModeEnum.QueryDatabase
