@@ -306,7 +306,7 @@ Public Class UserPortalInfo
         Dim myQuery As SmApplic.ISmSimpleQuery
 
         myQuery = SmSession.ObjectStore.NewSimpleQuery()
-        myQuery.RunQueryMode = CType(1, SmApplic.RunQueryModeEnum)
+        myQuery.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
         QueryStr = "select a.cn_task_id,"
         QueryStr = QueryStr & "a.cn_prate,"
         QueryStr = QueryStr & "b." & GetRealName(SmSession, "PMS_ID") & ","
