@@ -143,7 +143,7 @@ Public Class UserPortalInfo
         Dim QueryStr As String
         Dim recLen As Integer
         Dim i As Integer
-        Dim RelTable As Integer
+        Dim RelClassId As Integer
         Dim j As Long
         Dim ClassId As Integer
 
@@ -206,7 +206,7 @@ Public Class UserPortalInfo
             End If
         End If
         'ShowTable
-        RelTable = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
+        RelClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
         '--- Title ------------------------------------------------------------------
         tblList.Style.Add("table-layout", "scroll")
         tblList.Style.Add("behavior", "url(behavior/sort2.htc)")
