@@ -67,7 +67,7 @@ Public Class WBSOrderChange
             End If
 			Dim ClassId As Short = Request.QueryString("cid")
 			Dim ObjectId As Integer = Request.QueryString("oid")
-            Dim ReturnBtn As String = Request.QueryString("nb")
+            Dim NavBar As String = Request.QueryString("nb")
 
 			SmObject = SmSession.ObjectStore.RetrieveObject(ClassId, ObjectId)
 
@@ -81,8 +81,8 @@ Public Class WBSOrderChange
             lblPageSubject.Text = SmarTeam.Std.Foundation.NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWBSORDERCHANGE.PAGESUBJECT", "Change WBS Code")
             lblPageNav.Text = SmarTeam.Std.Foundation.NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWBSORDERCHANGE.PAGESUBJECT", "Change WBS Code")
 
-            If ReturnBtn <> "" Then
-                lblPageNav.Text = Server.HtmlEncode(ReturnBtn) & ">" & lblPageNav.Text
+            If NavBar <> "" Then
+                lblPageNav.Text = Server.HtmlEncode(NavBar) & ">" & lblPageNav.Text
             End If
 
             Dim sGridNames As New System.Text.StringBuilder
