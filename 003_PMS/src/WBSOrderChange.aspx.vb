@@ -173,14 +173,14 @@ Public Class WBSOrderChange
             mySmBehavior.ConfirmOperations = ConfirmOperationEnum.AnswerNo
             mySmBehavior.InvokeScripts = False
 
-            Dim Ids() As String = Request.Form("ClassIds").Split(","c)
-            Dim Ids2() As String = Request.Form("ObjectIds").Split(","c)
+            Dim ClassIds() As String = Request.Form("ClassIds").Split(","c)
+            Dim ObjectIds() As String = Request.Form("ObjectIds").Split(","c)
 
             Dim EntryCount As Integer
             If Request.Form("ObjectIds").Trim = "" Then
                 EntryCount = 0
             Else
-                EntryCount = Ids2.Length
+                EntryCount = ObjectIds.Length
             End If
 
             Dim sCode As String
@@ -193,7 +193,7 @@ Public Class WBSOrderChange
                         sCode = i + 1
                     End If
 
-                    SingleObject = SmSession.ObjectStore.RetrieveObject(Ids(i), Ids2(i))
+                    SingleObject = SmSession.ObjectStore.RetrieveObject(ClassIds(i), ObjectIds(i))
                     ' A posted object is renumbered only for a user allowed to update it.
                     If Not MyPMSModule.CheckAuthorization(SmSession, SingleObject, "Update") Then
                         Throw New Exception(NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
