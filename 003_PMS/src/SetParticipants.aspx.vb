@@ -305,7 +305,7 @@ Public Class SetParticipants
         Dim RemovingPMList As String = ""
         Dim RemovingPLList As String = ""
         UsersClassId = SmSession.MetaInfo.SmClassByName("Users").ClassId
-        PrjUser = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
+        PrjUser = SmSession.ObjectStore.GetLookUpList(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId)
         Dim PMSelectedPM As Integer
 
         Dim sqPM As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
@@ -578,7 +578,7 @@ Public Class SetParticipants
             Next
 
             Dim PrjUser As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmLookUpObjects
-            PrjUser = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
+            PrjUser = SmSession.ObjectStore.GetLookUpList(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId)
             For i = 1 To colPM_Cur.Count
                 sobs = SmSession.ObjectStore.RetrieveGeneralLinks(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).ClassId, rProjectObject.ClassId, rProjectObject.ObjectId, SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.Users)).ClassId, colPM_Cur(i))
                 If sobs Is Nothing Then
