@@ -91,7 +91,7 @@ Public Class WBSClass
                 ' rest.
                 newrelprjObj = TargetProject.LinkOneLevelEx(CShort(UsrPrjRelClsId), RelationObjects.Item(i), Nothing, smBehavior)
                 If Not IsNothing(newrelprjObj) Then
-                    smLookUpObj = SmSession.ObjectStore.GetSmLookUpByUniqueName(CShort(newrelprjObj.Attributes("CN_LINK_TYPE").ReferencedClassId), GetUserRole(UserRole.Engineer))
+                    smLookUpObj = SmSession.ObjectStore.GetSmLookUpByUniqueName(newrelprjObj.Attributes("CN_LINK_TYPE").ReferencedClassId, GetUserRole(UserRole.Engineer))
                     newrelprjObj.Data.Value("CN_LINK_TYPE") = smLookUpObj.Id
 
                     newrelprjObj.UpdateEx(smBehavior)
