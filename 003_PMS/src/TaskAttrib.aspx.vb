@@ -204,8 +204,8 @@ Public Class TaskAttrib
         'tree를 만든다
 
         If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
-            ' The type 4 branches use T-SQL syntax (exec, convert style 120, LEFT OUTER JOIN) and
-            ' the type 2 branches use Oracle syntax (call, to_char, (+)). A change to one branch
+            ' The SQL Server branches use T-SQL syntax (exec, convert style 120, LEFT OUTER JOIN) and
+            ' the Oracle branches use Oracle syntax (call, to_char, (+)). A change to one branch
             ' has to be mirrored in the other.
             SQL = "exec pms_tree_imp " & SelectedTask.ObjectId & ","
             SQL = SQL & SmSession.UserMetaInfo.UserId & ","
@@ -465,7 +465,7 @@ Public Class TaskAttrib
 
             SQL = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             ' Style 120 yields yyyy-mm-dd hh:mi:ss, and varchar(10) keeps only the date part. This
-            ' matches the to_char format used in the type 2 branch.
+            ' matches the to_char format used in the Oracle branch.
             SQL = SQL & "convert(varchar(10), b.cn_plan_start, 120) as cn_plan_start,"
             SQL = SQL & "convert(varchar(10), b.cn_plan_end, 120) as cn_plan_end,"
             SQL = SQL & "b.cn_term,b.cn_progress,"
@@ -664,7 +664,7 @@ Public Class TaskAttrib
             SQL += " FROM " + DocTable + " d LEFT OUTER JOIN STATE s ON d.STATE = s.OBJECT_ID, "
             SQL += DocRelTable & " dp"
             ' This always-true condition gives the shared AND clauses below a WHERE to attach to.
-            ' In the type 2 branch, the outer-join condition plays that role.
+            ' In the Oracle branch, the outer-join condition plays that role.
             SQL = SQL & " WHERE d.OBJECT_ID IS NOT NULL"
 
 

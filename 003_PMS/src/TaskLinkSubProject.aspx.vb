@@ -152,8 +152,8 @@ Partial Public Class TaskLinkSubProject
 
             QueryDoc = SmSession.ObjectStore.NewSimpleQuery
 
-            ' Each database type caps the result at 1000 rows in its own syntax: TOP on type 4 and
-            ' rownum on type 2.
+            ' Each database type caps the result at 1000 rows in its own syntax: TOP on SQL Server and
+            ' rownum on Oracle.
             If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbtMSSQLServer Then
                 ObjStmt = "SELECT TOP 1000 d.OBJECT_ID, d.CLASS_ID, " & "d." & PMSModule.GetRealName(SmSession, "PMS_ID") & ", d.CN_TERM, d.CN_PROGRESS, d.CN_COST, " _
                                 & "d." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ", d.CN_PROGRESS"
