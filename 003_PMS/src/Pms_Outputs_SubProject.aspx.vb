@@ -134,7 +134,7 @@ Public Class SubProject
         strSelect &= " ((d.OBJECT_ID = dp.OBJECT_ID1 AND dp.OBJECT_ID2 = " & TaskObjectId & " AND dp.CLASS_ID2 = " & TaskClassId & ")"
         strSelect &= " OR (d.OBJECT_ID = dp.OBJECT_ID2 AND dp.OBJECT_ID1 = " & TaskObjectId & " AND dp.CLASS_ID1 = " & TaskClassId & "))"
         Qry.SelectStatement = strSelect
-        Qry.RunQueryMode = CType(1, SmApplic.RunQueryModeEnum)
+        Qry.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
         Qry.Run()
 
         dtDocuments = New Data.DataTable("tblDocuments")
@@ -200,7 +200,7 @@ Public Class SubProject
             Dim qHist As String
 
             b = SmSession.ObjectStore.DefaultBehavior.Clone
-            b.ConfirmOperations = CType(2, SmApplic.ConfirmOperationEnum)
+            b.ConfirmOperations = SmApplic.ConfirmOperationEnum.AnswerNo
             b.CheckAuthorization = False
             b.InvokeScripts = False
 
@@ -232,7 +232,7 @@ Public Class SubProject
             Obj2ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).ClassId
 
             qrydeps = SmSession.ObjectStore.NewSimpleQuery
-            qrydeps.RunQueryMode = CType(1, SmApplic.RunQueryModeEnum)
+            qrydeps.RunQueryMode = SmApplic.RunQueryModeEnum.QueryDatabase
 
             If TotSelected > 0 Then
                 'Link to docs
