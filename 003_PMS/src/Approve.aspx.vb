@@ -81,21 +81,21 @@ Public Class Approve
                     Dim nodes As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNodes
 
                     node1 = process.GetWorkingNodes(0)
-                    notRejectResponse = CType(node1.GetNotRejectResponses, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmResponses).Item(0)
+                    notRejectResponse = node1.GetNotRejectResponses.Item(0)
                     nodes = node1.GetOutgoingNodes(notRejectResponse)
 
                     ' Setting Client
                     Dim userCollection As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects
                     Dim smObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
-                    userCollection = CType(node1.Users, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmExecutors).GetUsers()
+                    userCollection = node1.Users.GetUsers()
                     Dim i1 As Integer
                     Dim userList As String
                     For i1 = 0 To userCollection.Count - 1
                         smObject = userCollection(i1).Clone()
                         smObject.Retrieve()
                         If i1 > 0 Then userList = userList & ";"
-                        userList = userList & CType(smObject.Data, SmarTeam.Std.Interop.SmarTeam.SmRecList.ISmRecord).ValueAsString("USER_EMAIL")
+                        userList = userList & smObject.Data.ValueAsString("USER_EMAIL")
                     Next
                     Text1.Value = userList
 
