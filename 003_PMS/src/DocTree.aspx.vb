@@ -90,7 +90,7 @@ Public Class DocTree
         ' State lookup list, indexed by a document's integer STATE value, gives the display name
         ' used in Nodedata.
         Dim nStateClassID As Short = SmSession.MetaInfo.SmClassByName("State").ClassId
-        Dim nStateClass As ISmLookUpObjects = SmSession.ObjectStore.GetLookUpList(nStateClassID)
+        Dim StateLookUpList As ISmLookUpObjects = SmSession.ObjectStore.GetLookUpList(nStateClassID)
         Dim ProjectNode As New TreeNode
         ProjectNode.Text = "Documents"
         ProjectNode.ExpandedImageUrl = "images/treeimages/ctxmsc_cls.gif"
@@ -107,7 +107,7 @@ Public Class DocTree
                 DocNode.Id = CStr(DocObject.ObjectId) & "," & CStr(DocObject.classId)
                 ' Nodedata holds ID, revision, state and name in that order, joined by the same
                 ' separator. MakeTree must keep the same order and separator.
-                DocNode.Nodedata = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) & "¤ý" & DocObject.Data.ValueAsString("REVISION") & "¤ý" & nStateClass.Item(DocObject.Data.ValueAsInteger("STATE")).DisplayName & "¤ý" & DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
+                DocNode.Nodedata = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) & "¤ý" & DocObject.Data.ValueAsString("REVISION") & "¤ý" & StateLookUpList.Item(DocObject.Data.ValueAsInteger("STATE")).DisplayName & "¤ý" & DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
                 DocNode.Text = DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_ID")) + " " + DocObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "DOC_NAME"))
                 ' Folders get separate open and closed images. Other documents get a single image.
                 If DocObject.Data.ValueAsString("CLASS_ID") = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
