@@ -67,7 +67,7 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
         Dim SQueryR As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         Dim RecL As New SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordListClass()
         Dim WhrStr As String
-        Dim QueryTaskID As Long
+        Dim QueryId As Long
 
         If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dbtOracle Then
             'Respond Ver
@@ -97,9 +97,9 @@ Protected SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession
 
             ' Defines the CNT column that is read after the cursor is appended.
             RecL.AddHeader("CNT", -1, SmarTeam.Std.Interop.SmarTeam.SmRecList.SmDataTypesEnum.sm_dtSmallInt)
-            SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData, QueryTaskID)
-            SmSession.DatabaseConnection.GoFirstQueryRecord(QueryTaskID)
-            SmSession.DatabaseConnection.AppendRecordFromDBCursor(QueryTaskID, RecL)
+            SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.stQueryOnData, QueryId)
+            SmSession.DatabaseConnection.GoFirstQueryRecord(QueryId)
+            SmSession.DatabaseConnection.AppendRecordFromDBCursor(QueryId, RecL)
 
             ' A count above zero from GET_EXPAND_PRC means a loop.
             If RecL.Value("CNT", 0) > 0 Then
