@@ -223,7 +223,7 @@ Public Class ProjectCopy
     Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnStart.Click
         Try
             Dim classId As Int32 = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
-            Dim objectID As Object
+            Dim copyResult As Object
             ' No selection and an empty item text both show the same alert and stop the copy.
             If cboSourceProject.SelectedItem Is Nothing Then
                 RegisterStartupScript("SmScript", "<script language='javascript'>alert('" & NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEWBSCOPY.ALERTMSG2", "Cannot get Project ID") & "');</script>")
@@ -263,10 +263,10 @@ Public Class ProjectCopy
                         ' CopyLinkClass.Copy, which receives both instances. The links are
                         ' therefore copied last.
                         Dim wbsInstance As WBSClass = New WBSClass(SmSession, SourceProject, TargetProject)
-                        objectID = wbsInstance.AddAsCopySchedule()
+                        copyResult = wbsInstance.AddAsCopySchedule()
 
                         Dim detail_structureInstance As DOCClass = New DOCClass(SmSession, SourceProject, TargetProject)
-                        objectID = detail_structureInstance.BUILD_DOC_DEFAULT_STRUCTURE()
+                        copyResult = detail_structureInstance.BUILD_DOC_DEFAULT_STRUCTURE()
 
                         Dim objectCopy As CopyLinkClass = New CopyLinkClass(SmSession)
                         objectCopy.Copy(detail_structureInstance, wbsInstance)
