@@ -40,7 +40,7 @@ Public Class DOCClass
         Dim FoundChildRel As Boolean
         Dim ClassId As Integer
         Dim DocObject As ISmObject
-        Dim SrcDocObject As Object
+        Dim SrcProjectObject As Object
         Dim ClassDocInfo As ISmClass
         Dim clsDocFolder As ISmClass
         Dim Query As ISmQuery
@@ -98,10 +98,10 @@ Public Class DOCClass
         'Getting Document Folder class Id
         TempClassIdDocFolder = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId
 
-        SrcDocObject = SourceProject
+        SrcProjectObject = SourceProject
         ' Returns a message key when there is no source project. When no linked documents exist, a
         ' plain text message is returned instead. After a full copy the function returns Nothing.
-        If SrcDocObject Is Nothing Then
+        If SrcProjectObject Is Nothing Then
             Return "PAGEBUILDDOCDEFAULTSTRUCTURE.ALERTMSG2"
         End If
 
@@ -125,7 +125,7 @@ Public Class DOCClass
         SmQueryResAttr.Add("OBJECT_ID", "S")
         SmQueryResAttr.Add("CLASS_ID", "S")
 
-        SmObjects = SrcDocObject.RetrieveRelatedDesktopObjects(SmQueryDef)
+        SmObjects = SrcProjectObject.RetrieveRelatedDesktopObjects(SmQueryDef)
         ' A Nothing result means the retrieval failed, which is treated differently from an empty
         ' result.
         If SmObjects Is Nothing Then
