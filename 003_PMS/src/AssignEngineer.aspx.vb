@@ -204,7 +204,7 @@ Public Class AssignEngineer
         Dim i As Integer
         Dim iClassId As Integer
         Dim iUsr_Prj_Rel_Id As Integer
-        Dim UserTableName As String
+        Dim UsrPrjRelTableName As String
 
         '   FOR DATABASE
         Dim NumOfParticipant As Integer
@@ -221,7 +221,7 @@ Public Class AssignEngineer
 
         objReleaseQuery = SmSession.ObjectStore.NewSimpleQuery
         objReleaseQuery.RunQueryMode = SMApplic.RunQueryModeEnum.QueryDatabase
-        UserTableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
+        UsrPrjRelTableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
 
         '    COLUMN : LOGIN, KOREAN NAME, USER TITLE, USER DIVISION, USER ROLE(FROM TAKUSER TABLE)
         If SmSession.Database.DatabaseType() = SMApplic.DatabaseTypeEnum.dbtMSSQLServer Then
@@ -236,7 +236,7 @@ Public Class AssignEngineer
         End If
 
         '    FROM.....
-        aSelectStr = aSelectStr & " from " & UserTableName & " a, users b"
+        aSelectStr = aSelectStr & " from " & UsrPrjRelTableName & " a, users b"
 
         '    WHERE....
         aSelectStr = aSelectStr & " where a.class_id = " & iUsr_Prj_Rel_Id
