@@ -187,20 +187,20 @@ Public Class Approve
     Private Sub ImageButton1_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
         Try
             Dim smtpServer As String
-            Dim strMailMessage As System.Web.Mail.MailMessage = New System.Web.Mail.MailMessage
-            strMailMessage.From = "sender@mailer.example"
-            strMailMessage.To = Text1.Value
-            strMailMessage.Subject = Text2.Value
-            strMailMessage.BodyFormat = System.Web.Mail.MailFormat.Text
-            strMailMessage.Body = TEXTAREA1.Value
+            Dim objMailMessage As System.Web.Mail.MailMessage = New System.Web.Mail.MailMessage
+            objMailMessage.From = "sender@mailer.example"
+            objMailMessage.To = Text1.Value
+            objMailMessage.Subject = Text2.Value
+            objMailMessage.BodyFormat = System.Web.Mail.MailFormat.Text
+            objMailMessage.Body = TEXTAREA1.Value
 
             smtpServer = GetRealName(SmSession, "SMTP")
             If (smtpServer.Length > 0) Then
                 System.Web.Mail.SmtpMail.SmtpServer = smtpServer
-                System.Web.Mail.SmtpMail.Send(strMailMessage)
+                System.Web.Mail.SmtpMail.Send(objMailMessage)
             End If
 
-            strMailMessage = Nothing
+            objMailMessage = Nothing
 
             Page.RegisterStartupScript("SmScript", "<script language='javascript'>parent.location.href = ""/WebEditor/Views/SmartBox/""; </script>")
         Catch ex As Exception
