@@ -81,21 +81,21 @@ Public Class Approve
                     Dim nodes As SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmNodes
 
                     node1 = process.GetWorkingNodes(0)
-                    notRejectResponse = CType(node1.GetNotRejectResponses, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmResponses).Item(0)
+                    notRejectResponse = node1.GetNotRejectResponses.Item(0)
                     nodes = node1.GetOutgoingNodes(notRejectResponse)
 
                     ' Setting Client
                     Dim userCollection As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects
                     Dim smObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
-                    userCollection = CType(node1.Users, SmarTeam.Std.Interop.SmarTeam.SmartFlow.ISmExecutors).GetUsers()
+                    userCollection = node1.Users.GetUsers()
                     Dim i1 As Integer
                     Dim userList As String
                     For i1 = 0 To userCollection.Count - 1
                         smObject = userCollection(i1).Clone()
                         smObject.Retrieve()
                         If i1 > 0 Then userList = userList & ";"
-                        userList = userList & CType(smObject.Data, SmarTeam.Std.Interop.SmarTeam.SmRecList.ISmRecord).ValueAsString("USER_EMAIL")
+                        userList = userList & smObject.Data.ValueAsString("USER_EMAIL")
                     Next
                     Text1.Value = userList
 
@@ -187,20 +187,20 @@ Public Class Approve
     Private Sub ImageButton1_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
         Try
             Dim smtpServer As String
-            Dim strMailMessage As System.Web.Mail.MailMessage = New System.Web.Mail.MailMessage
-            strMailMessage.From = "sender@mailer.example"
-            strMailMessage.To = Text1.Value
-            strMailMessage.Subject = Text2.Value
-            strMailMessage.BodyFormat = System.Web.Mail.MailFormat.Text
-            strMailMessage.Body = TEXTAREA1.Value
+            Dim objMailMessage As System.Web.Mail.MailMessage = New System.Web.Mail.MailMessage
+            objMailMessage.From = "sender@mailer.example"
+            objMailMessage.To = Text1.Value
+            objMailMessage.Subject = Text2.Value
+            objMailMessage.BodyFormat = System.Web.Mail.MailFormat.Text
+            objMailMessage.Body = TEXTAREA1.Value
 
             smtpServer = GetRealName(SmSession, "SMTP")
             If (smtpServer.Length > 0) Then
                 System.Web.Mail.SmtpMail.SmtpServer = smtpServer
-                System.Web.Mail.SmtpMail.Send(strMailMessage)
+                System.Web.Mail.SmtpMail.Send(objMailMessage)
             End If
 
-            strMailMessage = Nothing
+            objMailMessage = Nothing
 
             Page.RegisterStartupScript("SmScript", "<script language='javascript'>parent.location.href = ""/WebEditor/Views/SmartBox/""; </script>")
         Catch ex As Exception
