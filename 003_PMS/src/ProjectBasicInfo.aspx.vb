@@ -57,13 +57,13 @@ Public Class ProjectBasicInfo
             Dim nls As New NlsUtility
             ' Labels are set before the query so they stay translated even when coid is empty or
             ' the lookup fails.
-            Me.lblPageSubject.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.PAGESUBJECT", "Project Basic Info")
-            Me.lblProjectID.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLPROJECTID", "Project ID")
-            Me.lblProjectNo.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLPROJECTNO", "Project No")
-            Me.lblProjectName.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLPROJECTNAME", "Project Name")
-            Me.lblStartDate.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLSTARTDATE", "Start Date")
-            Me.lblEndDate.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLENDDATE", "End Date")
-            Me.lblRemark.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLREMARK", "Remark")
+            Me.lblPageSubject.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.PAGESUBJECT", "Project Basic Info")
+            Me.lblProjectID.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLPROJECTID", "Project ID")
+            Me.lblProjectNo.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLPROJECTNO", "Project No")
+            Me.lblProjectName.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLPROJECTNAME", "Project Name")
+            Me.lblStartDate.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLSTARTDATE", "Start Date")
+            Me.lblEndDate.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLENDDATE", "End Date")
+            Me.lblRemark.Text = NlsUtility.GetTranslatedMessage("Ds.Belrelio.NLS.Controls.SmartProject", "PAGEPROJECTBASICINFO.LBLREMARK", "Remark")
 
             SmSession = SessionUtility.SmSession
             ' A missing coid makes Trim throw, which ends in the alert; an empty one leaves the
