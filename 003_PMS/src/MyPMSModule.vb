@@ -217,9 +217,10 @@ Module MyPMSModule
 
     Public Sub SmShowAlert(ByVal cPage As Page, ByVal ex As Exception, ByVal bIsNewWindow As Boolean)
         Dim strMessage As String
-        ' The text is placed inside a JavaScript string literal: a CRLF line break becomes one
-        ' line feed, which the encoding below turns into the \n escape.
-        strMessage = Replace(ex.Message, vbCrLf, vbLf)
+        ' The text is placed inside a JavaScript string literal: a CRLF line break, and a \n that
+        ' a message writes as the escape, become one line feed, which the encoding below turns
+        ' into the \n escape.
+        strMessage = Replace(Replace(ex.Message, vbCrLf, vbLf), "\n", vbLf)
         ' Apostrophes become backticks, as the alerts show them.
         strMessage = Replace(strMessage, "'", "`")
         ' Backslashes, quotes, line breaks and angle brackets are escaped for the single-quoted

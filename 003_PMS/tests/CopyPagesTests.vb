@@ -221,7 +221,7 @@ Public Class CopyPagesTests
 
         Dim Page = Client.PostBack(CopyPage, "cid=" & Target.ClassId & "&oid=" & Target.ObjectId, Picked, "btnStart.x", "1", "btnStart.y", "1")
 
-        Assert.Contains("alert('There are schedule object(s) linked to the project.", Page.Body)
+        Assert.Contains("alert('There are schedule object(s) linked to the project. \nCannot copy WBS.')", Page.Body)
         Assert.Equal({CStr(Own.ObjectId)}, Schedules(Target))
     End Sub
 

@@ -123,7 +123,7 @@ Public Class PMSModuleTests
         Dim Refused = New SiteClient().Get("ProjectCopy.aspx", "cid=" & Linked.ClassId & "&oid=" & Linked.ObjectId, SessionSetup.LicenseCheckPassed())
         Dim Accepted = New SiteClient().Get("ProjectCopy.aspx", "cid=" & Bare.ClassId & "&oid=" & Bare.ObjectId, SessionSetup.LicenseCheckPassed())
 
-        Assert.Contains("alert('There are schedule object(s) linked to the project.", Refused.Body)
+        Assert.Contains("alert('There are schedule object(s) linked to the project. \nCannot copy WBS.')", Refused.Body)
         Assert.DoesNotContain("alert(", Accepted.Body)
     End Sub
 End Class
