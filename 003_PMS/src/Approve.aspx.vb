@@ -179,8 +179,7 @@ Public Class Approve
             End If
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Page)
         End Try
     End Sub
 

@@ -184,8 +184,7 @@ Public Class AssignEngineer
 
         Catch exp As Exception
             MyPMSModule.SmShowAlert(Page, exp, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Page)
         End Try
     End Sub
 

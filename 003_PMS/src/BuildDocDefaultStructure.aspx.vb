@@ -149,8 +149,7 @@ Public Class BuildDocDefaultStructure
             ' Errors appear as a page alert rather than an error page, so on a first request labels
             ' set before the failure still show.
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Me.Page)
         End Try
     End Sub
 

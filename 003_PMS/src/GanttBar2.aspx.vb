@@ -190,8 +190,7 @@ Public Class GanttBar2
             End If
         Catch ex As Exception
             SmShowAlert(Page, ex, false)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            EndFailedPostBack(Page)
         End Try
     End Sub
 

@@ -237,6 +237,12 @@ Module MyPMSModule
         End If
     End Sub
 
+    Public Sub EndFailedPostBack(ByVal cPage As Page)
+        ' A failed load ends a postback here, after its alert, so that no event handler runs past
+        ' a refused check. A first request still renders the page.
+        If cPage.IsPostBack Then cPage.Response.End()
+    End Sub
+
     Public Function CheckAuthorization(ByRef SmSession As ISmSession, ByVal SmObject As ISmObject, ByVal OperationDescription As String) As Boolean
         Dim SmOperation As ISmOperation
         ' The permission is checked against the given object, not just the user.

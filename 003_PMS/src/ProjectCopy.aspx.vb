@@ -141,8 +141,7 @@ Public Class ProjectCopy
 
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Me.Page)
         End Try
     End Sub
 

@@ -91,8 +91,7 @@ Partial Public Class ResourceByPerson
             End If
         Catch ex As Exception
             SmShowAlert(Me.Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            EndFailedPostBack(Me.Page)
         End Try
     End Sub
     Protected Sub DrawBarHeader(ByVal UserID As Integer, ByVal StartDateBound As Date, ByVal EndDateBound As Date, ByVal nb As String)

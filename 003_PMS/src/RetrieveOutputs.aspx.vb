@@ -108,8 +108,7 @@ Public Class RetrieveOutputs
 
         Catch ex As Exception
             SmShowAlert(Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            EndFailedPostBack(Page)
         End Try
 
     End Sub

@@ -220,8 +220,7 @@ Public Class SetWeight
             sq = Nothing
         Catch ex As Exception
             MyPMSModule.SmShowAlert(Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Page)
         End Try
     End Sub
 

@@ -134,8 +134,7 @@ Partial Public Class TaskLinkSubProject
         Catch ex As Exception
             ' Errors are shown as an alert rather than thrown, so a first request still renders the page.
             MyPMSModule.SmShowAlert(Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Page)
         End Try
     End Sub
 

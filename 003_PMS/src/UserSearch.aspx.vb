@@ -277,8 +277,7 @@ Public Class UserSearch
         Catch ex As Exception
             ' Errors are shown as an alert and a first request still renders the page.
             SmShowAlert(Me.Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            EndFailedPostBack(Me.Page)
         End Try
     End Sub
 

@@ -244,8 +244,7 @@ Public Class UserSearchForResource
             ' Every failure here, including the license check, a non-numeric AddMode or a failing
             ' query, is shown as an alert, and a first request still renders the page.
             SmShowAlert(Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            EndFailedPostBack(Page)
 
         End Try
     End Sub

@@ -160,8 +160,7 @@ Partial Class WBSCopy
             ' Every failure in the load, including licence, permission and schedule-link checks,
             ' ends here as an alert instead of an error page.
             MyPMSModule.SmShowAlert(Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Page)
         End Try
     End Sub
 

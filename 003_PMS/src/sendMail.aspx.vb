@@ -168,8 +168,7 @@ Public Class SendMail
         Catch ex As Exception
             'Display all errors to the user not to the developer of the plugin
             MyPMSModule.SmShowAlert(Me.Page, ex, False)
-            ' A failed load ends a postback here, after its alert, so that no event handler runs past a refused check.
-            If IsPostBack Then Response.End()
+            MyPMSModule.EndFailedPostBack(Me.Page)
         End Try
     End Sub
 
