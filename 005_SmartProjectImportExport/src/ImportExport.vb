@@ -296,19 +296,7 @@ ErrCatch:
             '*********************************************************
             Exit Sub
 ErrCatch:
-            MessageBox.Show("Following Error has occured :" + Err.Description)
-            If Not Engine Is Nothing Then
-                Engine.Terminate()
-            End If
-            If Not mp Is Nothing Then
-                ' On failure, open files are closed with a save prompt, so the user decides
-                ' whether to keep them.
-                mp.DDETerminate()
-                mp.Application.FileCloseAll(PjSaveType.pjPromptSave)
-                mp.Quit(PjSaveType.pjPromptSave)
-                mp = Nothing
-            End If
-            Me.Close()
+            CloseProjectAfterError(Err.Description)
             Exit Sub
 
         End If
@@ -578,7 +566,17 @@ ErrCatch:
         MSPjt.Activate()
         Exit Sub
 ErrCatch:
-        MessageBox.Show("Following Error has occured :" + Err.Description)
+        CloseProjectAfterError(Err.Description)
+
+    End Sub
+
+    ''' <summary>
+    ''' The end of a failed Project import or export: the error is shown, the session ended and MS
+    ''' Project's open files closed with a save prompt, so the user decides whether to keep them,
+    ''' then the program closes.
+    ''' </summary>
+    Private Sub CloseProjectAfterError(ByVal Description As String)
+        MessageBox.Show("Following Error has occured :" + Description)
         If Not Engine Is Nothing Then
             Engine.Terminate()
         End If
@@ -589,7 +587,6 @@ ErrCatch:
             mp = Nothing
         End If
         Me.Close()
-
     End Sub
 
     ''' <summary>
